@@ -1,0 +1,294 @@
+Namespace Devices
+
+    ''' <summary>
+    ''' Decoder for 14-byte serial packets: PreProcessData rebuilds packets from the byte stream,
+    ''' and ApplyData turns one packet into a reading.
+    ''' </summary>
+    Public NotInheritable Class TelviZa_2025_A
+        Inherits Device
+
+        Private Buffer As New List(Of Byte)(16)
+
+        Public Sub New(ByVal Data As Byte())
+            MyBase.New(Data)
+        End Sub
+
+        Public Overrides Sub ApplyInfo()
+            Me.Model = "TelviZa 2025 A"
+            Me.Chipset = "FS9922 DMM4"
+            Me.Connection = TelviZa.Connection.ConnectionType.Serial
+            Me.Type = DeviceType.HandDMM
+            Me.ComSettings = "9600,8,N,1"
+            Me.PacketSize = 14
+            ' IntPtr.Size is 4 in a 32-bit process, so the installer matches the bitness of the
+            ' process, not of the operating system.
+            If IntPtr.Size = 4 Then
+                'x86
+                Me.Driver = IO.Path.Combine( _
+                    IO.Path.Combine("Driver", "TelviZa_2025_A"), _
+                    "CP210xVCPInstaller_x86.exe")
+            Else
+                'x64
+                Me.Driver = IO.Path.Combine( _
+                    IO.Path.Combine("Driver", "TelviZa_2025_A"), _
+                    "CP210xVCPInstaller_x64.exe")
+            End If
+        End Sub
+
+        '<fs9922_manual_v1.0_clean.pdf 7.3.2 P27/28>
+        '<fs9922_manual_v1.0_clean.pdf 7.3.5.1 P29 Sign D1L D1M D1H D2L>
+        '<fs9922_manual_v1.0_clean.pdf 7.3.5.2 P29/30 D2M D2H D3L D3M>
+        '<fs9922_manual_v1.0_clean.pdf 7.3.5.3 P30 D3H D4L D4M D4H >
+        '<fs9922_manual_v1.0_clean.pdf 7.3.5.4 P31 D5L D5M D5H D6L>
+        '<fs9922_manual_v1.0_clean.pdf 7.3.5.5 P31 D6M D6H D7L D7M>
+        '<fs9922_manual_v1.0_clean.pdf 7.3.5.6 P32 D7H D8L D8M D8H>
+        '<fs9922_manual_v1.0_clean.pdf 7.3.5.7 P32/33 D9L D9M D9H D10L>
+        '<fs9922_manual_v1.0_clean.pdf 7.3.6.1 P33 S1/D10M>
+        '<fs9922_manual_v1.0_clean.pdf 7.3.5.2 P33 S2/D10H>
+
+        Public Overrides Sub ApplyData()
+
+            '<fs9922_manual_v1.0_clean.pdf 7.3.2 P27/28>
+
+            'Negative
+            Me.Negative = RawData(0) = &H2D
+
+            '#Disp
+            ' 7.3.5.1 P29 Sign D1L D1M D1H D2L
+            ' 7.3.5.2 P29 D2M D2H D3L D3M
+            ' 7.3.5.3 P30 D3H D4L D4M D4H
+            Me.Primary.RawValue = Me.ExtractRawValue( _
+                {RawData(0), RawData(1), RawData(2), RawData(3), RawData(4)})
+
+            '#Range
+            ' 7.3.5.4 P31 D5L D5M D5H D6L
+            ' 7.3.5.5 P31 D6M D6H D7L D7M
+            ' 7.3.5.6 P32 D7H D8L D8M D8H 
+            Me.Primary.Range = Me.ExtractRange( _
+                {RawData(9), RawData(8)})
+
+            '#DecimalPos
+            ' 7.3.5.7 P32/33 D9L D9M D9H D10L
+            Me.Primary.DecimalPos = Me.ExtractDecimalPosition( _
+                RawData(6))
+
+            '#Value
+            If Primary.RawValue <= Integer.MinValue Then
+                ' ExtractRawValue returns Integer.MinValue or MaxValue only for the overflow
+                ' pattern. Decoded digits stay within ±16665, so they never reach these bounds.
+                Primary.Value = Double.NegativeInfinity
+            ElseIf Primary.RawValue >= Integer.MaxValue Then
+                Primary.Value = Double.PositiveInfinity
+            Else
+                ' Example: RawValue 1234 with DecimalPos 2 gives 12.34.
+                Primary.Value = Primary.RawValue / (10 ^ Primary.DecimalPos)
+            End If
+            Primary.UnitValue = Device.AdjustForUnitPrefix(Primary.Value, Primary.Range)
+
+            '#Unit
+            ' 7.3.6.1 P33 S1/D10M
+            ' 7.3.5.2 P33 S2/D10H
+            Me.Primary.Unit = Me.ExtractUnit( _
+                {RawData(10), RawData(9)})
+
+            '##States
+            'Byte#7
+            Me.BPN = (RawData(7) And &H1) <> 0
+            Me.Hold = (RawData(7) And &H2) <> 0
+            Me.REL = (RawData(7) And &H4) <> 0
+            Me.AC = (RawData(7) And &H8) <> 0
+            Me.DC = (RawData(7) And &H10) <> 0
+            Me.Auto = (RawData(7) And &H20) <> 0
+
+            'Byte#8
+            Me.Batt = (RawData(8) And &H4) <> 0
+            Me.APO = (RawData(8) And &H8) <> 0
+            Me.Min = (RawData(8) And &H10) <> 0
+            Me.Max = (RawData(8) And &H20) <> 0
+
+            'Byte#9
+            Me.Beep = (RawData(9) And &H8) <> 0
+            Me.Diode = (RawData(9) And &H4) <> 0
+
+            '#Additional data
+            Me.AdditionalData = New Generic.Dictionary(Of String, String)
+            'Byte#7
+            If (RawData(7) And &H80) <> 0 Then
+                AdditionalData.Add("Hi", "True")
+            Else
+                AdditionalData.Add("Hi", "False")
+            End If
+            If (RawData(7) And &H40) <> 0 Then
+                AdditionalData.Add("RPM", "True")
+            Else
+                AdditionalData.Add("RPM", "False")
+            End If
+            'Byte#8
+            If (RawData(8) And &H40) <> 0 Then
+                AdditionalData.Add("RS232", "True")
+            Else
+                AdditionalData.Add("RS232", "False")
+            End If
+            If (RawData(8) And &H80) <> 0 Then
+                AdditionalData.Add("NCV", "True")
+            Else
+                AdditionalData.Add("NCV", "False")
+            End If
+
+            '#Bargraph
+            Me.BargraphVisible = True
+            '<fs9922_manual_v1.0_clean.pdf 7.3.2 P27>
+            Me.Bargraph = RawData(11) And &H7F
+            ' The level is the low 7 bits, 0 to 127. A clear bit 7 negates it, so bit 7 set means
+            ' a positive level.
+            If (RawData(11) And &H80) = 0 Then
+                Bargraph *= -1
+            End If
+
+        End Sub
+
+
+        ''' <summary>
+        ''' Empties the reassembly buffer, so the next packet search sees only new bytes.
+        ''' </summary>
+        Public Sub DeleteWrongDataInBuffer()
+            If Buffer.Count > 0 Then
+                For i As Integer = Buffer.Count - 1 To 0 Step -1
+                    Buffer.RemoveAt(i)
+                Next
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Returns a packet only when CR LF (13, 10) closes at least PacketSize bytes. Returns
+        ''' Nothing while waiting or after discarding.
+        ''' </summary>
+        Public Overrides Function PreProcessData(Data() As Byte) As Byte()
+            Buffer.AddRange(Data)
+            For i As Integer = 1 To Buffer.Count - 1
+                If Buffer.Count < 1 Then
+                    Return Nothing
+                End If
+                If Buffer(i - 1) = 13 AndAlso Buffer(i) = 10 Then
+                    'Check if message is complete or if the end marker is somewhere else in the data
+                    If i + 1 < PacketSize Then
+                        'WrongPos data in buffer, discard it
+                        Buffer.Clear()
+                        ' A terminator before PacketSize bytes means the packet start was missed.
+                        ' The whole buffer goes, including any bytes after the terminator.
+                        Return Nothing
+                    Else
+                        'Message is complete
+                        Dim Buf(PacketSize - 1) As Byte
+                        ' Copies the first PacketSize bytes from the buffer start, then clears the
+                        ' buffer, so bytes beyond the terminator are dropped.
+                        Buffer.CopyTo(0, Buf, 0, Buf.Length)
+                        Buffer.Clear()
+                        Return Buf
+                    End If
+                End If
+            Next
+            Return Nothing
+        End Function
+
+        ''' <summary>
+        ''' The upper nibble of byte 9 gives M, k, m or µ only when exactly one of those bits is
+        ''' set. Otherwise byte 8's low two bits equal to 2 give n. No prefix yields a single space,
+        ''' not an empty string.
+        ''' </summary>
+        Private Function ExtractRange(ByVal RangeBytes() As Byte) As String
+            RangeBytes(0) = RangeBytes(0) And &HF0
+            RangeBytes(1) = RangeBytes(1) And &H3
+            Select Case RangeBytes(0)
+                Case &H10
+                    Return "M"
+                Case &H20
+                    Return "k"
+                Case &H40
+                    Return "m"
+                Case &H80
+                    Return "µ"
+                Case Else
+                    Select Case RangeBytes(1)
+                        Case &H2
+                            Return "n"
+                        Case Else
+                            Return " "
+                    End Select
+            End Select
+        End Function
+
+        Private Function ExtractDecimalPosition(ByVal DecPosByte As Byte) As Integer
+            Return DecPosByte And &HF
+        End Function
+
+        ''' <summary>
+        ''' Reads Negative, so ApplyData must set it first. Digits are the low nibbles of bytes 1 to
+        ''' 4: 0x31 0x32 0x33 0x34 gives 1234, or -1234 when Negative.
+        ''' </summary>
+        Private Function ExtractRawValue(ByVal ValueBytes() As Byte) As Integer
+            Dim RawValue As Integer
+            If ValueBytes(1) = &H20 AndAlso _
+                ValueBytes(2) = &H4F AndAlso _
+                ValueBytes(3) = &H4C AndAlso _
+                ValueBytes(4) = &H20 Then
+                'Overflow
+                If Negative Then
+                    Return Integer.MinValue
+                Else
+                    Return Integer.MaxValue
+                End If
+            Else
+                RawValue += (ValueBytes(1) And &HF) * 1000
+                RawValue += (ValueBytes(2) And &HF) * 100
+                RawValue += (ValueBytes(3) And &HF) * 10
+                RawValue += ValueBytes(4) And &HF
+                If Negative Then
+                    RawValue *= -1
+                End If
+                Return RawValue
+            End If
+        End Function
+
+        ''' <summary>
+        ''' Byte 10 must equal one single unit bit. Failing that, byte 9 must be exactly 1 or 2, so
+        ''' any other bit set there misses. Failing both, the previous frame's unit is reused, and
+        ''' any exception from that lookup yields a single space.
+        ''' </summary>
+        Private Function ExtractUnit(ByVal UnitBytes() As Byte) As String
+            Select Case UnitBytes(0)
+                Case &H1
+                    Return "°F"
+                Case &H2
+                    Return "°C"
+                Case &H4
+                    Return "F"
+                Case &H8
+                    Return "Hz"
+                Case &H10
+                    Return "hFE"
+                Case &H20
+                    Return "Ω"
+                Case &H40
+                    Return "A"
+                Case &H80
+                    Return "V"
+                Case Else
+                    Select Case UnitBytes(1)
+                        Case &H1
+                            Return "H"
+                        Case &H2
+                            Return "%"
+                        Case Else
+                            Try
+                                Return App.LastFrame.Primary.Unit
+                            Catch ex As Exception
+                                Return " "
+                            End Try
+                    End Select
+            End Select
+        End Function
+
+    End Class
+
+End Namespace
