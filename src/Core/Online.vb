@@ -31,12 +31,12 @@ Namespace Core
       d.Add("Version   ", Version.ToString)
       If SelectedDevice Is Nothing Then
         d.Add("Device    ", "N/A")
-      ElseIf Connection Is Nothing Then
+      ElseIf App.Connection Is Nothing Then
         d.Add("Device    ", SelectedDevice.Model & " (Disconnected)")
       Else
         ' Takes the third dot-separated part of the connection's ToString, so "A.B.C.D" yields
         ' "C". This throws if the text has fewer than three parts.
-        d.Add("Device    ", SelectedDevice.Model & " (" & Connection.ToString.Split("."c)(2) & ")")
+        d.Add("Device    ", SelectedDevice.Model & " (" & App.Connection.ToString.Split("."c)(2) & ")")
       End If
       d.Add("Runtime   ", OS.RuntimeName)
       d.Add("System    ", OS.OperatingSystemName)

@@ -14,7 +14,7 @@ Namespace Devices
         Public Overrides Sub ApplyInfo()
             Me.Model = "TelviZa 2025"
             Me.Chipset = "FS9922 DMM4"
-            Me.Connection = TelviZa.Connection.ConnectionType.Serial Or TelviZa.Connection.ConnectionType.UsbHid
+            Me.Connection = TelviZa.Devices.ConnectionType.Serial Or TelviZa.Devices.ConnectionType.UsbHid
             Me.Type = DeviceType.HandDMM
             Me.VendorID = 9585
             Me.ProductID = 16640

@@ -16,7 +16,7 @@ Namespace Devices
         Public Overrides Sub ApplyInfo()
             Me.Model = "TelviZa 2035"
             Me.Chipset = "FS9922 DMM4"
-            Me.Connection = TelviZa.Connection.ConnectionType.Serial
+            Me.Connection = TelviZa.Devices.ConnectionType.Serial
             Me.Type = DeviceType.HandDMM
             Me.ComSettings = "9600,8,N,1"
             Me.PacketSize = 14

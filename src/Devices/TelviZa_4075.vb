@@ -231,7 +231,7 @@ Public NotInheritable Class TelviZa_4075
         MenuRCMeasTempNI120.Text = App.L("MainForm.Menu.RCMeasTempNI120")
 
         ' The measure menu is disabled on Network connections and is only built once per call.
-        RemoteControlMenu.Enabled = Not (TypeOf App.Connection Is Network)
+        RemoteControlMenu.Enabled = Not (TypeOf App.Connection Is TelviZa.Connection.Network)
 
         Return RemoteControlMenu
     End Function

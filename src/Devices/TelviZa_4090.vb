@@ -18,8 +18,8 @@ Namespace Devices
         Public Overrides Sub ApplyInfo()
             Me.Model = "TelviZa 4090"
             Me.Chipset = "(not set)"
-            Me.Type = Device.DeviceType.TableDMM
-            Me.Connection = Device.ConnectionType.Serial
+            Me.Type = TelviZa.Devices.DeviceType.TableDMM
+            Me.Connection = TelviZa.Devices.ConnectionType.Serial
             Me.PacketSize = 14
             Me.ComSettings = "19230,7,O,1"
             ' IntPtr.Size is 8 only in a 64-bit process, so the installer picked matches the

@@ -12,8 +12,8 @@ Namespace Devices
         Public Overrides Sub ApplyInfo()
             Me.Model = "TelviZa 4390"
             Me.Chipset = "(not set)"
-            Me.Type = Device.DeviceType.HandDMM
-            Me.Connection = Device.ConnectionType.Serial
+            Me.Type = TelviZa.Devices.DeviceType.HandDMM
+            Me.Connection = TelviZa.Devices.ConnectionType.Serial
             ' Packet is 10 bytes: 0xA5 0xA5, four 7-segment digits spread over bytes 2-6, then
             ' flag bytes 6-9.
             Me.PacketSize = 10

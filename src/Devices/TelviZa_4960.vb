@@ -12,7 +12,7 @@ Namespace Devices
         Public Overrides Sub ApplyInfo()
             Me.Model = "TelviZa 4960"
             Me.Chipset = "(not set)"
-            Me.Connection = Device.ConnectionType.Serial
+            Me.Connection = TelviZa.Devices.ConnectionType.Serial
             Me.Type = DeviceType.Environment
             Me.ComSettings = "9600,8,N,1"
             ' Packet is 17 bytes: 0xFF 0xFF header, humidity in byte 2, two signed 16-bit

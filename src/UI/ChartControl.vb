@@ -190,7 +190,7 @@ Friend NotInheritable Class ChartControl
 		Me.DrawDetailsText(e.Graphics)
 		' Tooltips are drawn only on the Windows runtime, only when the host Form is set and
 		' active, and only if enabled.
-		If (Not Me.Form Is Nothing AndAlso OS.Runtime = OS.RuntimeMode.Windows AndAlso Me.Form.Handle = NativeMethods.GetActiveWindow() AndAlso Me.ShowTooltips) Then
+		If (Not Me.Form Is Nothing AndAlso OS.Runtime = OS.Runtimes.DotNet AndAlso Me.Form.Handle = NativeMethods.GetActiveWindow() AndAlso Me.ShowTooltips) Then
 			Me.DrawTooltip(e.Graphics)
 		End If
 	End Sub

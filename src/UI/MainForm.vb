@@ -844,7 +844,7 @@ Namespace UI
         ''' The store must contain at least one entry. LastUnit is taken from the last entry, so a
         ''' following live reading in the same unit is not treated as a unit change.
         ''' </summary>
-        Private Sub Connection_StoreReceived(ByVal sender As Object, ByVal e As StoreReceivedEventArgs)
+        Private Sub Connection_StoreReceived(ByVal sender As Object, ByVal e As TelviZa.Connection.StoreReceivedEventArgs)
             UnsavedData = True
             App.Data = e.Data
             App.LastUnit = e.Data(e.Data.Count - 1).Unit
@@ -1606,7 +1606,7 @@ Namespace UI
         ''' </summary>
         Private Sub PreloadComPorts(Optional ByVal RefreshComPortListRequired As Boolean = False)
             AddHandler Serial.RefreshStateChanged, AddressOf MenuConnect_RefreshLock
-            Dim ports As String() = Serial.ComPorts(RefreshComPortListRequired)
+            Dim ports As String() = Serial.ComPorts(RefreshComPortListRequired).ToArray()
             RemoveHandler Serial.RefreshStateChanged, AddressOf MenuConnect_RefreshLock
         End Sub
 
@@ -1693,7 +1693,7 @@ Namespace UI
 
                     Else
                         'Simulator
-                        App.Connection = New Simulator(Me)
+                        App.Connection = New TelviZa.Connection.Simulator(Me)
                     End If
                 ElseIf ConnectionString.StartsWith("UDP") Then
                     'UDP
