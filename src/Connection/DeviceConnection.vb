@@ -117,8 +117,14 @@ Protected Overrides Sub DoConnect(ConnectionString As String)
 
     Established = Date.UtcNow
     ComPort.Open()
-    ' Discards text already buffered before the init data is sent.
-    ComPort.ReadExisting()
+    ' Discards what is already buffered before the init data is sent, without waiting for data.
+    ComPort.DiscardInBuffer()
+    ' Mono never raises DataReceived: there a reader stands in for it while the port is open.
+    If OS.Runtime = OS.Runtimes.Mono Then
+        Dim Reader As New Thread(AddressOf ReadWhileOpen)
+        Reader.IsBackground = True
+        Reader.Start(ComPort)
+    End If
 
     Dim Init() As Byte = App.SelectedDevice.CreateInitData()
     If Init IsNot Nothing Then ComPort.Write(Init, 0, Init.Length)
@@ -221,6 +227,19 @@ End Sub
 
 Private Sub ComPort_DataReceived(ByVal sender As Object, ByVal e As IO.Ports.SerialDataReceivedEventArgs) Handles ComPort.DataReceived
     HandleDataReceived()
+End Sub
+
+''' <summary>
+''' Stands in for ComPort_DataReceived under Mono: reads until this port is closed or replaced.
+''' </summary>
+Private Sub ReadWhileOpen(ByVal Port As Object)
+    Try
+        While Port Is ComPort AndAlso DirectCast(Port, SerialPort).IsOpen
+            HandleDataReceived()
+        End While
+    Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is ObjectDisposedException OrElse TypeOf ex Is InvalidOperationException
+        ' The port was closed while a read waited.
+    End Try
 End Sub
 
 Private Sub ComPort_Disposed(ByVal sender As Object, ByVal e As EventArgs) Handles ComPort.Disposed

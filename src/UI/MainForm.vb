@@ -1847,6 +1847,7 @@ Namespace UI
                         RemoveHandler BleConnection.Disposing, AddressOf AbortEstablishingConnectionOfDevice
                         RemoveHandler BleConnection.TimeOutOccured, AddressOf HandleBleTimeOutOccured
                         _WaitedForAdditionalBleDevices = False
+                        BleConnection = Nothing
                     End If
                     App.Connection.Dispose()
                     App.Connection = Nothing
@@ -1993,6 +1994,7 @@ Namespace UI
         Private Sub StartChooseBleDeviceDialog()
             Dim f As Threading.ThreadStart = Sub()
                                                  Using Form As New DiscoveredBleDevicesDialog(Me, Me.BleConnection.DiscoveredDevices)
+                                                     dbdd = Form
                                                      AddHandler Form.RequestRescanForBleDevices, AddressOf OnRescanRequestIncoming
                                                      Me.NotifyWaitControl(WaitControl.Stage.BleChooserDialogOpen)
                                                      If Form.ShowDialog() = DialogResult.OK Then
