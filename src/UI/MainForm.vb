@@ -1686,6 +1686,7 @@ Namespace UI
         ''' </summary>
         Private Sub ConnectDevice(ByVal ConnectionString As String)
             Try
+                BleConnection = Nothing
                 If String.IsNullOrEmpty(ConnectionString) Then
                     If (App.SelectedDevice.Connection And ConnectionType.UsbHid) <> 0 Then
                         'HID
@@ -1777,6 +1778,7 @@ Namespace UI
         ''' </summary>
         Private Sub ConnectNetwork(ByVal ConnectionString As String)
             Try
+                BleConnection = Nothing
                 App.Connection = New TelviZa.Connection.Network(Me)
                 App.Connection.Connect(ConnectionString)
 
@@ -1847,7 +1849,6 @@ Namespace UI
                         RemoveHandler BleConnection.Disposing, AddressOf AbortEstablishingConnectionOfDevice
                         RemoveHandler BleConnection.TimeOutOccured, AddressOf HandleBleTimeOutOccured
                         _WaitedForAdditionalBleDevices = False
-                        BleConnection = Nothing
                     End If
                     App.Connection.Dispose()
                     App.Connection = Nothing
