@@ -1,0 +1,82 @@
+Imports System.Xml
+
+Namespace Core
+  ''' <summary>
+  ''' The program's texts in every language, read from one XML file:
+  ''' &lt;Localization&gt;&lt;Language Code=""&gt;&lt;String Key="..."&gt;text&lt;/String&gt;...&lt;/Language&gt;...&lt;/Localization&gt;.
+  ''' Code "" is the neutral (English) set. All sets stay in memory, so switching the language
+  ''' needs no reload. After Load the sets are only read, so any thread may read texts.
+  ''' </summary>
+  Friend NotInheritable Class LocalizationFile
+    Private Sets As New Dictionary(Of String, Dictionary(Of String, String))
+    Private Neutral As New Dictionary(Of String, String)
+    Private Current As New Dictionary(Of String, String)
+    Private CurrentCode As String = ""
+
+    Friend Sub New()
+    End Sub
+
+    ''' <summary>
+    ''' Reads every language of the file and makes the neutral set current. Line breaks in a
+    ''' text come out as Environment.NewLine.
+    ''' </summary>
+    Friend Sub Load(ByVal Stream As IO.Stream)
+      Dim doc As New XmlDocument
+      doc.Load(Stream)
+      Dim NewSets As New Dictionary(Of String, Dictionary(Of String, String))
+      For Each Lang As XmlElement In doc.DocumentElement.SelectNodes("Language")
+        Dim Texts As New Dictionary(Of String, String)
+        For Each Entry As XmlElement In Lang.SelectNodes("String")
+          Texts(Entry.GetAttribute("Key")) = Entry.InnerText.Replace(vbCrLf, vbLf).Replace(vbLf, Environment.NewLine)
+        Next
+        NewSets(Lang.GetAttribute("Code")) = Texts
+      Next
+      If Not NewSets.ContainsKey("") Then NewSets("") = New Dictionary(Of String, String)
+      Sets = NewSets
+      Neutral = NewSets("")
+      Current = Neutral
+      CurrentCode = ""
+    End Sub
+
+    ''' <summary>
+    ''' Two-letter code of the current language; "en" while the neutral set is active. A code
+    ''' the file does not hold selects the neutral set.
+    ''' </summary>
+    Friend Property Language As String
+      Get
+        If CurrentCode = "" Then Return "en"
+        Return CurrentCode
+      End Get
+      Set(ByVal value As String)
+        If Not String.IsNullOrEmpty(value) AndAlso Sets.ContainsKey(value) Then
+          Current = Sets(value)
+          CurrentCode = value
+        Else
+          Current = Neutral
+          CurrentCode = ""
+        End If
+      End Set
+    End Property
+
+    ''' <summary>
+    ''' Codes of all languages in the file; "" stands for the neutral (English) set.
+    ''' </summary>
+    Friend ReadOnly Property Languages As IEnumerable(Of String)
+      Get
+        Return Sets.Keys.ToList()
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' The text in the current language, else the neutral one, else String.Empty.
+    ''' </summary>
+    Default Friend ReadOnly Property Item(ByVal Key As String) As String
+      Get
+        Dim Value As String = Nothing
+        If Current.TryGetValue(Key, Value) OrElse Neutral.TryGetValue(Key, Value) Then Return Value
+        Return String.Empty
+      End Get
+    End Property
+
+  End Class
+End Namespace
