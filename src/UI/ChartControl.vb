@@ -52,7 +52,7 @@ Friend NotInheritable Class ChartControl
 #End Region
 
 #Region " private members: selection variables "
-	Private WithEvents RefreshTimer As Windows.Forms.Timer
+	Private WithEvents RefreshTimer As New Windows.Forms.Timer With {.Interval = 50}
 	Friend Event DetailsViewChanged As EventHandler(Of DetailsViewChangedEventArgs)
 	Private IsMouseDown, IsInDetail As Boolean
 	Private MouseDownStart, MouseDownEnd As Integer
@@ -615,6 +615,15 @@ Friend NotInheritable Class ChartControl
 			Me.Invalidate()
 			Me.LastMousePosition = Control.MousePosition
 		End If
+	End Sub
+
+	''' <summary>
+	''' Polls the cursor every 50 ms (20 times a second) while it is over the chart. OnMouseLeave
+	''' stops and disposes the timer; a disposed Forms timer starts again here.
+	''' </summary>
+	Protected Overrides Sub OnMouseEnter(ByVal e As System.EventArgs)
+		MyBase.OnMouseEnter(e)
+		If (Me.ShowTooltips) Then Me.RefreshTimer.Start()
 	End Sub
 
 	Protected Overrides Sub OnMouseLeave(ByVal e As System.EventArgs)

@@ -224,6 +224,178 @@ Namespace UI
 
 #End Region
 
+#Region "Constructor"
+
+        ''' <summary>
+        ''' Creates the menus, the log's context menu and the controls, then sizes the window. The
+        ''' left column holds the LCD, the five value rows, the logo and, at the bottom, the warning
+        ''' labels that share their place with the trigger button (see MainForm_Resize); the log and
+        ''' the chart fill the rest. SetText comes last because it uses every item.
+        ''' </summary>
+        Friend Sub New()
+            KeyPreview = True
+            Icon = Helper.DefaultIcon
+            Font = Helper.DefaultFont
+
+            'Menus
+            MenuFileNew = New MenuItem()
+            MenuFileOpen = New MenuItem()
+            MenuFileSave = New MenuItem()
+            MenuFileCopyWithHeader = New MenuItem()
+            MenuFileCopyAll = New MenuItem()
+            MenuFileCopySelection = New MenuItem()
+            MenuFileCopy = New MenuItem("", {MenuFileCopyWithHeader, MenuFileCopyAll, MenuFileCopySelection})
+            MenuFileDisableStandby = New MenuItem()
+            MenuFileAutoSave = New MenuItem()
+            MenuSeperator1 = New MenuItem("-")
+            ' The placeholder makes the item a submenu, so Popup fires and builds the real list.
+            MenuFileLanguage = New MenuItem("", {New MenuItem("dummy")})
+            MenuFileSettings = New MenuItem()
+            MenuSeperator2 = New MenuItem("-")
+            MenuFileExit = New MenuItem()
+            MenuFile = New MenuItem("", {MenuFileNew, MenuFileOpen, MenuFileSave, MenuFileCopy, MenuFileDisableStandby, MenuFileAutoSave, MenuSeperator1, MenuFileLanguage, MenuFileSettings, MenuSeperator2, MenuFileExit})
+
+            MenuConnectionDevice = New MenuItem()
+            MenuConnectionDisConnect = New MenuItem("", {New MenuItem("dummy")})
+            MenuSeperator3 = New MenuItem("-")
+            MenuConnectionConnectServer = New MenuItem()
+            MenuConnectionStartStopServer = New MenuItem()
+            MenuSeperator4 = New MenuItem("-")
+            MenuConnectionCreateShortcut = New MenuItem()
+            MenuConnection = New MenuItem("", {MenuConnectionDevice, MenuConnectionDisConnect, MenuSeperator3, MenuConnectionConnectServer, MenuConnectionStartStopServer, MenuSeperator4, MenuConnectionCreateShortcut})
+
+            MenuAdvancedManual = New MenuItem()
+            MenuAdvancedAlert = New MenuItem()
+            MenuAdvancedTrigger = New MenuItem()
+            MenuAdvancedMinMax = New MenuItem()
+            MenuAdvancedInterval = New MenuItem()
+            MenuAdvancedTimeRegion = New MenuItem()
+            MenuAdvanced = New MenuItem("", {MenuAdvancedManual, MenuAdvancedAlert, MenuAdvancedTrigger, MenuAdvancedMinMax, MenuAdvancedInterval, MenuAdvancedTimeRegion})
+
+            MenuFunction = New MenuItem()
+            MenuFunction.Enabled = App.SelectedDevice.HasExtraFunction
+            If App.SelectedDevice.HasExtraFunction Then App.SelectedDevice.CreateFunctionMenu(MenuFunction)
+
+            MenuPause = New MenuItem()
+
+            MenuHelpHelp = New MenuItem()
+            MenuHelpCreateTroubleshootReport = New MenuItem()
+            MenuHelpFeedback = New MenuItem()
+            MenuHelpPrivacy = New MenuItem()
+            MenuHelpAbout = New MenuItem()
+            MenuHelp = New MenuItem("", {MenuHelpHelp, MenuHelpCreateTroubleshootReport, MenuHelpFeedback, MenuHelpPrivacy, MenuHelpAbout})
+
+            ' Shown by OnNewUpdate once an update is found.
+            MenuUpdate = New MenuItem()
+            MenuUpdate.Visible = False
+
+            MainMenu = New MainMenu({MenuFile, MenuConnection, MenuAdvanced, MenuFunction, MenuPause, MenuHelp, MenuUpdate})
+            Menu = MainMenu
+
+            LogContextAutoScroll = New MenuItem()
+            LogContextClearSelection = New MenuItem()
+            LogContextCopyAll = New MenuItem()
+            LogContextCopySelection = New MenuItem()
+            LogContextSaveAs = New MenuItem()
+            LogContext = New ContextMenu({LogContextAutoScroll, LogContextClearSelection, LogContextCopyAll, LogContextCopySelection, LogContextSaveAs})
+
+            'Controls
+            Lcd = New UI.LCD.TelviZa_2025()
+            Lcd.Location = New Point(Helper.OPadX, Helper.OPadY)
+            Controls.Add(Lcd)
+            CheckLCD(App.SelectedDevice.GetType.FullName)
+
+            lblCurrentText = New Label()
+            lblCurrent = New Label()
+            lblMinText = New Label()
+            lblMin = New Label()
+            lblMaxText = New Label()
+            lblMax = New Label()
+            lblAvgText = New Label()
+            lblAvg = New Label()
+            lblAvg1minText = New Label()
+            lblAvg1min = New Label()
+
+            ' One row per pair under the LCD: caption left, value right-aligned, together as wide
+            ' as the LCD.
+            Dim TextLabels() As Label = {lblCurrentText, lblMinText, lblMaxText, lblAvgText, lblAvg1minText}
+            Dim ValueLabels() As Label = {lblCurrent, lblMin, lblMax, lblAvg, lblAvg1min}
+            Dim RowHeight As Integer = CInt(18 * Helper.MulY)
+            For I As Integer = 0 To TextLabels.Length - 1
+                TextLabels(I).Bounds = New Rectangle(Helper.OPadX, Lcd.Bottom + Helper.IPadY + I * RowHeight, CInt(100 * Helper.MulX), RowHeight)
+                TextLabels(I).TextAlign = ContentAlignment.MiddleLeft
+                ValueLabels(I).Bounds = New Rectangle(TextLabels(I).Right, TextLabels(I).Top, Lcd.Width - TextLabels(I).Width, RowHeight)
+                ValueLabels(I).TextAlign = ContentAlignment.MiddleRight
+                ValueLabels(I).Text = "-.---"
+            Next
+            Controls.AddRange(TextLabels)
+            Controls.AddRange(ValueLabels)
+
+            Logo = New Logo()
+            Logo.Location = New Point(Helper.OPadX, lblAvg1min.Bottom + Helper.IPadY)
+
+            ' Bounds of the button and the warnings are set in MainForm_Resize; the warnings keep
+            ' this height, two lines each.
+            btnTrigger = New Button()
+            btnTrigger.Visible = False
+            btnTrigger.UseVisualStyleBackColor = True
+
+            lblWarning1 = New Label()
+            lblWarning1.Font = Helper.BoldFont
+            lblWarning1.Height = CInt(32 * Helper.MulY)
+            lblWarning2 = New Label()
+            lblWarning2.Height = lblWarning1.Height
+
+            lvLog = New BufferedListView()
+            lvLog.Dock = DockStyle.Fill
+            lvLog.View = View.Details
+            lvLog.FullRowSelect = True
+            lvLog.MultiSelect = True
+            lvLog.HideSelection = False
+            lvLog.ContextMenu = LogContext
+            chDummy = New ColumnHeader()
+            chIndex = New ColumnHeader()
+            chTime = New ColumnHeader()
+            chValue = New ColumnHeader()
+            chUnit = New ColumnHeader()
+            chSecValue = New ColumnHeader()
+            chSecUnit = New ColumnHeader()
+            lvLog.Columns.AddRange({chDummy, chIndex, chTime, chValue, chUnit, chSecValue, chSecUnit})
+
+            Chart = New ChartControl()
+            Chart.Dock = DockStyle.Fill
+            Chart.Form = Me
+
+            ' Log above, chart below, right of the left column.
+            scLogContainer = New SplitContainer()
+            scLogContainer.Orientation = Orientation.Horizontal
+            scLogContainer.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
+            scLogContainer.Panel1.Controls.Add(lvLog)
+            scLogContainer.Panel2.Controls.Add(Chart)
+
+            ToolTip = New ToolTip()
+
+            Controls.AddRange(New Control() {Logo, btnTrigger, lblWarning1, lblWarning2, scLogContainer})
+
+            ' Added last: it docks over the whole client area while shown.
+            Wait = New WaitControl(Me)
+            Controls.Add(Wait)
+
+            'Sizes
+            ' The smallest window still fits the value rows above the trigger button (MainForm_Resize
+            ' puts its top 2 * warning height + 14 + OPadX above the bottom) and a 200 px log.
+            ClientSize = New Size(Lcd.Right + CInt(200 * Helper.MulX) + Helper.OPadX * 2, lblAvg1min.Bottom + Helper.IPadY + lblWarning1.Height * 2 + 14 + Helper.OPadX)
+            MinimumSize = Size
+            ClientSize = New Size(CInt(800 * Helper.MulX), CInt(500 * Helper.MulY))
+            scLogContainer.Bounds = New Rectangle(Lcd.Right + Helper.OPadX, Helper.OPadY, ClientSize.Width - Lcd.Right - Helper.OPadX * 2, ClientSize.Height - Helper.OPadY * 2)
+            scLogContainer.SplitterDistance = scLogContainer.Height \ 2
+
+            LogAutoScroll = True
+            SetText()
+        End Sub
+
+#End Region
+
 #Region "Functions"
 
 #Region "Worker-Functions"
