@@ -46,17 +46,26 @@ Friend NotInheritable Class AppSettingsDialog : Inherits DialogBase
                                          chkShowMilliseconds, chkUpdateCheck, btnCheckNow,
                                          lblDebugHeader, chkUseDefaultBleAddress, txtDefaultBleAddress, chkUseCustomAlertSound, txtCustomAlertSound, btnCustomAlertSound})
 
-        ' Captions left, inputs in the column at DefaultLabelWidth; a "..." button takes the end
-        ' of its row.
+        ' Captions left, inputs in a column right of the widest caption (at least at
+        ' DefaultLabelWidth); a "..." button takes the end of its row.
+        lblAutoSaveInterval.Text = App.L("AppSettingsDialog.AutoSaveInterval")
+        lblAutoSavePath.Text = App.L("AppSettingsDialog.AutoSavePath")
+        lblPauseKey.Text = App.L("AppSettingsDialog.PauseKey")
+        lblTriggerKey.Text = App.L("AppSettingsDialog.TriggerKey")
+        lblRefreshKey.Text = App.L("AppSettingsDialog.RefreshKey")
+        chkUseDefaultBleAddress.Text = App.L("AppSettingsDialog.UseDefaultBleAddress")
+        chkUseCustomAlertSound.Text = App.L("AppSettingsDialog.UseCustomAlertSound")
         Dim ColumnLeft As Integer = CInt(DefaultLabelWidth * Helper.MulX)
+        For Each Caption As Control In New Control() {lblAutoSaveInterval, lblAutoSavePath, lblPauseKey, lblTriggerKey, lblRefreshKey, chkUseDefaultBleAddress, chkUseCustomAlertSound}
+            Caption.AutoSize = True
+            ColumnLeft = Math.Max(ColumnLeft, Helper.OPadX + Caption.Width + Helper.IPadX)
+        Next
         Dim ColumnWidth As Integer = CInt(DefaultControlWidth * Helper.MulX)
         Dim RowHeight As Integer = CInt(21 * Helper.MulY)
         Dim ButtonHeight As Integer = CInt(24 * Helper.MulY)
 
         ' Auto-save
 
-        lblAutoSaveInterval.AutoSize = True
-        lblAutoSaveInterval.Text = App.L("AppSettingsDialog.AutoSaveInterval")
         lblAutoSaveInterval.Location = New Point(Helper.OPadX, Helper.OPadY + 2)
 
         nudAutoSaveInterval.Bounds = New Rectangle(ColumnLeft, Helper.OPadY, ColumnWidth, RowHeight)
@@ -65,8 +74,6 @@ Friend NotInheritable Class AppSettingsDialog : Inherits DialogBase
         nudAutoSaveInterval.Maximum = Integer.MaxValue
         nudAutoSaveInterval.Value = Settings.AutoSaveInterval
 
-        lblAutoSavePath.AutoSize = True
-        lblAutoSavePath.Text = App.L("AppSettingsDialog.AutoSavePath")
         lblAutoSavePath.Location = New Point(Helper.OPadX, nudAutoSaveInterval.Bottom + Helper.IPadY + 2)
 
         txtAutoSavePath.Bounds = New Rectangle(ColumnLeft, nudAutoSaveInterval.Bottom + Helper.IPadY, ColumnWidth - RowHeight - Helper.IPadX, RowHeight)
@@ -78,24 +85,18 @@ Friend NotInheritable Class AppSettingsDialog : Inherits DialogBase
 
         ' Keys: each box takes the next key pressed in it, with its modifiers, and keeps it in Tag.
 
-        lblPauseKey.AutoSize = True
-        lblPauseKey.Text = App.L("AppSettingsDialog.PauseKey")
         lblPauseKey.Location = New Point(Helper.OPadX, txtAutoSavePath.Bottom + Helper.OPadY + 2)
 
         txtPauseKey.Bounds = New Rectangle(ColumnLeft, txtAutoSavePath.Bottom + Helper.OPadY, ColumnWidth, RowHeight)
         txtPauseKey.ReadOnly = True
         SetKey(txtPauseKey, Settings.PauseKey Or Settings.PauseModifier)
 
-        lblTriggerKey.AutoSize = True
-        lblTriggerKey.Text = App.L("AppSettingsDialog.TriggerKey")
         lblTriggerKey.Location = New Point(Helper.OPadX, txtPauseKey.Bottom + Helper.IPadY + 2)
 
         txtTriggerKey.Bounds = New Rectangle(ColumnLeft, txtPauseKey.Bottom + Helper.IPadY, ColumnWidth, RowHeight)
         txtTriggerKey.ReadOnly = True
         SetKey(txtTriggerKey, Settings.TriggerKey Or Settings.TriggerModifier)
 
-        lblRefreshKey.AutoSize = True
-        lblRefreshKey.Text = App.L("AppSettingsDialog.RefreshKey")
         lblRefreshKey.Location = New Point(Helper.OPadX, txtTriggerKey.Bottom + Helper.IPadY + 2)
 
         txtRefreshKey.Bounds = New Rectangle(ColumnLeft, txtTriggerKey.Bottom + Helper.IPadY, ColumnWidth, RowHeight)
@@ -129,16 +130,12 @@ Friend NotInheritable Class AppSettingsDialog : Inherits DialogBase
         lblDebugHeader.Text = App.L("AppSettingsDialog.Debug")
         lblDebugHeader.Location = New Point(Helper.OPadX, btnCheckNow.Bottom + Helper.OPadY)
 
-        chkUseDefaultBleAddress.AutoSize = True
-        chkUseDefaultBleAddress.Text = App.L("AppSettingsDialog.UseDefaultBleAddress")
         chkUseDefaultBleAddress.Location = New Point(Helper.OPadX, lblDebugHeader.Bottom + Helper.IPadY + 2)
         chkUseDefaultBleAddress.Checked = (Settings.UseDefaultBleAddress = TriState.True)
 
         txtDefaultBleAddress.Bounds = New Rectangle(ColumnLeft, lblDebugHeader.Bottom + Helper.IPadY, ColumnWidth, RowHeight)
         txtDefaultBleAddress.Text = Settings.DefaultBleAddress
 
-        chkUseCustomAlertSound.AutoSize = True
-        chkUseCustomAlertSound.Text = App.L("AppSettingsDialog.UseCustomAlertSound")
         chkUseCustomAlertSound.Location = New Point(Helper.OPadX, txtDefaultBleAddress.Bottom + Helper.IPadY + 2)
         chkUseCustomAlertSound.Checked = (Settings.UseCustomAlertSound = TriState.True)
 

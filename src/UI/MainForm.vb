@@ -322,7 +322,7 @@ Namespace UI
             Dim ValueLabels() As Label = {lblCurrent, lblMin, lblMax, lblAvg, lblAvg1min}
             Dim RowHeight As Integer = CInt(18 * Helper.MulY)
             For I As Integer = 0 To TextLabels.Length - 1
-                TextLabels(I).Bounds = New Rectangle(Helper.OPadX, Lcd.Bottom + Helper.IPadY + I * RowHeight, CInt(100 * Helper.MulX), RowHeight)
+                TextLabels(I).Bounds = New Rectangle(Helper.OPadX, Lcd.Bottom + Helper.IPadY + I * RowHeight, CInt(130 * Helper.MulX), RowHeight)
                 TextLabels(I).TextAlign = ContentAlignment.MiddleLeft
                 ValueLabels(I).Bounds = New Rectangle(TextLabels(I).Right, TextLabels(I).Top, Lcd.Width - TextLabels(I).Width, RowHeight)
                 ValueLabels(I).TextAlign = ContentAlignment.MiddleRight
@@ -343,6 +343,7 @@ Namespace UI
             lblWarning1 = New Label()
             lblWarning1.Font = Helper.BoldFont
             lblWarning1.Height = CInt(32 * Helper.MulY)
+            lblWarning1.TextAlign = ContentAlignment.BottomLeft
             lblWarning2 = New Label()
             lblWarning2.Height = lblWarning1.Height
 
@@ -1251,7 +1252,8 @@ Namespace UI
 
         Private Sub MenuFileLanguage_Popup(ByVal sender As Object, ByVal e As EventArgs) Handles MenuFileLanguage.Popup
             ' The list is rebuilt on every opening; old items are unhooked and disposed first.
-            For Each Item As MenuItem In MenuFileLanguage.MenuItems
+            ' Disposing removes an item from the menu, so the loop walks a copy.
+            For Each Item As MenuItem In MenuFileLanguage.MenuItems.Cast(Of MenuItem)().ToArray()
                 If Item IsNot Nothing Then
                     RemoveHandler Item.Click, AddressOf MenuFileLanguageItem_Click
                     Item.Dispose()

@@ -8,7 +8,7 @@ Namespace UI
 Friend NotInheritable Class PrivacyForm : Inherits Form
 
     Private lblMessage As New Label
-    Private txtData As New TextBox
+    Private lblData As New Label
 
     Friend Sub New()
         Font = Helper.DefaultFont
@@ -19,22 +19,18 @@ Friend NotInheritable Class PrivacyForm : Inherits Form
         StartPosition = FormStartPosition.CenterParent
         Text = App.L("PrivacyForm.Title")
 
-        Controls.AddRange(New Control() {lblMessage, txtData})
+        Controls.AddRange(New Control() {lblMessage, lblData})
 
         lblMessage.AutoSize = True
-        lblMessage.MaximumSize = New Size(CInt(400 * Helper.MulX), 0)
         lblMessage.Text = App.L("PrivacyForm.Message")
         lblMessage.Location = New Point(Helper.OPadX, Helper.OPadY)
 
         ' One line per field, exactly as sent. The names are padded to ten characters, so the
         ' fixed font lines the values up.
-        txtData.Multiline = True
-        txtData.ReadOnly = True
-        txtData.WordWrap = False
-        txtData.Font = Helper.FixedFont
-        txtData.Text = String.Join(Environment.NewLine, Online.GetSystemInfoCollection().Select(Function(Field) Field.Key & " " & Field.Value))
-        Dim TextSize As Size = TextRenderer.MeasureText(txtData.Text, txtData.Font)
-        txtData.Bounds = New Rectangle(Helper.OPadX, lblMessage.Bottom + Helper.IPadY, Math.Max(lblMessage.Width, TextSize.Width + CInt(10 * Helper.MulX)), TextSize.Height + CInt(10 * Helper.MulY))
+        lblData.AutoSize = True
+        lblData.Font = Helper.FixedFont
+        lblData.Text = String.Join(Environment.NewLine, Online.GetSystemInfoCollection().Select(Function(Field) Field.Key & " " & Field.Value))
+        lblData.Location = New Point(Helper.OPadX, lblMessage.Bottom + Helper.OPadY)
 
         Helper.SetFormSize(Me)
     End Sub
