@@ -13,7 +13,6 @@ Friend NotInheritable Class AppSettingsDialog : Inherits DialogBase
     Private nudAutoSaveInterval As New NumericUpDown
     Private lblAutoSavePath As New Label
     Private txtAutoSavePath As New TextBox
-    Private WithEvents btnAutoSavePath As New Button
 
     Private lblPauseKey As New Label
     Private WithEvents txtPauseKey As New TextBox
@@ -32,7 +31,6 @@ Friend NotInheritable Class AppSettingsDialog : Inherits DialogBase
     Private txtDefaultBleAddress As New TextBox
     Private chkUseCustomAlertSound As New CheckBox
     Private txtCustomAlertSound As New TextBox
-    Private WithEvents btnCustomAlertSound As New Button
 
     Friend Sub New()
         MyBase.New()
@@ -41,13 +39,13 @@ Friend NotInheritable Class AppSettingsDialog : Inherits DialogBase
         Text = App.L("AppSettingsDialog.Title")
         Help = App.L("AppSettingsDialog.Message")
 
-        Controls.AddRange(New Control() {lblAutoSaveInterval, nudAutoSaveInterval, lblAutoSavePath, txtAutoSavePath, btnAutoSavePath,
+        Controls.AddRange(New Control() {lblAutoSaveInterval, nudAutoSaveInterval, lblAutoSavePath, txtAutoSavePath,
                                          lblPauseKey, txtPauseKey, lblTriggerKey, txtTriggerKey, lblRefreshKey, txtRefreshKey, btnDefaultKeys,
                                          chkShowMilliseconds, chkUpdateCheck, btnCheckNow,
-                                         lblDebugHeader, chkUseDefaultBleAddress, txtDefaultBleAddress, chkUseCustomAlertSound, txtCustomAlertSound, btnCustomAlertSound})
+                                         lblDebugHeader, chkUseDefaultBleAddress, txtDefaultBleAddress, chkUseCustomAlertSound, txtCustomAlertSound})
 
         ' Captions left, inputs in a column right of the widest caption (at least at
-        ' DefaultLabelWidth); a "..." button takes the end of its row.
+        ' DefaultLabelWidth).
         lblAutoSaveInterval.Text = App.L("AppSettingsDialog.AutoSaveInterval")
         lblAutoSavePath.Text = App.L("AppSettingsDialog.AutoSavePath")
         lblPauseKey.Text = App.L("AppSettingsDialog.PauseKey")
@@ -76,12 +74,9 @@ Friend NotInheritable Class AppSettingsDialog : Inherits DialogBase
 
         lblAutoSavePath.Location = New Point(Helper.OPadX, nudAutoSaveInterval.Bottom + Helper.IPadY + 2)
 
-        txtAutoSavePath.Bounds = New Rectangle(ColumnLeft, nudAutoSaveInterval.Bottom + Helper.IPadY, ColumnWidth - RowHeight - Helper.IPadX, RowHeight)
+        txtAutoSavePath.Bounds = New Rectangle(ColumnLeft, nudAutoSaveInterval.Bottom + Helper.IPadY, ColumnWidth, RowHeight)
         txtAutoSavePath.Text = Settings.AutoSavePath
 
-        btnAutoSavePath.Bounds = New Rectangle(txtAutoSavePath.Right + Helper.IPadX, txtAutoSavePath.Top, RowHeight, RowHeight)
-        btnAutoSavePath.Text = "..."
-        btnAutoSavePath.UseVisualStyleBackColor = True
 
         ' Keys: each box takes the next key pressed in it, with its modifiers, and keeps it in Tag.
 
@@ -139,12 +134,9 @@ Friend NotInheritable Class AppSettingsDialog : Inherits DialogBase
         chkUseCustomAlertSound.Location = New Point(Helper.OPadX, txtDefaultBleAddress.Bottom + Helper.IPadY + 2)
         chkUseCustomAlertSound.Checked = (Settings.UseCustomAlertSound = TriState.True)
 
-        txtCustomAlertSound.Bounds = New Rectangle(ColumnLeft, txtDefaultBleAddress.Bottom + Helper.IPadY, ColumnWidth - RowHeight - Helper.IPadX, RowHeight)
+        txtCustomAlertSound.Bounds = New Rectangle(ColumnLeft, txtDefaultBleAddress.Bottom + Helper.IPadY, ColumnWidth, RowHeight)
         txtCustomAlertSound.Text = Settings.CustomAlertSound
 
-        btnCustomAlertSound.Bounds = New Rectangle(txtCustomAlertSound.Right + Helper.IPadX, txtCustomAlertSound.Top, RowHeight, RowHeight)
-        btnCustomAlertSound.Text = "..."
-        btnCustomAlertSound.UseVisualStyleBackColor = True
 
         ApplyLayout()
     End Sub
@@ -172,21 +164,6 @@ Friend NotInheritable Class AppSettingsDialog : Inherits DialogBase
 
     Private Sub btnCheckNow_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnCheckNow.Click
         RaiseEvent RequestForceUpdateSearch(Me, EventArgs.Empty)
-    End Sub
-
-    Private Sub btnAutoSavePath_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnAutoSavePath.Click
-        Using Dialog As New FolderBrowserDialog()
-            Dialog.SelectedPath = txtAutoSavePath.Text
-            If Dialog.ShowDialog() = DialogResult.OK Then txtAutoSavePath.Text = Dialog.SelectedPath
-        End Using
-    End Sub
-
-    Private Sub btnCustomAlertSound_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnCustomAlertSound.Click
-        Using Dialog As New OpenFileDialog()
-            Dialog.Filter = App.L("AppSettingsDialog.SoundFilter")
-            Dialog.FileName = txtCustomAlertSound.Text
-            If Dialog.ShowDialog() = DialogResult.OK Then txtCustomAlertSound.Text = Dialog.FileName
-        End Using
     End Sub
 
     Protected Overrides Sub OnOk()
