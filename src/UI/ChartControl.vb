@@ -113,9 +113,10 @@ Friend NotInheritable Class ChartControl
 		If (Not Reflection.Assembly.GetCallingAssembly() Is Reflection.Assembly.GetExecutingAssembly()) Then _
 			Throw New InvalidProgramException()
 		' These styles make WinForms double-buffer OnPaint and repaint the whole control on
-		' resize.
+		' resize. Mono's double buffer drops 24bpp images and SourceCopy drawing, so there the
+		' chart paints straight onto the control.
 		Me.SetStyle(ControlStyles.AllPaintingInWmPaint, True)
-		Me.SetStyle(ControlStyles.OptimizedDoubleBuffer, True)
+		Me.SetStyle(ControlStyles.OptimizedDoubleBuffer, OS.Runtime <> OS.Runtimes.Mono)
 		Me.SetStyle(ControlStyles.ResizeRedraw, True)
 		Me.SetStyle(ControlStyles.UserPaint, True)
 		Me.Cursor = Cursors.Cross
