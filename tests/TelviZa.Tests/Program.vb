@@ -1,0 +1,74 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Loads the program's texts as App.MainInternal does behind its vendor check, and reaches the
+''' private menus and controls that the program's own handlers use.
+''' </summary>
+Friend Module Program
+    Private Const AnyMember As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic
+    Private ReadOnly TextsLoaded As Boolean = LoadTexts()
+
+    Private Function LoadTexts() As Boolean
+        Using Stream As IO.Stream = GetType(TelviZa.App).Assembly.GetManifestResourceStream("TelviZa.Application.loc")
+            TelviZa.App.L.Load(Stream)
+        End Using
+        TelviZa.App.L.Language = "en"
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Loads the texts once; every test that builds a form or a message calls it first.
+    ''' </summary>
+    Friend Sub Start()
+        Assert.True(TextsLoaded)
+    End Sub
+
+    ''' <summary>
+    ''' A field or property of the target (WithEvents fields are properties), private ones included.
+    ''' </summary>
+    Friend Function Member(ByVal Target As Object, ByVal Name As String) As Object
+        Dim T As Type = Target.GetType()
+        While T IsNot Nothing
+            Dim P As PropertyInfo = T.GetProperty(Name, AnyMember Or BindingFlags.DeclaredOnly)
+            If P IsNot Nothing Then Return P.GetValue(Target, Nothing)
+            Dim F As FieldInfo = T.GetField(Name, AnyMember Or BindingFlags.DeclaredOnly)
+            If F IsNot Nothing Then Return F.GetValue(Target)
+            T = T.BaseType
+        End While
+        Throw New MissingMemberException(Target.GetType().Name, Name)
+    End Function
+
+    ''' <summary>
+    ''' Calls a method of the target, private ones included.
+    ''' </summary>
+    Friend Function [Call](ByVal Target As Object, ByVal Name As String, ByVal ParamArray Args As Object()) As Object
+        Dim M As MethodInfo = Target.GetType().GetMethods(AnyMember).First(Function(x) x.Name = Name AndAlso x.GetParameters().Length = Args.Length)
+        Try
+            Return M.Invoke(Target, Args)
+        Catch ex As TargetInvocationException
+            Throw ex.InnerException
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Clicks a menu item of the form as the user does.
+    ''' </summary>
+    Friend Sub Click(ByVal Form As Form, ByVal MenuName As String)
+        DirectCast(Member(Form, MenuName), MenuItem).PerformClick()
+    End Sub
+
+    ''' <summary>
+    ''' Runs the message loop until the condition holds or the time is up.
+    ''' </summary>
+    Friend Function WaitFor(ByVal Condition As Func(Of Boolean), Optional ByVal Seconds As Double = 10) As Boolean
+        Dim Until As Date = Date.UtcNow.AddSeconds(Seconds)
+        While Not Condition() AndAlso Date.UtcNow < Until
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        End While
+        Return Condition()
+    End Function
+End Module
