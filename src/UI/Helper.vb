@@ -31,9 +31,10 @@ Namespace UI
         Friend ReadOnly IPadY As Integer = CInt(5 * MulY)
 
         ''' <summary>
-        ''' The system's message box face at 9 pt, the size the dialog layouts are made for.
+        ''' The system's message box face at 8.5 pt: the dialog layouts are made for it (Mono
+        ''' draws no text on a 21 pixel button at 8.25 or 9 pt).
         ''' </summary>
-        Friend ReadOnly DefaultFont As New Font(If(SystemFonts.MessageBoxFont, SystemFonts.DefaultFont).FontFamily, 9.0F)
+        Friend ReadOnly DefaultFont As New Font(If(SystemFonts.MessageBoxFont, SystemFonts.DefaultFont).FontFamily, 8.5F)
         Friend ReadOnly BoldFont As New Font(DefaultFont, FontStyle.Bold)
         Friend ReadOnly FixedFont As New Font(FontFamily.GenericMonospace, 9.0F)
         Friend ReadOnly SmallFixedFont As New Font(FontFamily.GenericMonospace, 8.0F)
