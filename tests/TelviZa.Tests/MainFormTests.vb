@@ -13,7 +13,13 @@ Public Class MainFormTests
             Assert.IsType(Of Connection.Simulator)(App.Connection)
             Assert.EndsWith("V", DirectCast(Program.Member(Form, "lblCurrent"), Label).Text)
             Assert.True(DirectCast(Program.Member(Form, "lvLog"), ListView).Items.Count >= 3)
-            Assert.NotNull(Program.Member(Program.Member(Form, "Chart"), "ChartImage"))
+            Dim Chart As Control = DirectCast(Program.Member(Form, "Chart"), Control)
+            Assert.True(Program.WaitFor(Function() Program.Member(Chart, "ChartImage") IsNot Nothing))
+            Using Shot As New Drawing.Bitmap(Chart.Width, Chart.Height)
+                Chart.DrawToBitmap(Shot, New Drawing.Rectangle(0, 0, Chart.Width, Chart.Height))
+                Dim Plot As Drawing.Rectangle = DirectCast(Program.Member(Chart, "ChartBounds"), Drawing.Rectangle)
+                Assert.Equal(Of Byte)(255, Shot.GetPixel(Plot.X + Plot.Width \ 2, Plot.Y + Plot.Height \ 2).A)
+            End Using
 
             Program.Click(Form, "MenuConnectionDisConnect")
             Assert.Null(App.Connection)
