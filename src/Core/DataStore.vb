@@ -152,13 +152,13 @@ Namespace Core
     End Property
 
     ''' <summary>
-    ''' Stores the primary value of the frame with the current time. Nothing is ignored. Secondary
-    ''' values are not stored; they only set ContainsMultipleValues.
+    ''' Stores the primary value of the frame with Time, or the current time when Time is omitted.
+    ''' Nothing is ignored. Secondary values are not stored; they only set ContainsMultipleValues.
     ''' </summary>
-    Friend Sub AddEntry(ByVal Frame As Devices.Device)
+    Friend Sub AddEntry(ByVal Frame As Devices.Device, Optional ByVal Time As Date = Nothing)
       If Frame Is Nothing Then Exit Sub
       If Frame.Secondary.IsSet Then _ContainsMultipleValues = True
-      AddEntry(New DataEntry With {.DateTime = Date.Now, .Value = Frame.Primary.Value, .Range = If(Frame.Primary.Range, ""), .Unit = If(Frame.Primary.Unit, ""), .UnitValue = Frame.Primary.UnitValue})
+      AddEntry(New DataEntry With {.DateTime = If(Time = Nothing, Date.Now, Time), .Value = Frame.Primary.Value, .Range = If(Frame.Primary.Range, ""), .Unit = If(Frame.Primary.Unit, ""), .UnitValue = Frame.Primary.UnitValue})
     End Sub
 
     Friend Sub AddEntry(ByVal Entry As DataEntry)
@@ -238,24 +238,104 @@ Namespace Core
     End Function
 
 #Region "Files"
+    ''' <summary>
+    ''' Writes a DMMToolLog element with one Entry element per reading. Times, numbers (infinities
+    ''' and NaN included) and Range are written so that LoadFromXml reads them back unchanged.
+    ''' </summary>
     Friend Sub SaveAsXml(ByVal FileName As String)
-      Throw New NotImplementedException()
+      Using Writer As Xml.XmlWriter = Xml.XmlWriter.Create(FileName, New Xml.XmlWriterSettings With {.Indent = True})
+        Writer.WriteStartElement("DMMToolLog")
+        Writer.WriteAttributeString("Version", "1")
+        SyncLock Entries
+          For Each Entry As DataEntry In Entries
+            Writer.WriteStartElement("Entry")
+            Writer.WriteAttributeString("DateTime", Xml.XmlConvert.ToString(Entry.DateTime, Xml.XmlDateTimeSerializationMode.RoundtripKind))
+            Writer.WriteAttributeString("Value", Xml.XmlConvert.ToString(Entry.Value))
+            Writer.WriteAttributeString("Range", Entry.Range)
+            Writer.WriteAttributeString("Unit", Entry.Unit)
+            Writer.WriteAttributeString("UnitValue", Xml.XmlConvert.ToString(Entry.UnitValue))
+            Writer.WriteEndElement()
+          Next
+        End SyncLock
+        Writer.WriteEndElement()
+      End Using
     End Sub
 
+    ''' <summary>
+    ''' The log list's columns separated by the culture's list separator, see SaveAsTxt.
+    ''' </summary>
     Friend Sub SaveAsCsv(ByVal FileName As String)
-      Throw New NotImplementedException()
+      SaveAsText(FileName, App.SCul.TextInfo.ListSeparator)
     End Sub
 
+    ''' <summary>
+    ''' The log list's columns as the clipboard copy has them: a header line, then one line per
+    ''' entry, tab-separated, each line ending in CRLF.
+    ''' </summary>
     Friend Sub SaveAsTxt(ByVal FileName As String)
-      Throw New NotImplementedException()
+      SaveAsText(FileName, vbTab)
     End Sub
 
+    ''' <summary>
+    ''' A field holding the separator, a quote or a line break is quoted, with its quotes doubled.
+    ''' </summary>
+    Private Sub SaveAsText(ByVal FileName As String, ByVal Separator As String)
+      Dim Result As New Text.StringBuilder()
+      Dim Quote As Func(Of String, String) = Function(Field) If(Field.Contains(Separator) OrElse Field.IndexOfAny({""""c, ControlChars.Cr, ControlChars.Lf}) >= 0, """" & Field.Replace("""", """""") & """", Field)
+      Result.Append(String.Join(Separator, {App.L("MainForm.Log.Index"), App.L("MainForm.Log.Time"), App.L("MainForm.Log.Value"), App.L("MainForm.Log.Unit")}.Select(Quote))).Append(vbCrLf)
+      SyncLock Entries
+        For I As Integer = 0 To Entries.Count - 1
+          Result.Append(String.Join(Separator, RowText(I).Select(Quote))).Append(vbCrLf)
+        Next
+      End SyncLock
+      IO.File.WriteAllText(FileName, Result.ToString(), Text.Encoding.UTF8)
+    End Sub
+
+    ''' <summary>
+    ''' The log list's row for the entry at Index: its number in the list (StartOffset + Index), the
+    ''' time (with milliseconds when Settings.ShowMilliseconds is set), the value ("∞" and "-∞" for
+    ''' infinities) and Range plus Unit.
+    ''' </summary>
+    Friend Function RowText(ByVal Index As Integer) As String()
+      Dim Entry As DataEntry = Item(Index)
+      Dim Value As String = Entry.Value.ToString(App.SCul)
+      If Double.IsPositiveInfinity(Entry.Value) Then Value = ChrW(8734)
+      If Double.IsNegativeInfinity(Entry.Value) Then Value = "-" & ChrW(8734)
+      Dim Time As String = If(Settings.ShowMilliseconds = TriState.True, Entry.DateTime.ToString("yyyy-MM-dd HH:mm:ss.fff", App.ICul), Entry.DateTime.ToString(App.SCul))
+      Return {(_StartOffset + Index).ToString(App.SCul), Time, Value, Entry.Range & Entry.Unit}
+    End Function
+
+    ''' <summary>
+    ''' Replaces the entries with those of a file written by SaveAsXml. A file that fails to load
+    ''' leaves the store unchanged.
+    ''' </summary>
     Friend Sub LoadFromXml(ByVal FileName As String)
-      Throw New NotImplementedException()
+      Dim Doc As New Xml.XmlDocument()
+      Doc.Load(FileName)
+      Dim Loaded As New DataStore()
+      For Each Element As Xml.XmlElement In Doc.DocumentElement.SelectNodes("Entry")
+        Loaded.AddEntry(New DataEntry With {.DateTime = Xml.XmlConvert.ToDateTime(Element.GetAttribute("DateTime"), Xml.XmlDateTimeSerializationMode.RoundtripKind), .Value = Xml.XmlConvert.ToDouble(Element.GetAttribute("Value")), .Range = Element.GetAttribute("Range"), .Unit = Element.GetAttribute("Unit"), .UnitValue = Xml.XmlConvert.ToDouble(Element.GetAttribute("UnitValue"))})
+      Next
+      TakeOver(Loaded)
     End Sub
 
+    ''' <summary>
+    ''' Replaces the entries with those of a log file recorded by the meter. A file that fails to
+    ''' load leaves the store unchanged.
+    ''' </summary>
     Friend Sub LoadFromP4075(ByVal FileName As String)
-      Throw New NotImplementedException()
+      Dim Loaded As New DataStore()
+      Devices.TelviZa_4075.LoadDeviceFile(FileName, Loaded)
+      TakeOver(Loaded)
+    End Sub
+
+    Private Sub TakeOver(ByVal Loaded As DataStore)
+      SyncLock Entries
+        Clear()
+        For Each Entry As DataEntry In Loaded.Entries
+          AddEntry(Entry)
+        Next
+      End SyncLock
     End Sub
 #End Region
 

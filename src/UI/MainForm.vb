@@ -803,7 +803,16 @@ Namespace UI
         Private Sub AutoSaveTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles AutoSaveTimer.Tick
             'Autosave
             If App.Data IsNot Nothing Then
-                App.Data.SaveAsXml(AutoSaveFile)
+                Try
+                    App.Data.SaveAsXml(AutoSaveFile)
+                Catch ex As Exception
+                    ' The timer waits while the message is open, so a failing path shows one
+                    ' message at a time.
+                    Dim Running As Boolean = AutoSaveTimer.Enabled
+                    AutoSaveTimer.Enabled = False
+                    MsgBox(String.Format(App.L("MainForm.Error.SaveFile"), ex.Message), MsgBoxStyle.Critical)
+                    AutoSaveTimer.Enabled = Running
+                End Try
             End If
         End Sub
 
@@ -997,11 +1006,11 @@ Namespace UI
                             End If
 
                             ' AddEntry must come before UpdateLabels, because the labels read min,
-                            ' max and averages from App.Data. UpdateListView is passed the
-                            ' connection's timestamp, while btnTrigger_Click uses the current
-                            ' time.
+                            ' max and averages from App.Data. AddEntry and UpdateListView are passed
+                            ' the connection's timestamp (a downloaded sample's logged time), while
+                            ' btnTrigger_Click uses the current time.
                             App.LastFrame = Frame
-                            App.Data.AddEntry(Frame)
+                            App.Data.AddEntry(Frame, e.Time)
                             UpdateLabels(Frame)
                             UpdateListView(Frame, e.Time)
                             Chart.Update()
@@ -1163,14 +1172,18 @@ Namespace UI
                     UpdateWarnRegion(WarnState.OpenFileLoading, 0)
                     ' Index 1 loads XML and index 2 the meter's own format, so the localized open
                     ' filter must list them in that order.
-                    Select Case Dialog.FilterIndex
-                        Case 1
-                            'Xml
-                            App.Data.LoadFromXml(Dialog.FileName)
-                        Case 2
-                            'Telviza 4075
-                            App.Data.LoadFromP4075(Dialog.FileName)
-                    End Select
+                    Try
+                        Select Case Dialog.FilterIndex
+                            Case 1
+                                'Xml
+                                App.Data.LoadFromXml(Dialog.FileName)
+                            Case 2
+                                'Telviza 4075
+                                App.Data.LoadFromP4075(Dialog.FileName)
+                        End Select
+                    Catch ex As Exception
+                        MsgBox(String.Format(App.L("MainForm.Error.OpenFile"), ex.Message), MsgBoxStyle.Critical)
+                    End Try
                     Chart.Update()
                     UpdateLabels()
                     ResetListview()
@@ -2371,20 +2384,21 @@ Namespace UI
         End Sub
 
         ''' <summary>
-        ''' Used after loading a file or a store. It needs at least one entry in App.Data, because
-        ''' the unit comes from the last entry. The current-value label is reset because no live
+        ''' Used after loading a file or a store. The unit comes from the last entry; an empty
+        ''' store shows "-.---" everywhere. The current-value label is reset because no live
         ''' reading belongs to loaded data.
         ''' </summary>
         Private Sub UpdateLabels()
             lblCurrent.Text = "-.---"
-            lblMin.Text = TelviZa.Core.DataStore.UnitValueToString(App.Data.Min, App.Data(App.Data.Count - 1).Unit, -3)
-            If App.IsNumeric(App.Data.Max) Then
-                lblMax.Text = TelviZa.Core.DataStore.UnitValueToString(App.Data.Max, App.Data(App.Data.Count - 1).Unit, -3)
+            Dim Unit As String = If(App.Data.Count = 0, "", App.Data(App.Data.Count - 1).Unit)
+            lblMin.Text = TelviZa.Core.DataStore.UnitValueToString(App.Data.Min, Unit, -3)
+            If App.IsNumeric(App.Data.Max) OrElse Double.IsNaN(App.Data.Max) Then
+                lblMax.Text = TelviZa.Core.DataStore.UnitValueToString(App.Data.Max, Unit, -3)
             Else
-                lblMax.Text = ChrW(8734) & " + " & TelviZa.Core.DataStore.UnitValueToString(App.Data.MaxNotInf, App.Data(App.Data.Count - 1).Unit, -3)
+                lblMax.Text = ChrW(8734) & " + " & TelviZa.Core.DataStore.UnitValueToString(App.Data.MaxNotInf, Unit, -3)
             End If
-            lblAvg.Text = TelviZa.Core.DataStore.UnitValueToString(App.Data.Average, App.Data(App.Data.Count - 1).Unit, -3)
-            lblAvg1min.Text = TelviZa.Core.DataStore.UnitValueToString(App.Data.Average1Min, App.Data(App.Data.Count - 1).Unit, -3)
+            lblAvg.Text = TelviZa.Core.DataStore.UnitValueToString(App.Data.Average, Unit, -3)
+            lblAvg1min.Text = TelviZa.Core.DataStore.UnitValueToString(App.Data.Average1Min, Unit, -3)
 
             ToolTip.SetToolTip(lblMin, String.Format(App.SCul, App.L("MainForm.Info.At"), App.Data.MinOccoured))
             ToolTip.SetToolTip(lblMax, String.Format(App.SCul, App.L("MainForm.Info.At"), App.Data.MaxOccoured))
@@ -2539,7 +2553,7 @@ Namespace UI
 
             lvLog.Items.Clear()
             For I As Integer = 0 To App.Data.Count - 1
-                lvLog.Items.Add(New ListViewItem(New String() {"", lvLog.Items.Count.ToString(App.SCul), If(TelviZa.Core.Settings.ShowMilliseconds = TriState.True, App.Data(I).DateTime.ToString("yyyy-MM-dd HH:mm:ss.fff", App.ICul), App.Data(I).DateTime.ToString(App.SCul)), If(Not Double.IsInfinity(App.Data(I).Value), App.Data(I).Value.ToString(App.SCul), ChrW(8734)), App.Data(I).Range & App.Data(I).Unit}))
+                lvLog.Items.Add(New ListViewItem({""}.Concat(App.Data.RowText(I)).ToArray()))
                 Progress = CInt((I / App.Data.Count) * 100)
                 If Progress <> ProgressHelper Then
                     UpdateWarnRegion(WarnState.Processing, Progress)
