@@ -94,7 +94,8 @@ Friend MustInherit Class Connection
                 Throw New TelviZa.Devices.InvalidDeviceException()
             End If
             _Connected = True
-            RaiseConnected()
+            ' A BLE link raises Connected itself once the meter is linked, not at port open.
+            If TypeOf Me IsNot BLE Then RaiseConnected()
         Catch ex As ArgumentException
             RaiseEvent InvalidActionPerformedOnConnection()
             Throw

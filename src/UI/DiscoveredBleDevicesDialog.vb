@@ -142,8 +142,9 @@ Namespace UI
             btnRescan.UseVisualStyleBackColor = True
             btnRescan.Font = Me.Font
             ' Right half of the dialog. For example, Width 400 and OPadX 10 give x 210 and width
-            ' 200. CType rounds half to even, so a Width of 301 gives 150.
-            btnRescan.Bounds = New Rectangle(CType(Width / 2 + OPadX, Integer), listViewPanel.Bottom + IPadY, CType(Width / 2, Integer), OPadY * 2)
+            ' 200. CType rounds half to even, so a Width of 301 gives 150. The height is that of
+            ' the dialog's own buttons: Mono draws no text in a button 20 pixels high.
+            btnRescan.Bounds = New Rectangle(CType(Width / 2 + OPadX, Integer), listViewPanel.Bottom + IPadY, CType(Width / 2, Integer), CInt(24 * MulY))
         End Sub
 
         Private Sub InitializeSetDefaultButton()
@@ -153,7 +154,7 @@ Namespace UI
             btnSetDefault.UseVisualStyleBackColor = True
             btnSetDefault.Font = Me.Font
             btnSetDefault.Location = New Point(OPadX, btnRescan.Top)
-            btnSetDefault.Size = New Size(CType(Width / 2, Integer), OPadY * 2)
+            btnSetDefault.Size = btnRescan.Size
         End Sub
 
 #End Region '--------------------------------------------------
@@ -225,6 +226,8 @@ Namespace UI
                 Next
 
             End SyncLock
+            ' Widths of -1 set before the first row leave the columns too narrow for their text.
+            lV.AutoResizeColumns(ColumnHeaderAutoResizeStyle.ColumnContent)
             lV.EndUpdate()
             lV.Refresh()
         End Sub

@@ -2149,10 +2149,11 @@ Namespace UI
         Private Sub OnBleChooserClosed(ByVal sender As Object, ByVal e As EventArgs) Handles dbdd.FormClosed
             Try
                 If Me.InvokeRequired Then
-                    Me.Invoke(New OnBleChooserClosedDelegate(AddressOf OnBleChooserClosed), New Object() {Me, EventArgs.Empty})
+                    Me.Invoke(New OnBleChooserClosedDelegate(AddressOf OnBleChooserClosed), New Object() {sender, e})
                 Else
                     Me.BleChooserAlreadyOpen = False
-                    If Me.BleConnection.IsChosenDeviceSet() = False Then
+                    ' Connect closes the chooser before its thread passes on the chosen device.
+                    If Me.BleConnection.IsChosenDeviceSet() = False AndAlso DirectCast(sender, Form).DialogResult <> DialogResult.OK Then
                         AbortEstablishingConnectionOfDevice(Me, EventArgs.Empty)
                         Me.BleConnection.SetChosenDevice(Nothing)
                     End If
@@ -2163,8 +2164,9 @@ Namespace UI
         End Sub
 
         ''' <summary>
-        ''' The chooser runs its own ShowDialog on a separate thread, so it does not block the UI
-        ''' thread. Every action it triggers goes through methods that marshal back with Invoke.
+        ''' The chooser runs its own ShowDialog on a separate thread (under Mono on the UI thread), so
+        ''' it does not block the UI thread. Every action it triggers goes through methods that
+        ''' marshal back with Invoke.
         ''' </summary>
         Private Sub StartChooseBleDeviceDialog()
             Dim f As Threading.ThreadStart = Sub()
@@ -2182,13 +2184,16 @@ Namespace UI
                                                          Catch ex As Exception
                                                              Throw New Exception("ChooseBleDevice(...)" & App.CrLf & ex.ToString)
                                                          End Try
-                                                     Else
+                                                     ElseIf Not Me.BleConnection.IsChosenDeviceSet() Then
+                                                         ' After an automatic choice Connection_Connected closes the chooser.
                                                          AbortEstablishingConnectionOfDevice(Me, EventArgs.Empty)
                                                      End If
                                                  End Using
                                              End Sub
             Dim thdPatcher As New Threading.Thread(f)
-            thdPatcher.Start()
+            ' Mono's X11 layer fails when two threads run message loops: there the chooser runs
+            ' modal on the UI thread once ConnectDevice has returned.
+            If OS.Runtime = OS.Runtimes.Mono Then BeginInvoke(f) Else thdPatcher.Start()
         End Sub
 
         ''' <summary>
