@@ -38,6 +38,11 @@ Namespace Connection
         Private Sub Client_Connected(sender As Object, e As EventArgs) Handles Client.Connected
         End Sub
 
+        ' Connect raises this once the link counts as connected; only then may packets arrive.
+        Private Sub Network_Connected(sender As Object, e As EventArgs) Handles MyBase.Connected
+            Client.Start()
+        End Sub
+
         Private Sub Client_FrameReceived(sender As Object, e As DataReceivedEventArgs) Handles Client.FrameReceived
             OnDataReceived(e.Data)
         End Sub

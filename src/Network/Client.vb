@@ -19,6 +19,10 @@ Namespace Network
             TcpConnection.Connect(HostOrIP, Port)
             RaiseEvent Connected(Me, EventArgs.Empty)
             ReadThread = New Thread(AddressOf PerformRead)
+        End Sub
+
+        ' Called once the owner's handlers listen: the first packet alone carries the stored data.
+        Friend Sub Start()
             ReadThread.Start()
         End Sub
 
@@ -48,7 +52,8 @@ Namespace Network
                             If Not Pack.SequenceNr = LastSequence + 1 Then RaiseEvent DataLost(Me, New DataLostEventArgs(Pack.SequenceNr - (LastSequence + 1)))
                             LastSequence = Pack.SequenceNr
                         Catch ex As System.IO.IOException
-                            MsgBox(App.L("Network.ConnectionInterrupted"), MsgBoxStyle.Exclamation)
+                            ' Dispose aborts this thread first, so a link closed here is not reported.
+                            If Thread.CurrentThread.ThreadState = ThreadState.Running Then MsgBox(App.L("Network.ConnectionInterrupted"), MsgBoxStyle.Exclamation)
                             Exit While
                         Catch
                             Throw

@@ -44,7 +44,6 @@ Namespace Network
 
                 z.Stop()
 
-                z.Server.Shutdown(SocketShutdown.Both)
                 z.Server.Close(0)
 
                 z = Nothing
@@ -139,10 +138,10 @@ Over:
             Using str As New MemoryStream()
                 Using wrt As New BinaryWriter(str, Encoding.ASCII)
                     ' Reply layout: Int32 port, then machine name and device name as
-                    ' length-prefixed ASCII strings.
+                    ' length-prefixed ASCII strings; serial and BLE links have no device name.
                     wrt.Write(DirectCast(z.LocalEndpoint, IPEndPoint).Port)
                     wrt.Write(Environment.MachineName)
-                    wrt.Write(App.Connection.DeviceName)
+                    wrt.Write(If(App.Connection.DeviceName, ""))
                 End Using
 
                 e.Response = str.ToArray()

@@ -1014,13 +1014,13 @@ Namespace UI
         End Sub
 
         ''' <summary>
-        ''' The store must contain at least one entry. LastUnit is taken from the last entry, so a
-        ''' following live reading in the same unit is not treated as a unit change.
+        ''' LastUnit is taken from the last entry (an empty store keeps it), so a following live
+        ''' reading in the same unit is not treated as a unit change.
         ''' </summary>
         Private Sub Connection_StoreReceived(ByVal sender As Object, ByVal e As TelviZa.Connection.StoreReceivedEventArgs)
             UnsavedData = True
             App.Data = e.Data
-            App.LastUnit = e.Data(e.Data.Count - 1).Unit
+            If e.Data.Count > 0 Then App.LastUnit = e.Data(e.Data.Count - 1).Unit
             ' The chart is forced to redraw because the whole store was replaced, not extended.
             Chart.ForceRedraw = True
             Chart.Update()
@@ -1954,7 +1954,6 @@ Namespace UI
             Try
                 BleConnection = Nothing
                 App.Connection = New TelviZa.Connection.Network(Me)
-                App.Connection.Connect(ConnectionString)
 
                 AddHandler App.Connection.Connected, AddressOf Connection_Connected
                 AddHandler App.Connection.DataReceived, AddressOf Connection_DataReceived
@@ -1964,6 +1963,7 @@ Namespace UI
                 AddHandler App.Connection.StoreReceived, AddressOf Connection_StoreReceived
                 AddHandler App.Connection.ProgressChanged, AddressOf Connection_ProgressChanged
 
+                App.Connection.Connect(ConnectionString)
                 ApplyStandbySetting()
             Catch ex As DeviceNotFoundException
                 MsgBox(App.L("MainForm.Error.ConnectionFailed"), MsgBoxStyle.Critical)

@@ -1,0 +1,122 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Windows.Forms
+Imports TelviZa
+
+''' <summary>
+''' Data server and network client in one process over loopback (run inside a loopback-only
+''' namespace: the server's discovery binds every other address).
+''' </summary>
+Public Class NetworkTests
+    Private Shared Function FreePort() As Integer
+        Dim Listener As New TcpListener(IPAddress.Loopback, 0)
+        Listener.Start()
+        Dim Port As Integer = DirectCast(Listener.LocalEndpoint, IPEndPoint).Port
+        Listener.Stop()
+        Return Port
+    End Function
+
+    <Theory>
+    <InlineData(3)>
+    <InlineData(0)>
+    Public Sub ClientGetsTheStoredLogThenTheServersReadings(ByVal Stored As Integer)
+        Program.Start()
+        Dim Device As Devices.Device = App.SelectedDevice
+        Dim Unit As String = App.LastUnit
+        App.SelectedDevice = New Devices.Simulator(New Byte() {})
+        Dim Served As New Core.DataStore()
+        For Counter As Integer = 1 To Stored
+            Served.AddEntry(New Devices.Simulator(New Byte() {}))
+        Next Counter
+        App.Data = Served
+        App.LastFrame = New Devices.Simulator(New Byte() {})
+        App.LastUnit = "V"
+        Dim Port As Integer = FreePort()
+        Try
+            Using Server As New Network.Server("127.0.0.1", Port), Form As New UI.MainForm()
+                Assert.NotEqual(IntPtr.Zero, Form.Handle)
+                Program.Call(Form, "ConnectNetwork", "127.0.0.1:" & Port)
+                Assert.IsType(Of Connection.Network)(App.Connection)
+                ' The first packet's frame lands in the old store just before the copy replaces it.
+                Assert.True(Program.WaitFor(Function() App.Data IsNot Served AndAlso App.Data.Count = Stored, 5))
+                Assert.Equal(Served.Items.Take(Stored).Select(Function(x) x.UnitValue), App.Data.Items.Select(Function(x) x.UnitValue))
+                Assert.Equal(1, Server.ClientCount)
+
+                Server.SendUpdate()
+                Server.SendUpdate()
+                Assert.True(Program.WaitFor(Function() App.Data.Count = Stored + 2, 5))
+                Assert.Equal(Stored + 2, DirectCast(Program.Member(Form, "lvLog"), ListView).Items.Count)
+
+                ' Disconnecting here is no interrupted link: no message box opens.
+                Dim Forms As Integer = Application.OpenForms.Count
+                Program.Click(Form, "MenuConnectionDisConnect")
+                Assert.Null(App.Connection)
+                Assert.False(Program.WaitFor(Function() Application.OpenForms.Count > Forms, 0.5))
+            End Using
+        Finally
+            App.SelectedDevice = Device
+            App.Data = New Core.DataStore()
+            App.LastFrame = Nothing
+            App.LastUnit = Unit
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DiscoveryReplyNamesPortMachineAndDeviceAlsoForALinkWithoutDeviceName()
+        Program.Start()
+        Dim Port As Integer = FreePort()
+        Using Form As New Form(), Link As New Connection.Serial(Form), Server As New Network.Server("127.0.0.1", Port)
+            App.Connection = Link
+            Try
+                Dim Request As New Network.RequestEventArgs(New Byte() {}, New IPEndPoint(IPAddress.Loopback, 3775))
+                Program.Call(Server, "AD_RequestReceived", Server, Request)
+                Using Reader As New BinaryReader(New MemoryStream(Request.Response), Text.Encoding.ASCII)
+                    Assert.Equal(Port, Reader.ReadInt32())
+                    Assert.Equal(Environment.MachineName, Reader.ReadString())
+                    Assert.Equal("", Reader.ReadString())
+                End Using
+            Finally
+                App.Connection = Nothing
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MissingSequenceNumbersAreReportedAsLostPackets()
+        Program.Start()
+        Dim Device As Devices.Device = App.SelectedDevice
+        App.SelectedDevice = New Devices.Simulator(New Byte() {})
+        Dim Listener As New TcpListener(IPAddress.Loopback, 0)
+        Listener.Start()
+        Try
+            Using Form As New Form(), Link As New Connection.Network(Form)
+                Assert.NotEqual(IntPtr.Zero, Form.Handle)
+                Dim Frames As Integer = 0
+                Dim Lost As New List(Of Integer)
+                AddHandler Link.DataReceived, Sub(s, e) Frames += 1
+                AddHandler Link.PacketLost, Sub(s, e) Lost.Add(e.Missing)
+                Link.Connect("127.0.0.1:" & DirectCast(Listener.LocalEndpoint, IPEndPoint).Port)
+
+                Using Peer As TcpClient = Listener.AcceptTcpClient(), Writer As New BinaryWriter(Peer.GetStream())
+                    For Each Sequence As Integer In {0, 1, 4, 5}
+                        Dim Pkt As New Network.Packet()
+                        Pkt.Version = 1
+                        Pkt.ContainsFrame = True
+                        Pkt.Frame = New Devices.Simulator(New Byte() {})
+                        Pkt.SequenceNr = Sequence
+                        Pkt.Write(Writer)
+                    Next Sequence
+                    Writer.Flush()
+                    Assert.True(Program.WaitFor(Function() Frames = 4, 5))
+                    Assert.Equal({2}, Lost)
+                    ' Closed before the peer, or its reader would report an interrupted link.
+                    Link.Dispose()
+                End Using
+            End Using
+        Finally
+            Listener.Stop()
+            App.SelectedDevice = Device
+        End Try
+    End Sub
+End Class
