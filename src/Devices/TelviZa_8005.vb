@@ -136,7 +136,7 @@ Public NotInheritable Class TelviZa_8005
             ' A 0 in this slot means no speed message arrived in the batch, so the previous
             ' frame's value is repeated.
             Case Else
-                If Not App.LastFrame Is Nothing Then
+                If TypeOf App.LastFrame Is TelviZa_8005 Then
                     AdditionalData.Add("Speed", App.LastFrame.AdditionalData("Speed"))
                 Else
                     AdditionalData.Add("Speed", "None")
@@ -153,7 +153,7 @@ Public NotInheritable Class TelviZa_8005
             Case Command.CancelMinMax
                 AdditionalData.Add("MinMaxCancel", "")
             Case Else
-                If Not App.LastFrame Is Nothing Then
+                If TypeOf App.LastFrame Is TelviZa_8005 Then
                     AdditionalData.Add("MinMaxCancel", App.LastFrame.AdditionalData("MinMaxCancel"))
                 Else
                     AdditionalData.Add("MinMaxCancel", "None")
@@ -183,7 +183,7 @@ Public NotInheritable Class TelviZa_8005
                 AdditionalData.Add("Range", "50to100")
                 Bargraph = Convert.ToInt32(Primary.Value - 50) * 2
             Case Else
-                If Not App.LastFrame Is Nothing Then
+                If TypeOf App.LastFrame Is TelviZa_8005 Then
                     AdditionalData.Add("Range", App.LastFrame.AdditionalData("Range"))
                 Else
                     AdditionalData.Add("Range", "None")
@@ -197,7 +197,7 @@ Public NotInheritable Class TelviZa_8005
             Case Command.CancelRec
                 AdditionalData.Add("CancelRec", "CancelRec")
             Case Else
-                If Not App.LastFrame Is Nothing Then
+                If TypeOf App.LastFrame Is TelviZa_8005 Then
                     AdditionalData.Add("CancelRec", App.LastFrame.AdditionalData("CancelRec"))
                 Else
                     AdditionalData.Add("CancelRec", "None")
@@ -557,7 +557,7 @@ Public NotInheritable Class TelviZa_8005
     ''' </summary>
     Private Sub ApplyMenuItemText()
 
-        If Not App.LastFrame Is Nothing Then
+        If TypeOf App.LastFrame Is TelviZa_8005 Then
 
             'Get the minmax cancle mode out of byte 5
             Select Case App.LastFrame.RawData(5)
@@ -702,7 +702,7 @@ Public NotInheritable Class TelviZa_8005
                 gotMessageEnd = False
 
                 ' get message start
-                For index As Integer = 0 To Me.DownloadBuffer.Count
+                For index As Integer = 0 To Me.DownloadBuffer.Count - 1
                     If Me.DownloadBuffer(index) = &HAA Or Me.DownloadBuffer(index) = &HCC Then
                         msgStart = index
                         gotMessageStart = True
@@ -711,7 +711,7 @@ Public NotInheritable Class TelviZa_8005
                 Next
 
                 ' get message end
-                For index As Integer = msgStart + 1 To Me.DownloadBuffer.Count
+                For index As Integer = msgStart + 1 To Me.DownloadBuffer.Count - 1
                     If Me.DownloadBuffer(index) = &HAA Or Me.DownloadBuffer(index) = &HCC Then
                         msgEnd = index
                         gotMessageEnd = True
@@ -732,12 +732,12 @@ Public NotInheritable Class TelviZa_8005
                     Dim message(messageLength - 1) As Byte
 
                     ' copy message from buffer
-                    System.Buffer.BlockCopy(lockedBuffer, msgStart, message, 0, messageLength - 1)
+                    System.Buffer.BlockCopy(lockedBuffer, msgStart, message, 0, messageLength)
                     msgs.Add(message)
                     Me.DownloadBuffer.RemoveRange(msgStart, messageLength)
                 End If
 
-                If Me.DownloadBuffer.Count < 4 Then
+                If Me.DownloadBuffer.Count < 4 OrElse Not (gotMessageStart And gotMessageEnd) Then
                     Exit Do ' while loop
                 End If
 
