@@ -966,9 +966,9 @@ Public NotInheritable Class TelviZa_4075
 
         ' A main-value line is held back until its secondary "S " line is present. If both came in
         ' the same batch, the buffer is cleared and the pair is returned together. Otherwise the
-        ' "M " text goes back into the buffer and is retried with the next data.
+        ' "M " text goes back to the front of the buffer and is retried with the next data.
         If Line.StartsWith("M ") Then
-            Me.Buffer.AppendLine(Line)
+            Me.Buffer.Insert(0, Line & vbNewLine)
             If Line.Contains(vbNewLine & "S ") Then
                 Me.Buffer.Remove(0, Me.Buffer.Length)
             Else
