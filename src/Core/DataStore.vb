@@ -152,13 +152,13 @@ Namespace Core
     End Property
 
     ''' <summary>
-    ''' Stores the primary value of the frame with the current time. Nothing is ignored. Secondary
-    ''' values are not stored; they only set ContainsMultipleValues.
+    ''' Stores the primary value of the frame with the given time, or the current time without one.
+    ''' Nothing is ignored. Secondary values are not stored; they only set ContainsMultipleValues.
     ''' </summary>
-    Friend Sub AddEntry(ByVal Frame As Devices.Device)
+    Friend Sub AddEntry(ByVal Frame As Devices.Device, Optional ByVal Time As Date = Nothing)
       If Frame Is Nothing Then Exit Sub
       If Frame.Secondary.IsSet Then _ContainsMultipleValues = True
-      AddEntry(New DataEntry With {.DateTime = Date.Now, .Value = Frame.Primary.Value, .Range = If(Frame.Primary.Range, ""), .Unit = If(Frame.Primary.Unit, ""), .UnitValue = Frame.Primary.UnitValue})
+      AddEntry(New DataEntry With {.DateTime = If(Time = Nothing, Date.Now, Time), .Value = Frame.Primary.Value, .Range = If(Frame.Primary.Range, ""), .Unit = If(Frame.Primary.Unit, ""), .UnitValue = Frame.Primary.UnitValue})
     End Sub
 
     Friend Sub AddEntry(ByVal Entry As DataEntry)

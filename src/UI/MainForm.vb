@@ -867,11 +867,11 @@ Namespace UI
                     'Filter out doubles
                     Try
                         ' Duplicate filter: a reading equal to App.LastFrame is dropped when the
-                        ' second-to-last stored entry is at most 91 ms old. With fewer than two
-                        ' stored entries the index is out of range, and the catches below let the
-                        ' reading through.
+                        ' second-to-last stored entry is at most 91 ms older than it. With fewer
+                        ' than two stored entries the index is out of range, and the catches below
+                        ' let the reading through.
                         Dim ptLimit As New TimeSpan(0, 0, 0, 0, 91)
-                        Dim ptTimeDiff As TimeSpan = DateTime.Now - App.Data.Item(App.Data.Count - 2).DateTime
+                        Dim ptTimeDiff As TimeSpan = e.Time - App.Data.Item(App.Data.Count - 2).DateTime
                         If Frame.Equals(App.LastFrame) AndAlso (ptTimeDiff <= ptLimit) Then
                             Exit Sub
                         End If
@@ -884,8 +884,9 @@ Namespace UI
 
                     ' A unit change returns False and drops this reading. CheckFrameUnit has
                     ' already started a new store, so the first reading in a new unit is neither
-                    ' shown on the LCD nor logged; the next one is.
-                    If CheckFrameUnit(Frame.Primary.Unit) Then
+                    ' shown on the LCD nor logged; the next one is. A sample read back from the
+                    ' meter's memory (its own time) is kept.
+                    If CheckFrameUnit(Frame.Primary.Unit) OrElse e.TimeOverwritten Then
                         'Same unit
                         Lcd.Data = Frame
 
@@ -997,11 +998,11 @@ Namespace UI
                             End If
 
                             ' AddEntry must come before UpdateLabels, because the labels read min,
-                            ' max and averages from App.Data. UpdateListView is passed the
-                            ' connection's timestamp, while btnTrigger_Click uses the current
-                            ' time.
+                            ' max and averages from App.Data. The store and the list get the
+                            ' connection's timestamp (a logged sample keeps its own), while
+                            ' btnTrigger_Click uses the current time.
                             App.LastFrame = Frame
-                            App.Data.AddEntry(Frame)
+                            App.Data.AddEntry(Frame, e.Time)
                             UpdateLabels(Frame)
                             UpdateListView(Frame, e.Time)
                             Chart.Update()
