@@ -214,19 +214,19 @@ Namespace Devices
                 While Buffer.Count >= MIN_OVERALL_LENGTH
                     If Buffer(0) = HEAD Then
                         ' The payload length is taken from the byte at index 3, and the payload is
-                        ' copied from index 4.
+                        ' copied from index 4; the frame ends one tail byte after it.
                         Dim payLoadLength As Byte = Buffer.Item(3)
                         ' Returning here keeps the buffer untouched, so the next call retries once
                         ' more bytes have arrived.
-                        If Buffer.Count < HEAD_LENGTH + payLoadLength + TAIL_LENGTH Then Return Nothing
+                        If Buffer.Count < HEAD_LENGTH + 1 + payLoadLength + TAIL_LENGTH Then Return Nothing
                         'Payload is shorter than expected
-                        ReDim Message(payLoadLength)
+                        ReDim Message(payLoadLength - 1)
                         Try
                             System.Buffer.BlockCopy(Buffer.ToArray, 4, Message, 0, payLoadLength)
                         Catch e As Exception
                             Throw New Exception("Buffer couldnt be block-copied.")
                         End Try
-                        Buffer.RemoveRange(0, payLoadLength)
+                        Buffer.RemoveRange(0, HEAD_LENGTH + 1 + payLoadLength + TAIL_LENGTH)
                         Return Message
                     Else
                         ' Bytes before a head byte are dropped one at a time until a frame start

@@ -425,7 +425,9 @@ Public Class TelviZa_3440_BT3
                 FrameLength = 30
                 Exit Select
             Case Else
-                Throw New UnknownDataException("Unknown frame content: 0x" + RawData(1).ToString("X2"), RawData)
+                ' Unknown content: everything buffered goes to the frame constructor, which
+                ' rejects it as unknown data, and the buffer starts afresh.
+                FrameLength = Buffer.Count
         End Select
 
         ' Buffer contains a full frame? Yes.
@@ -435,10 +437,10 @@ Public Class TelviZa_3440_BT3
         Dim FrameBuffer = New Byte(FrameLength - 1) {}
         Buffer.CopyTo(0, FrameBuffer, 0, FrameLength)
 
-        ' Is it thrash? Obviously.
-        If Buffer(Buffer.Count - 1) <> &HA1 Then
+        ' A frame that does not end in 0xA1 is trash: everything buffered goes out with it.
+        If FrameBuffer(FrameLength - 1) <> &HA1 Then
             FrameBuffer = Buffer.ToArray
-            Buffer.Clear()
+            FrameLength = Buffer.Count
             Debugger.Break()
         End If
 

@@ -1080,7 +1080,9 @@ Public NotInheritable Class TelviZa_4075
                     If Me.Primary.UnitValue >= MaxRes Then
                         Me.Primary.UnitValue = Double.PositiveInfinity
                     End If
-                    If Me.Primary.UnitValue >= MaxCont Then
+                    ' As in the logger, only exactly MaxCont (the continuity range's open input) reads
+                    ' as overload; resistance readings go up to MaxRes.
+                    If Me.Primary.UnitValue = MaxCont Then
                         Me.Primary.UnitValue = Double.PositiveInfinity
                     End If
                     ProcessRange()
