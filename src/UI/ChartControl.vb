@@ -168,8 +168,9 @@ Friend NotInheritable Class ChartControl
 
 	Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
 		' All cached bitmaps are opaque 24bpp images drawn at their own size, so plain copy with
-		' no blending or filtering is enough.
-		e.Graphics.CompositingMode = CompositingMode.SourceCopy
+		' no blending or filtering is enough. Mono's copy also clears the clip outside each image,
+		' so there they are blended, which gives the same pixels.
+		If OS.Runtime <> OS.Runtimes.Mono Then e.Graphics.CompositingMode = CompositingMode.SourceCopy
 		e.Graphics.InterpolationMode = InterpolationMode.NearestNeighbor
 		If (Not Me.ControlBackground Is Nothing) Then
 			SyncLock (Me.BackLock)

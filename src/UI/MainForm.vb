@@ -484,9 +484,9 @@ Namespace UI
                     Dim argb As Integer = 1
                     While argb < args.Length
                         args(argb) = args(argb).ToUpperInvariant
-                        ' Values are upper-cased too, not only the flags, so ports, addresses and
-                        ' device names arrive in upper case. Re-encoding UTF-8 bytes as ASCII
-                        ' turns each non-ASCII byte into '?', so "Ü" becomes "??".
+                        ' Only flags are upper-cased: a flag's value is read below and skipped, so
+                        ' ports, addresses and device names keep their case. Re-encoding UTF-8
+                        ' bytes as ASCII turns each non-ASCII byte into '?', so "Ü" becomes "??".
                         args(argb) = Encoding.ASCII.GetString(Encoding.UTF8.GetBytes(args(argb)))
 
                         ' A flag that expects a value but is the last argument reads past the
