@@ -72,6 +72,9 @@ Module TroubleshootReportModule
     End Sub
 
     Public Sub Reset()
+        ' Ends a run still going, so that the next Start begins a new one.
+        Timer.Stop()
+        IsRunning = False
         RawDataBuffer = New List(Of Entry)
         PreProcessedDataBuffer = New List(Of Entry)
         CurrentRepeatCount = StandardRepeatCount

@@ -121,7 +121,7 @@ Class ReportView
 
         Try
             ' The button stays disabled during the upload to block repeat sends. Finally
-            ' re-enables it even if SendForm throws, and the exception still propagates.
+            ' re-enables it even if SendForm throws.
             btnSend.Enabled = False
             Dim s As String = Online.SendForm(Data, New Uri("https://reports.example/test49576.php"))
             ' Success is judged only by the response text containing "200 OK".
@@ -130,6 +130,9 @@ Class ReportView
             Else
                 MessageBox.Show(App.L("TroubleshootDialog.Steps.6.SendReport.Error.Message"), App.L("TroubleshootDialog.Steps.6.SendReport.Error.Header"), MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
+        Catch ex As Net.WebException
+            ' SendForm lets a server it cannot reach throw; that is a failed send too.
+            MessageBox.Show(App.L("TroubleshootDialog.Steps.6.SendReport.Error.Message"), App.L("TroubleshootDialog.Steps.6.SendReport.Error.Header"), MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
             btnSend.Enabled = True
         End Try

@@ -252,6 +252,8 @@ Class TroubleshootReportDialog : Inherits DialogBase
 		Core.TroubleshootReportModule.Start()
 	End Sub
 	Private Sub Finished()
+		' A closed dialog stays subscribed and leaves the next run's report to the open one.
+		If IsDisposed Then Return
 		' The report and the state machine are touched only on the UI thread.
 		If Me.InvokeRequired Then
 			Me.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf Finished))
@@ -328,6 +330,8 @@ Public Class ProgressView : Inherits UserControl
 	End Sub
 
 	Private Sub TroubleshootReportModule_OnTimerTick(sender As Object, args As Core.TroubleshootReportModule.TimerCurrentTickCountEvent)
+		' A view closed with its dialog stays subscribed; it must not stop the ticks reaching the next one.
+		If IsDisposed Then Return
 		' Tick events may arrive on another thread and are re-invoked on the UI thread with the
 		' same arguments.
 		If Me.InvokeRequired Then
