@@ -168,8 +168,9 @@ Friend NotInheritable Class ChartControl
 
 	Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
 		' All cached bitmaps are opaque 24bpp images drawn at their own size, so plain copy with
-		' no blending or filtering is enough.
-		e.Graphics.CompositingMode = CompositingMode.SourceCopy
+		' no blending or filtering is enough. Mono's copy mode clears everything outside the drawn
+		' image, so there they are drawn over each other, which gives the same pixels.
+		e.Graphics.CompositingMode = If(OS.Runtime = OS.Runtimes.Mono, CompositingMode.SourceOver, CompositingMode.SourceCopy)
 		e.Graphics.InterpolationMode = InterpolationMode.NearestNeighbor
 		If (Not Me.ControlBackground Is Nothing) Then
 			SyncLock (Me.BackLock)

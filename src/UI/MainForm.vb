@@ -423,6 +423,8 @@ Namespace UI
             'Trigger
             If e.Modifiers = Settings.TriggerModifier AndAlso e.KeyCode = Settings.TriggerKey AndAlso btnTrigger.Visible AndAlso btnTrigger.Enabled Then
                 btnTrigger_Click(sender, e)
+                ' The focus leaves the button, whose own Space would log the value a second time.
+                lvLog.Focus()
             End If
 
             'Refresh
@@ -902,6 +904,8 @@ Namespace UI
                                 End If
                             End If
 
+                            btnTrigger.Enabled = True
+
                             ' Manual mode only refreshes App.LastFrame, and btnTrigger_Click
                             ' stores that frame. This exit comes before the time, interval, start
                             ' and range filters, so none of them applies to manual logging.
@@ -909,8 +913,6 @@ Namespace UI
                                 App.LastFrame = Frame
                                 Exit Sub
                             End If
-
-                            btnTrigger.Enabled = True
 
                             ' Nothing for a Date is 1/1/1 00:00:00.000. A region therefore counts
                             ' as set when either end differs from midnight, and a region whose two
@@ -964,11 +966,11 @@ Namespace UI
                                 autoTriggerWarn = True
                             End If
 
-                            ' With no previous frame the start trigger is not evaluated, and the
-                            ' reading falls through to the range filter. Once the trigger fires it
-                            ' is cleared, so all later readings skip this check.
-                            If App.LastFrame IsNot Nothing AndAlso StartTrigger IsNot Nothing Then
-                                If StartTrigger.Check(App.LastFrame.Primary.UnitValue, Frame.Primary.UnitValue) Then
+                            ' With no previous frame the start trigger cannot be evaluated, so the
+                            ' reading waits. Once the trigger fires it is cleared, so all later
+                            ' readings skip this check.
+                            If StartTrigger IsNot Nothing Then
+                                If App.LastFrame IsNot Nothing AndAlso StartTrigger.Check(App.LastFrame.Primary.UnitValue, Frame.Primary.UnitValue) Then
                                     StartTrigger = Nothing
                                 Else
                                     App.LastFrame = Frame
@@ -1520,7 +1522,7 @@ Namespace UI
 
             MenuAdvancedInterval.Checked = (IntervalTrigger <> TimeSpan.Zero)
 
-            MenuAdvancedTimeRegion.Checked = StartTime <> Nothing
+            MenuAdvancedTimeRegion.Checked = StartTime <> Nothing OrElse EndTime <> Nothing
         End Sub
 
         Private Sub MenuAdvancedAlert_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MenuAdvancedAlert.Click
@@ -2422,10 +2424,11 @@ Namespace UI
             ' The first column is the hidden dummy. The index shown is the row count before the
             ' add, so rows are numbered from 0.
             lvLog.Items.Add(New ListViewItem(New String() {"", lvLog.Items.Count.ToString(App.SCul), dateResult, primaryResult, Frame.Primary.Range & Frame.Primary.Unit, secondaryResult, Frame.Secondary.Range & Frame.Secondary.Unit}))
+            ' Mono's list ignores EnsureVisible until EndUpdate.
+            lvLog.EndUpdate()
             If (AutoScroll) Then
                 lvLog.EnsureVisible(lvLog.Items.Count - 1)
             End If
-            lvLog.EndUpdate()
             ' Column widths are recalculated only when the presence of secondary values changes,
             ' not for every reading.
             If (Not HadSecondary) AndAlso (App.Data.ContainsMultipleValues) Then
@@ -2511,7 +2514,7 @@ Namespace UI
                 Try
                     ' This runs after the select, and its outcome can only turn the warning on,
                     ' never off.
-                    If MinValue <> MaxValue AndAlso (App.LastFrame.Primary.UnitValue > MaxValue) AndAlso (App.LastFrame.Primary.UnitValue < MinValue) Then
+                    If MinValue <> MaxValue AndAlso App.LastFrame IsNot Nothing AndAlso (App.LastFrame.Primary.UnitValue > MaxValue) AndAlso (App.LastFrame.Primary.UnitValue < MinValue) Then
                         ShowWarning = True
                     End If
                 Catch ex As Exception
