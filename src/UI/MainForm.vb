@@ -795,10 +795,11 @@ Namespace UI
                 For I As Integer = Math.Max(0, e.StartIndex) To Math.Min(e.EndIndex, lvLog.Items.Count - 1)
                     lvLog.SelectedIndices.Add(I)
                 Next
-                lvLog.EnsureVisible(0)
-                lvLog.EnsureVisible(Math.Min(e.EndIndex, lvLog.Items.Count - 1))
 
                 lvLog.EndUpdate()
+                ' After EndUpdate, because Mono's list ignores EnsureVisible until then.
+                lvLog.EnsureVisible(0)
+                lvLog.EnsureVisible(Math.Min(e.EndIndex, lvLog.Items.Count - 1))
             End If
         End Sub
 

@@ -40,6 +40,18 @@ Public Class ViewTests
     End Sub
 
     <Fact>
+    Public Sub DetailZoomSelectsItsRowsAndShowsThemInTheLog()
+        Dim Chart As Object = Program.Member(Form, "Chart")
+        Dim Left As Integer = DirectCast(Program.Member(Chart, "ChartBounds"), Rectangle).Left
+        Program.Call(Chart, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, Left + 10, 20, 0))
+        Program.Call(Chart, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, Left + 60, 20, 0))
+
+        Dim Log As ListView = DirectCast(Program.Member(Form, "lvLog"), ListView)
+        Assert.Equal({1, 2, 3, 4, 5}, Log.SelectedIndices.Cast(Of Integer)().ToArray())
+        Assert.Equal(0, Log.TopItem.Index)
+    End Sub
+
+    <Fact>
     Public Sub CopiedChartImageShowsTheCurve()
         Dim Chart As Object = Program.Member(Form, "Chart")
         Dim Bounds As Rectangle = DirectCast(Program.Member(Chart, "ChartBounds"), Rectangle)
