@@ -51,7 +51,6 @@ Friend MustInherit Class DialogBase
         pnlContent.BackColor = Color.White
 
         btnOk.Text = App.L("TriggerDialogs.Ok")
-        btnOk.DialogResult = DialogResult.OK
         btnOk.UseVisualStyleBackColor = True
 
         btnCancel.DialogResult = DialogResult.Cancel
