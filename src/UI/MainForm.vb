@@ -1830,7 +1830,7 @@ Namespace UI
         ''' Checked flags set in MenuAdvanced_Popup.
         ''' </summary>
         Private Sub CheckServerWithTrigger()
-            If (App.Server IsNot Nothing) AndAlso ((ManualTrigger = True) OrElse (StartTrigger IsNot Nothing) OrElse (MinValue <> MaxValue) OrElse (IntervalTrigger <> TimeSpan.Zero) OrElse (StartTime <> Nothing)) Then
+            If (App.Server IsNot Nothing) AndAlso ((ManualTrigger = True) OrElse (StartTrigger IsNot Nothing) OrElse (MinValue <> MaxValue) OrElse (IntervalTrigger <> TimeSpan.Zero) OrElse (StartTime <> Nothing) OrElse (EndTime <> Nothing)) Then
                 Helper.ShowExclamation(App.L("MainForm.Warning.ServerWithTrigger"))
             End If
         End Sub
