@@ -11,6 +11,7 @@ Public Class AdvancedTests
     Implements IDisposable
 
     Private ReadOnly Form As UI.MainForm
+    Private ReadOnly Device As Devices.Device = App.SelectedDevice
 
     Public Sub New()
         Program.Start()
@@ -24,6 +25,7 @@ Public Class AdvancedTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Form.Dispose()
+        App.SelectedDevice = Device
         App.Data = New DataStore()
         App.LastFrame = Nothing
         App.LastUnit = Nothing

@@ -9,6 +9,7 @@ Public Class ViewTests
     Implements IDisposable
 
     Private ReadOnly Form As UI.MainForm
+    Private ReadOnly Device As Devices.Device = App.SelectedDevice
 
     Public Sub New()
         Program.Start()
@@ -27,6 +28,7 @@ Public Class ViewTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Form.Dispose()
+        App.SelectedDevice = Device
         App.Data = New Core.DataStore()
         App.LastFrame = Nothing
         App.LastUnit = Nothing
