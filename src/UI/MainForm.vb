@@ -2570,8 +2570,8 @@ Namespace UI
                     ProgressHelper = Progress
                 End If
             Next
-            lvLog.EnsureVisible(lvLog.Items.Count - 1)
             lvLog.EndUpdate()
+            lvLog.EnsureVisible(lvLog.Items.Count - 1)
             HideNoData = False
             If (App.Connection Is Nothing) Then
                 UpdateWarnRegion(WarnState.NotConnected, 0)
