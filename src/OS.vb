@@ -557,7 +557,7 @@ Public Module OS
         Android = 5
     End Enum
 
-    Public Enum Editions
+    Public Enum Product
         Product_Undefined = &H0
         Product_Ultimate = &H1
         Home_Basic = &H2
