@@ -8,39 +8,7 @@ Imports TelviZa.Core
 ''' hands them to MainForm.
 ''' </summary>
 Public Class AdvancedTests
-    Implements IDisposable
-
-    Private ReadOnly Form As UI.MainForm
-    Private ReadOnly Device As Devices.Device = App.SelectedDevice
-
-    Public Sub New()
-        Program.Start()
-        App.SelectedDevice = New Devices.Simulator(New Byte() {})
-        App.Data = New DataStore()
-        App.LastFrame = Nothing
-        App.LastUnit = "V"
-        Form = New UI.MainForm()
-        Assert.NotEqual(IntPtr.Zero, Form.Handle)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Form.Dispose()
-        App.SelectedDevice = Device
-        App.Data = New DataStore()
-        App.LastFrame = Nothing
-        App.LastUnit = Nothing
-    End Sub
-
-    ''' <summary>
-    ''' Hands each value to MainForm as a Simulator reading in volts.
-    ''' </summary>
-    Private Sub Feed(ByVal ParamArray Values As Double())
-        For Each Value As Double In Values
-            Dim Frame As New Devices.Simulator(New Byte() {})
-            Frame.Primary.UnitValue = Value
-            Program.Call(Form, "Connection_DataReceived", Nothing, New Connection.DataReceivedEventArgs(Frame))
-        Next
-    End Sub
+    Inherits SimulatorForm
 
     Private Shared Function Logged() As Double()
         Return App.Data.Items.Select(Function(x) x.UnitValue).ToArray()

@@ -72,3 +72,43 @@ Friend Module Program
         Return Condition()
     End Function
 End Module
+
+''' <summary>
+''' A MainForm (created, not shown) with the Simulator as the selected device, fed readings the
+''' way the connection hands them over; the program's state is put back afterwards.
+''' </summary>
+Public MustInherit Class SimulatorForm
+    Implements IDisposable
+
+    Friend ReadOnly Form As TelviZa.UI.MainForm
+    Private ReadOnly Device As TelviZa.Devices.Device = TelviZa.App.SelectedDevice
+
+    Protected Sub New()
+        Program.Start()
+        TelviZa.App.SelectedDevice = New TelviZa.Devices.Simulator(New Byte() {})
+        TelviZa.App.Data = New TelviZa.Core.DataStore()
+        TelviZa.App.LastFrame = Nothing
+        TelviZa.App.LastUnit = "V"
+        Form = New TelviZa.UI.MainForm()
+        Assert.NotEqual(IntPtr.Zero, Form.Handle)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Form.Dispose()
+        TelviZa.App.SelectedDevice = Device
+        TelviZa.App.Data = New TelviZa.Core.DataStore()
+        TelviZa.App.LastFrame = Nothing
+        TelviZa.App.LastUnit = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' Hands each value to MainForm as a Simulator reading in volts.
+    ''' </summary>
+    Friend Sub Feed(ByVal ParamArray Values As Double())
+        For Each Value As Double In Values
+            Dim Frame As New TelviZa.Devices.Simulator(New Byte() {})
+            Frame.Primary.UnitValue = Value
+            Program.Call(Form, "Connection_DataReceived", Nothing, New TelviZa.Connection.DataReceivedEventArgs(Frame))
+        Next
+    End Sub
+End Class

@@ -6,32 +6,12 @@ Imports TelviZa
 ''' The log list and the chart as readings reach MainForm the way the connection hands them over.
 ''' </summary>
 Public Class ViewTests
-    Implements IDisposable
-
-    Private ReadOnly Form As UI.MainForm
-    Private ReadOnly Device As Devices.Device = App.SelectedDevice
+    Inherits SimulatorForm
 
     Public Sub New()
-        Program.Start()
-        App.SelectedDevice = New Devices.Simulator(New Byte() {})
-        App.Data = New Core.DataStore()
-        App.LastFrame = Nothing
-        App.LastUnit = "V"
-        Form = New UI.MainForm()
-        Assert.NotEqual(IntPtr.Zero, Form.Handle)
         For I As Integer = 1 To 40
-            Dim Frame As New Devices.Simulator(New Byte() {})
-            Frame.Primary.UnitValue = I / 40
-            Program.Call(Form, "Connection_DataReceived", Nothing, New Connection.DataReceivedEventArgs(Frame))
+            Feed(I / 40)
         Next
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Form.Dispose()
-        App.SelectedDevice = Device
-        App.Data = New Core.DataStore()
-        App.LastFrame = Nothing
-        App.LastUnit = Nothing
     End Sub
 
     <Fact>
