@@ -3,9 +3,10 @@ Imports TelviZa.Core.NativeTypes
 
 Namespace Core
   ''' <summary>
-  ''' Windows API calls of OS, MainForm, ChartControl and WaitControl. Each Friend member wraps its
-  ''' DLL call: where the Windows DLL or entry point is missing (Mono on Linux), the call does
-  ''' nothing and gives the value a failed call gives, so the caller goes on as before.
+  ''' Windows API calls of OS, MainForm, ChartControl and WaitControl. OS and ChartControl make
+  ''' theirs only on the .NET Framework. The members MainForm and WaitControl call under Mono too
+  ''' wrap their DLL call: where the Windows DLL or entry point is missing (Mono on Linux), the call
+  ''' does nothing and gives the value a failed call gives, so the caller goes on as before.
   ''' </summary>
   Friend NotInheritable Class NativeMethods
 
@@ -36,22 +37,6 @@ Namespace Core
       Return TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
     End Function
 
-    Friend Shared Function GetVersionEx(ByRef osVersionInfo As OSVERSIONINFOEX) As Boolean
-      Try
-        Return Win32GetVersionEx(osVersionInfo)
-      Catch ex As Exception When IsMissing(ex)
-        Return False
-      End Try
-    End Function
-
-    Friend Shared Function GetProductInfo(ByVal OSMajor As Integer, ByVal OSMinor As Integer, ByVal SpMajor As Integer, ByVal SpMinor As Integer, ByRef ReturnedProductType As Product) As Boolean
-      Try
-        Return Win32GetProductInfo(OSMajor, OSMinor, SpMajor, SpMinor, ReturnedProductType)
-      Catch ex As Exception When IsMissing(ex)
-        Return False
-      End Try
-    End Function
-
     ''' <summary>
     ''' Without user32, min and max stay as given (0 for MainForm), so the log counts as scrolled
     ''' to the bottom.
@@ -80,14 +65,6 @@ Namespace Core
         Return Win32SetThreadExecutionState(esFlags)
       Catch ex As Exception When IsMissing(ex)
         Return Execution_State.None
-      End Try
-    End Function
-
-    Friend Shared Function GetActiveWindow() As IntPtr
-      Try
-        Return Win32GetActiveWindow()
-      Catch ex As Exception When IsMissing(ex)
-        Return IntPtr.Zero
       End Try
     End Function
 
@@ -132,11 +109,11 @@ Namespace Core
 #Region "DLL calls"
 
     <DllImport("kernel32.dll", EntryPoint:="GetVersionExW", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Private Shared Function Win32GetVersionEx(ByRef osVersionInfo As OSVERSIONINFOEX) As <MarshalAs(UnmanagedType.Bool)> Boolean
+    Friend Shared Function GetVersionEx(ByRef osVersionInfo As OSVERSIONINFOEX) As <MarshalAs(UnmanagedType.Bool)> Boolean
     End Function
 
-    <DllImport("kernel32.dll", EntryPoint:="GetProductInfo", SetLastError:=True)>
-    Private Shared Function Win32GetProductInfo(ByVal dwOSMajorVersion As Integer, ByVal dwOSMinorVersion As Integer, ByVal dwSpMajorVersion As Integer, ByVal dwSpMinorVersion As Integer, ByRef pdwReturnedProductType As Product) As <MarshalAs(UnmanagedType.Bool)> Boolean
+    <DllImport("kernel32.dll", SetLastError:=True)>
+    Friend Shared Function GetProductInfo(ByVal dwOSMajorVersion As Integer, ByVal dwOSMinorVersion As Integer, ByVal dwSpMajorVersion As Integer, ByVal dwSpMinorVersion As Integer, ByRef pdwReturnedProductType As Product) As <MarshalAs(UnmanagedType.Bool)> Boolean
     End Function
 
     <DllImport("user32.dll", EntryPoint:="GetScrollRange", SetLastError:=True)>
@@ -151,8 +128,8 @@ Namespace Core
     Private Shared Function Win32SetThreadExecutionState(ByVal esFlags As Execution_State) As Execution_State
     End Function
 
-    <DllImport("user32.dll", EntryPoint:="GetActiveWindow")>
-    Private Shared Function Win32GetActiveWindow() As IntPtr
+    <DllImport("user32.dll")>
+    Friend Shared Function GetActiveWindow() As IntPtr
     End Function
 
     <DllImport("user32.dll", EntryPoint:="GetMenuItemInfoW", SetLastError:=True)>
