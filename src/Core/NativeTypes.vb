@@ -78,7 +78,7 @@ Namespace Core
     End Interface
 
     ''' <summary>
-    ''' IPersistFile, with GetClassID of IPersist first in its vtable.
+    ''' IPersistFile up to Save, with GetClassID of IPersist first in its vtable.
     ''' </summary>
     <ComImport, Guid("0000010B-0000-0000-C000-000000000046"), InterfaceType(ComInterfaceType.InterfaceIsIUnknown)>
     Friend Interface IPersistFile
@@ -87,8 +87,6 @@ Namespace Core
       Function IsDirty() As Integer
       Sub Load(<MarshalAs(UnmanagedType.LPWStr)> ByVal pszFileName As String, ByVal dwMode As Integer)
       Sub Save(<MarshalAs(UnmanagedType.LPWStr)> ByVal pszFileName As String, <MarshalAs(UnmanagedType.Bool)> ByVal fRemember As Boolean)
-      Sub SaveCompleted(<MarshalAs(UnmanagedType.LPWStr)> ByVal pszFileName As String)
-      Sub GetCurFile(<MarshalAs(UnmanagedType.LPWStr)> ByRef ppszFileName As String)
     End Interface
 
   End Class
