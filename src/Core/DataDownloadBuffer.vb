@@ -40,19 +40,13 @@ Namespace Core
   Friend Class BufferEventArgs
     Inherits EventArgs
 
-    Private ReadOnly _RecentlyAddedData As Byte()
+    ''' <summary>
+    ''' The chunk that the raising Fill appended (Fill cannot take Nothing: AddRange refuses it).
+    ''' </summary>
+    Friend ReadOnly RecentlyAddedData As Byte()
 
     Friend Sub New(ByVal Data As Byte())
-      _RecentlyAddedData = If(Data, New Byte() {})
+      RecentlyAddedData = Data
     End Sub
-
-    ''' <summary>
-    ''' The chunk that the raising Fill appended; never Nothing.
-    ''' </summary>
-    Friend ReadOnly Property RecentlyAddedData As Byte()
-      Get
-        Return _RecentlyAddedData
-      End Get
-    End Property
   End Class
 End Namespace
