@@ -8,13 +8,11 @@ Namespace Core
   ''' needs no reload. After Load the sets are only read, so any thread may read texts.
   ''' </summary>
   Friend NotInheritable Class LocalizationFile
-    Private Sets As New Dictionary(Of String, Dictionary(Of String, String))
-    Private Neutral As New Dictionary(Of String, String)
-    Private Current As New Dictionary(Of String, String)
+    ''' <summary>
+    ''' The texts of each language by its code; "" (the neutral set) is always there.
+    ''' </summary>
+    Private Sets As New Dictionary(Of String, Dictionary(Of String, String)) From {{"", New Dictionary(Of String, String)}}
     Private CurrentCode As String = ""
-
-    Friend Sub New()
-    End Sub
 
     ''' <summary>
     ''' Reads every language of the file and makes the neutral set current. Line breaks in a
@@ -32,10 +30,8 @@ Namespace Core
         NewSets(Lang.GetAttribute("Code")) = Texts
       Next
       If Not NewSets.ContainsKey("") Then NewSets("") = New Dictionary(Of String, String)
-      Sets = NewSets
-      Neutral = NewSets("")
-      Current = Neutral
       CurrentCode = ""
+      Sets = NewSets
     End Sub
 
     ''' <summary>
@@ -44,17 +40,10 @@ Namespace Core
     ''' </summary>
     Friend Property Language As String
       Get
-        If CurrentCode = "" Then Return "en"
-        Return CurrentCode
+        Return If(CurrentCode = "", "en", CurrentCode)
       End Get
       Set(ByVal value As String)
-        If Not String.IsNullOrEmpty(value) AndAlso Sets.ContainsKey(value) Then
-          Current = Sets(value)
-          CurrentCode = value
-        Else
-          Current = Neutral
-          CurrentCode = ""
-        End If
+        CurrentCode = If(Not String.IsNullOrEmpty(value) AndAlso Sets.ContainsKey(value), value, "")
       End Set
     End Property
 
@@ -73,7 +62,7 @@ Namespace Core
     Default Friend ReadOnly Property Item(ByVal Key As String) As String
       Get
         Dim Value As String = Nothing
-        If Current.TryGetValue(Key, Value) OrElse Neutral.TryGetValue(Key, Value) Then Return Value
+        If Sets(CurrentCode).TryGetValue(Key, Value) OrElse Sets("").TryGetValue(Key, Value) Then Return Value
         Return String.Empty
       End Get
     End Property
