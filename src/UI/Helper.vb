@@ -1,6 +1,4 @@
-Imports System.Drawing.Text
 Imports System.IO
-Imports System.Runtime.InteropServices
 
 Namespace UI
 
@@ -40,16 +38,10 @@ Namespace UI
         Friend ReadOnly SmallFixedFont As New Font(FontFamily.GenericMonospace, 8.0F)
 
         ''' <summary>
-        ''' Holds a loaded Segment7 font; declared before Segment7, which fills it.
+        ''' The LCD font. No 7-segment font is embedded, so this is FixedFont's family, and LcdBase
+        ''' uses its fallback sizes.
         ''' </summary>
-        Private ReadOnly PrivateFonts As New PrivateFontCollection
-
-        ''' <summary>
-        ''' The 7-segment LCD font, loaded from the embedded resource Segment7.ttf. Where that
-        ''' cannot be loaded, this is FixedFont's family, and LcdBase then uses its fallback
-        ''' sizes.
-        ''' </summary>
-        Friend ReadOnly Segment7 As FontFamily = LoadSegment7()
+        Friend ReadOnly Segment7 As FontFamily = FixedFont.FontFamily
 
         ''' <summary>
         ''' Logo lettering; the generic sans serif face where Helvetica Black is not installed.
@@ -75,24 +67,6 @@ Namespace UI
             Catch
                 Return FontFamily.GenericSansSerif
             End Try
-        End Function
-
-        Private Function LoadSegment7() As FontFamily
-            Try
-                Using s As Stream = Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(App.RootNameSpace & ".Segment7.ttf")
-                    If s IsNot Nothing Then
-                        Dim Data(CInt(s.Length) - 1) As Byte
-                        s.Read(Data, 0, Data.Length)
-                        ' GDI+ keeps using the memory, so it is never freed.
-                        Dim p As IntPtr = Marshal.AllocCoTaskMem(Data.Length)
-                        Marshal.Copy(Data, 0, p, Data.Length)
-                        PrivateFonts.AddMemoryFont(p, Data.Length)
-                        Return PrivateFonts.Families(0)
-                    End If
-                End Using
-            Catch
-            End Try
-            Return FixedFont.FontFamily
         End Function
 
         Private Function LoadIcon(ByVal Name As String) As Icon
