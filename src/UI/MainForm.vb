@@ -2181,9 +2181,9 @@ Namespace UI
         End Sub
 
         ''' <summary>
-        ''' The chooser runs its own ShowDialog on a separate thread (under Mono on the UI thread), so
-        ''' it does not block the UI thread. Every action it triggers goes through methods that
-        ''' marshal back with Invoke.
+        ''' The chooser runs its own ShowDialog on a separate thread, so it does not block the UI
+        ''' thread (under Mono it runs on the UI thread, whose calls its modal loop keeps serving).
+        ''' Every action it triggers goes through methods that marshal back with Invoke.
         ''' </summary>
         Private Sub StartChooseBleDeviceDialog()
             Dim f As Threading.ThreadStart = Sub()
