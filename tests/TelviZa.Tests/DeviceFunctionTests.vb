@@ -9,31 +9,28 @@ Imports TelviZa.Devices
 ''' command lines, its reading lines, and the 8005's data logger download.
 ''' </summary>
 Public Class DeviceFunctionTests
+    Inherits AppState
+
     <Fact>
     Public Sub RemoteFunctionItemSwitchesTheMeterAndItsReadingsAreLogged()
         Program.Start()
         Dim Dev As New TelviZa_4075(New Byte() {})
-        Dim OldDevice As Device = App.SelectedDevice
         App.SelectedDevice = Dev
-        Try
-            Using Meter As New UdpMeter(), Form As New UI.MainForm()
-                Assert.NotEqual(IntPtr.Zero, Form.Handle)
-                Program.Call(Form, "ConnectDevice", "UDP://127.0.0.1:" & UdpMeter.Port)
-                Assert.Equal("READ:GOON", Meter.NextCommand())
+        Using Meter As New UdpMeter(), Form As New UI.MainForm()
+            Assert.NotEqual(IntPtr.Zero, Form.Handle)
+            Program.Call(Form, "ConnectDevice", "UDP://127.0.0.1:" & UdpMeter.Port)
+            Assert.Equal("READ:GOON", Meter.NextCommand())
 
-                DirectCast(Program.Member(Dev, "MenuRCMeasTempK"), MenuItem).PerformClick()
-                Assert.Equal("CONF:TCK", Meter.NextCommand())
-                Meter.Send("+23.4 CEL TCK")
-                Meter.Send("+23.5 CEL TCK")
-                Assert.True(Program.WaitFor(Function() App.Data.Count > 0 AndAlso App.Data(App.Data.Count - 1).UnitValue = 23.5))
-                Assert.Equal("°C", App.Data(App.Data.Count - 1).Unit)
+            DirectCast(Program.Member(Dev, "MenuRCMeasTempK"), MenuItem).PerformClick()
+            Assert.Equal("CONF:TCK", Meter.NextCommand())
+            Meter.Send("+23.4 CEL TCK")
+            Meter.Send("+23.5 CEL TCK")
+            Assert.True(Program.WaitFor(Function() App.Data.Count > 0 AndAlso App.Data(App.Data.Count - 1).UnitValue = 23.5))
+            Assert.Equal("°C", App.Data(App.Data.Count - 1).Unit)
 
-                Program.Click(Form, "MenuConnectionDisConnect")
-                Assert.Null(App.Connection)
-            End Using
-        Finally
-            App.SelectedDevice = OldDevice
-        End Try
+            Program.Click(Form, "MenuConnectionDisConnect")
+            Assert.Null(App.Connection)
+        End Using
     End Sub
 
     ''' <summary>
@@ -140,38 +137,31 @@ Public Class DeviceFunctionTests
     Public Sub LoggerDownloadBecomesReadingsWithTheirTimes()
         Program.Start()
         Dim Dev As New TelviZa_8005(New Byte() {})
-        Dim OldDevice As Device = App.SelectedDevice, OldUnit As String = App.LastUnit, OldFrame As Device = App.LastFrame
         App.SelectedDevice = Dev
         App.LastFrame = New Simulator(New Byte() {})
-        Try
-            Using Form As New UI.MainForm()
-                Assert.Equal("None", New TelviZa_8005({&HA5, &H1B, &H6, &H54, 0, 0, 0, 0, 0}).AdditionalData("Speed"))
-                Assert.NotEqual(IntPtr.Zero, Form.Handle)
-                Dim Line As New TestLine(Form)
-                AddHandler Line.Connected, Sub(s, e) Program.Call(Form, "Connection_Connected", s, e)
-                AddHandler Line.DataReceived, Sub(s, e) Program.Call(Form, "Connection_DataReceived", s, e)
-                App.Connection = Line
-                Line.Connect("")
-                App.LastUnit = "dBA"
+        Using Form As New UI.MainForm()
+            Assert.Equal("None", New TelviZa_8005({&HA5, &H1B, &H6, &H54, 0, 0, 0, 0, 0}).AdditionalData("Speed"))
+            Assert.NotEqual(IntPtr.Zero, Form.Handle)
+            Dim Line As New TestLine(Form)
+            AddHandler Line.Connected, Sub(s, e) Program.Call(Form, "Connection_Connected", s, e)
+            AddHandler Line.DataReceived, Sub(s, e) Program.Call(Form, "Connection_DataReceived", s, e)
+            App.Connection = Line
+            Line.Connect("")
+            App.LastUnit = "dBA"
 
-                Assert.Null(Dev.PreProcessData({&HBB}))
-                Assert.True(Dev.IsDownloading)
-                ' dBC, 2099-06-15 21:45:30 (hour byte: 12 + 9), every 5 s: 81.2, 80.0, 80.0, 79.5
-                Dev.DownloadBuffer.Fill({&HCC, &H99, &H6, &H15, &H29, &H45, &H30, 5, &HAC, &H8, &H12, &H8, &H0, &H8, &H0, &H7, &H95})
-                Dev.DownloadBuffer.Fill({&HDD})
+            Assert.Null(Dev.PreProcessData({&HBB}))
+            Assert.True(Dev.IsDownloading)
+            ' dBC, 2099-06-15 21:45:30 (hour byte: 12 + 9), every 5 s: 81.2, 80.0, 80.0, 79.5
+            Dev.DownloadBuffer.Fill({&HCC, &H99, &H6, &H15, &H29, &H45, &H30, 5, &HAC, &H8, &H12, &H8, &H0, &H8, &H0, &H7, &H95})
+            Dev.DownloadBuffer.Fill({&HDD})
 
-                Dim Start As New Date(2099, 6, 15, 21, 45, 30)
-                Assert.Equal({"81.2 dBC " & Start.AddSeconds(5).ToString("s"), "80 dBC " & Start.AddSeconds(10).ToString("s"),
-                              "80 dBC " & Start.AddSeconds(15).ToString("s"), "79.5 dBC " & Start.AddSeconds(20).ToString("s")},
-                             App.Data.Items.Select(Function(E) String.Format(App.ICul, "{0} {1} {2:s}", E.Value, E.Unit, E.DateTime)).ToArray())
-                Assert.Null(App.Connection)
-                Assert.False(Dev.IsDownloading)
-            End Using
-        Finally
-            App.SelectedDevice = OldDevice
-            App.LastUnit = OldUnit
-            App.LastFrame = OldFrame
-        End Try
+            Dim Start As New Date(2099, 6, 15, 21, 45, 30)
+            Assert.Equal({"81.2 dBC " & Start.AddSeconds(5).ToString("s"), "80 dBC " & Start.AddSeconds(10).ToString("s"),
+                          "80 dBC " & Start.AddSeconds(15).ToString("s"), "79.5 dBC " & Start.AddSeconds(20).ToString("s")},
+                         App.Data.Items.Select(Function(E) String.Format(App.ICul, "{0} {1} {2:s}", E.Value, E.Unit, E.DateTime)).ToArray())
+            Assert.Null(App.Connection)
+            Assert.False(Dev.IsDownloading)
+        End Using
     End Sub
 
     ''' <summary>
@@ -254,7 +244,6 @@ Public Class DeviceFunctionTests
         Friend Sub Disconnect()
             App.Connection.Dispose()
             App.Connection = Nothing
-            App.SelectedDevice = New TelviZa_2025(New Byte() {})
         End Sub
 
         Private Sub Listen()

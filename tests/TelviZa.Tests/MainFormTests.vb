@@ -2,30 +2,27 @@ Imports System.Windows.Forms
 Imports TelviZa
 
 Public Class MainFormTests
+    Inherits SimulatorForm
+
     <Fact>
     Public Sub SimulatorReadingsReachLabelsListAndChartUntilDisconnect()
-        Program.Start()
-        App.SelectedDevice = New Devices.Simulator(New Byte() {})
-        Using Form As New UI.MainForm()
-            Assert.NotEqual(IntPtr.Zero, Form.Handle)
-            Program.Click(Form, "MenuConnectionDisConnect")
-            Assert.True(Program.WaitFor(Function() App.Data.Count >= 3))
-            Assert.IsType(Of Connection.Simulator)(App.Connection)
-            Assert.EndsWith("V", DirectCast(Program.Member(Form, "lblCurrent"), Label).Text)
-            Assert.True(DirectCast(Program.Member(Form, "lvLog"), ListView).Items.Count >= 3)
-            Dim Chart As Control = DirectCast(Program.Member(Form, "Chart"), Control)
-            Assert.True(Program.WaitFor(Function() Program.Member(Chart, "ChartImage") IsNot Nothing))
-            Using Shot As New Drawing.Bitmap(Chart.Width, Chart.Height)
-                Chart.DrawToBitmap(Shot, New Drawing.Rectangle(0, 0, Chart.Width, Chart.Height))
-                Dim Plot As Drawing.Rectangle = DirectCast(Program.Member(Chart, "ChartBounds"), Drawing.Rectangle)
-                Assert.Equal(Of Byte)(255, Shot.GetPixel(Plot.X + Plot.Width \ 2, Plot.Y + Plot.Height \ 2).A)
-            End Using
-
-            Program.Click(Form, "MenuConnectionDisConnect")
-            Assert.Null(App.Connection)
-            Dim Count As Integer = App.Data.Count
-            Program.WaitFor(Function() False, 1.2)
-            Assert.Equal(Count, App.Data.Count)
+        Program.Click(Form, "MenuConnectionDisConnect")
+        Assert.True(Program.WaitFor(Function() App.Data.Count >= 3))
+        Assert.IsType(Of Connection.Simulator)(App.Connection)
+        Assert.EndsWith("V", DirectCast(Program.Member(Form, "lblCurrent"), Label).Text)
+        Assert.True(DirectCast(Program.Member(Form, "lvLog"), ListView).Items.Count >= 3)
+        Dim Chart As Control = DirectCast(Program.Member(Form, "Chart"), Control)
+        Assert.True(Program.WaitFor(Function() Program.Member(Chart, "ChartImage") IsNot Nothing))
+        Using Shot As New Drawing.Bitmap(Chart.Width, Chart.Height)
+            Chart.DrawToBitmap(Shot, New Drawing.Rectangle(0, 0, Chart.Width, Chart.Height))
+            Dim Plot As Drawing.Rectangle = DirectCast(Program.Member(Chart, "ChartBounds"), Drawing.Rectangle)
+            Assert.Equal(Of Byte)(255, Shot.GetPixel(Plot.X + Plot.Width \ 2, Plot.Y + Plot.Height \ 2).A)
         End Using
+
+        Program.Click(Form, "MenuConnectionDisConnect")
+        Assert.Null(App.Connection)
+        Dim Count As Integer = App.Data.Count
+        Program.WaitFor(Function() False, 1.2)
+        Assert.Equal(Count, App.Data.Count)
     End Sub
 End Class

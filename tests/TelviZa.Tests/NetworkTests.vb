@@ -9,6 +9,8 @@ Imports TelviZa
 ''' namespace: the server's discovery binds every other address).
 ''' </summary>
 Public Class NetworkTests
+    Inherits AppState
+
     Private Shared Function FreePort() As Integer
         Dim Listener As New TcpListener(IPAddress.Loopback, 0)
         Listener.Start()
@@ -22,8 +24,6 @@ Public Class NetworkTests
     <InlineData(0)>
     Public Sub ClientGetsTheStoredLogThenTheServersReadings(ByVal Stored As Integer)
         Program.Start()
-        Dim Device As Devices.Device = App.SelectedDevice
-        Dim Unit As String = App.LastUnit
         App.SelectedDevice = New Devices.Simulator(New Byte() {})
         Dim Served As New Core.DataStore()
         For Counter As Integer = 1 To Stored
@@ -33,33 +33,26 @@ Public Class NetworkTests
         App.LastFrame = New Devices.Simulator(New Byte() {})
         App.LastUnit = "V"
         Dim Port As Integer = FreePort()
-        Try
-            Using Server As New Network.Server("127.0.0.1", Port), Form As New UI.MainForm()
-                Assert.NotEqual(IntPtr.Zero, Form.Handle)
-                Program.Call(Form, "ConnectNetwork", "127.0.0.1:" & Port)
-                Assert.IsType(Of Connection.Network)(App.Connection)
-                ' The first packet's frame lands in the old store just before the copy replaces it.
-                Assert.True(Program.WaitFor(Function() App.Data IsNot Served AndAlso App.Data.Count = Stored, 5))
-                Assert.Equal(Served.Items.Take(Stored).Select(Function(x) x.UnitValue), App.Data.Items.Select(Function(x) x.UnitValue))
-                Assert.Equal(1, Server.ClientCount)
+        Using Server As New Network.Server("127.0.0.1", Port), Form As New UI.MainForm()
+            Assert.NotEqual(IntPtr.Zero, Form.Handle)
+            Program.Call(Form, "ConnectNetwork", "127.0.0.1:" & Port)
+            Assert.IsType(Of Connection.Network)(App.Connection)
+            ' The first packet's frame lands in the old store just before the copy replaces it.
+            Assert.True(Program.WaitFor(Function() App.Data IsNot Served AndAlso App.Data.Count = Stored, 5))
+            Assert.Equal(Served.Items.Take(Stored).Select(Function(x) x.UnitValue), App.Data.Items.Select(Function(x) x.UnitValue))
+            Assert.Equal(1, Server.ClientCount)
 
-                Server.SendUpdate()
-                Server.SendUpdate()
-                Assert.True(Program.WaitFor(Function() App.Data.Count = Stored + 2, 5))
-                Assert.Equal(Stored + 2, DirectCast(Program.Member(Form, "lvLog"), ListView).Items.Count)
+            Server.SendUpdate()
+            Server.SendUpdate()
+            Assert.True(Program.WaitFor(Function() App.Data.Count = Stored + 2, 5))
+            Assert.Equal(Stored + 2, DirectCast(Program.Member(Form, "lvLog"), ListView).Items.Count)
 
-                ' Disconnecting here is no interrupted link: no message box opens.
-                Dim Forms As Integer = Application.OpenForms.Count
-                Program.Click(Form, "MenuConnectionDisConnect")
-                Assert.Null(App.Connection)
-                Assert.False(Program.WaitFor(Function() Application.OpenForms.Count > Forms, 0.5))
-            End Using
-        Finally
-            App.SelectedDevice = Device
-            App.Data = New Core.DataStore()
-            App.LastFrame = Nothing
-            App.LastUnit = Unit
-        End Try
+            ' Disconnecting here is no interrupted link: no message box opens.
+            Dim Forms As Integer = Application.OpenForms.Count
+            Program.Click(Form, "MenuConnectionDisConnect")
+            Assert.Null(App.Connection)
+            Assert.False(Program.WaitFor(Function() Application.OpenForms.Count > Forms, 0.5))
+        End Using
     End Sub
 
     <Fact>
@@ -85,7 +78,6 @@ Public Class NetworkTests
     <Fact>
     Public Sub MissingSequenceNumbersAreReportedAsLostPackets()
         Program.Start()
-        Dim Device As Devices.Device = App.SelectedDevice
         App.SelectedDevice = New Devices.Simulator(New Byte() {})
         Dim Listener As New TcpListener(IPAddress.Loopback, 0)
         Listener.Start()
@@ -116,7 +108,6 @@ Public Class NetworkTests
             End Using
         Finally
             Listener.Stop()
-            App.SelectedDevice = Device
         End Try
     End Sub
 End Class

@@ -74,31 +74,50 @@ Friend Module Program
 End Module
 
 ''' <summary>
-''' A MainForm (created, not shown) with the Simulator as the selected device, fed readings the
-''' way the connection hands them over; the program's state is put back afterwards.
+''' Keeps the program's global state (selected device, store, last frame and unit) and puts it back
+''' afterwards; each test starts with an empty store.
 ''' </summary>
-Public MustInherit Class SimulatorForm
+Public MustInherit Class AppState
     Implements IDisposable
 
-    Friend ReadOnly Form As TelviZa.UI.MainForm
     Private ReadOnly Device As TelviZa.Devices.Device = TelviZa.App.SelectedDevice
+    Private ReadOnly Data As TelviZa.Core.DataStore = TelviZa.App.Data
+    Private ReadOnly LastFrame As TelviZa.Devices.Device = TelviZa.App.LastFrame
+    Private ReadOnly LastUnit As String = TelviZa.App.LastUnit
+
+    Protected Sub New()
+        TelviZa.App.Data = New TelviZa.Core.DataStore()
+    End Sub
+
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
+        TelviZa.App.SelectedDevice = Device
+        TelviZa.App.Data = Data
+        TelviZa.App.LastFrame = LastFrame
+        TelviZa.App.LastUnit = LastUnit
+    End Sub
+End Class
+
+''' <summary>
+''' A MainForm (created, not shown) with the Simulator as the selected device, fed readings the
+''' way the connection hands them over.
+''' </summary>
+Public MustInherit Class SimulatorForm
+    Inherits AppState
+
+    Friend ReadOnly Form As TelviZa.UI.MainForm
 
     Protected Sub New()
         Program.Start()
         TelviZa.App.SelectedDevice = New TelviZa.Devices.Simulator(New Byte() {})
-        TelviZa.App.Data = New TelviZa.Core.DataStore()
         TelviZa.App.LastFrame = Nothing
         TelviZa.App.LastUnit = "V"
         Form = New TelviZa.UI.MainForm()
         Assert.NotEqual(IntPtr.Zero, Form.Handle)
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         Form.Dispose()
-        TelviZa.App.SelectedDevice = Device
-        TelviZa.App.Data = New TelviZa.Core.DataStore()
-        TelviZa.App.LastFrame = Nothing
-        TelviZa.App.LastUnit = Nothing
+        MyBase.Dispose()
     End Sub
 
     ''' <summary>

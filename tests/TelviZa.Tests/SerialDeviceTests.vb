@@ -10,19 +10,7 @@ Imports TelviZa
 ''' New(Byte()). Reads are separated by "|"; a read is hex bytes, or text when it ends in CR LF.
 ''' </summary>
 Public Class SerialDeviceTests
-    Implements IDisposable
-
-    Private ReadOnly SelectedDevice As Devices.Device = App.SelectedDevice
-    Private ReadOnly Data As Core.DataStore = App.Data
-    Private ReadOnly LastUnit As String = App.LastUnit
-    Private ReadOnly LastFrame As Devices.Device = App.LastFrame
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        App.SelectedDevice = SelectedDevice
-        App.Data = Data
-        App.LastUnit = LastUnit
-        App.LastFrame = LastFrame
-    End Sub
+    Inherits AppState
 
     ''' <summary>
     ''' Frames decoded as Serial decodes them, handed to MainForm as the connection raises them: the
