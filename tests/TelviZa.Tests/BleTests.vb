@@ -11,29 +11,9 @@ Public Class BleTests
     Private Shared ReadOnly MeterAddressBytes As Byte() = {&HBC, &H9A, &H78, &H56, &H34, &H12}
 
     ''' <summary>
-    ''' The program writes the adapter's commands through App.Connection and none of its connections
-    ''' keeps what it writes in-process, so this one records them.
+    ''' The adapter's serial line: the program writes the adapter's commands through App.Connection.
     ''' </summary>
-    Private NotInheritable Class CommandLog
-        Inherits Connection.Connection
-        Friend ReadOnly Sent As New BlockingCollection(Of String)
-
-        Friend Sub New()
-            MyBase.New(Nothing)
-        End Sub
-
-        Protected Overrides Sub DoConnect(ByVal ConnectionString As String)
-        End Sub
-
-        Protected Overrides Sub DoDisconnect()
-        End Sub
-
-        Friend Overrides Sub Write(ByVal Data As Byte())
-            Sent.Add(Hex(Data))
-        End Sub
-    End Class
-
-    Private ReadOnly Port As New CommandLog
+    Private ReadOnly Port As New TestLine
     Private ReadOnly Hal As New halCC2540(0)
     ''' <summary>
     ''' What the adapter layer raised, in order.

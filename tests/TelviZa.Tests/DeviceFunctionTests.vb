@@ -186,26 +186,6 @@ Public Class DeviceFunctionTests
     End Function
 
     ''' <summary>
-    ''' A line whose bytes the test hands to the device itself: connecting and writing do nothing.
-    ''' </summary>
-    Private NotInheritable Class TestLine
-        Inherits TelviZa.Connection.Connection
-
-        Friend Sub New(ByVal Form As Form)
-            MyBase.New(Form)
-        End Sub
-
-        Protected Overrides Sub DoConnect(ByVal ConnectionString As String)
-        End Sub
-
-        Protected Overrides Sub DoDisconnect()
-        End Sub
-
-        Friend Overrides Sub Write(ByVal Data() As Byte)
-        End Sub
-    End Class
-
-    ''' <summary>
     ''' The meter's end of a loopback UDP line to the program's UdpNet: bound to 127.0.0.1:Port
     ''' beside the program's socket and connected to it, so it gets the program's commands; it
     ''' answers those in Replies from a socket on another port.

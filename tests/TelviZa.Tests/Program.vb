@@ -131,3 +131,27 @@ Public MustInherit Class SimulatorForm
         Next
     End Sub
 End Class
+
+''' <summary>
+''' A line whose incoming bytes the test hands over itself: connecting does nothing, and each write
+''' is kept in Sent as hex bytes.
+''' </summary>
+Friend NotInheritable Class TestLine
+    Inherits TelviZa.Connection.Connection
+
+    Friend ReadOnly Sent As New Collections.Concurrent.BlockingCollection(Of String)
+
+    Friend Sub New(Optional ByVal Form As Form = Nothing)
+        MyBase.New(Form)
+    End Sub
+
+    Protected Overrides Sub DoConnect(ByVal ConnectionString As String)
+    End Sub
+
+    Protected Overrides Sub DoDisconnect()
+    End Sub
+
+    Friend Overrides Sub Write(ByVal Data() As Byte)
+        Sent.Add(String.Join(" ", Data.Select(Function(b) b.ToString("X2"))))
+    End Sub
+End Class
