@@ -40,59 +40,51 @@ Public Class DeviceFunctionTests
     <Fact>
     Public Sub SettingsDialogReadsAndWritesIdClockUnitIpAndMac()
         Program.Start()
-        Using Meter As New UdpMeter(), Host As New Form()
-            Dim Dev As TelviZa_4075 = Meter.Connect(Host)
-            Try
-                Meter.Replies("*IDN?") = "TELVIZA PRUEF-UND,TelviZa 4075,40750001,1.00"
-                Meter.Replies("IP?") = "IP:192.168.1.25"
-                Meter.Replies("MAC?") = "MAC:00:1A:2B:3C:4D:5E"
-                Meter.Replies("TIME?") = "SYSTIME:2024-06-15 12:30"
-                Meter.Replies("UNIT?") = "TEMP UNIT=CEL"
-                Meter.Replies("TIME:SET") = "TIME SET OK"
-                Using Dialog As New UI.P4075SettingsDialog()
-                    Program.Call(Dialog, "P4075SettingsDialog_Load", Dialog, EventArgs.Empty)
-                    Assert.Equal({"*IDN?", "IP?", "MAC?", "TIME?", "UNIT?"}, Meter.NextCommands(5))
-                    Assert.Equal("TelviZa Prüf- und Messtechnik GmbH", TextOf(Dialog, "txtManufacturer"))
-                    Assert.Equal("TelviZa 4075|40750001|1.00", TextOf(Dialog, "txtModel") & "|" & TextOf(Dialog, "txtSerial") & "|" & TextOf(Dialog, "txtVersion"))
-                    Assert.Equal(New Date(2024, 6, 15, 12, 30, 0).ToString(App.L("DateTimeFormat"), App.SCul), TextOf(Dialog, "txtClock"))
-                    Assert.Equal("192.168.1.25|00:1A:2B:3C:4D:5E", TextOf(Dialog, "txtIP") & "|" & TextOf(Dialog, "txtMAC"))
-                    Assert.Equal(0, DirectCast(Program.Member(Dialog, "cboDegree"), ComboBox).SelectedIndex)
+        Using Meter As New UdpMeter()
+            Dim Dev As TelviZa_4075 = Meter.Connect()
+            Meter.Replies("*IDN?") = "TELVIZA PRUEF-UND,TelviZa 4075,40750001,1.00"
+            Meter.Replies("IP?") = "IP:192.168.1.25"
+            Meter.Replies("MAC?") = "MAC:00:1A:2B:3C:4D:5E"
+            Meter.Replies("TIME?") = "SYSTIME:2024-06-15 12:30"
+            Meter.Replies("UNIT?") = "TEMP UNIT=CEL"
+            Meter.Replies("TIME:SET") = "TIME SET OK"
+            Using Dialog As New UI.P4075SettingsDialog()
+                Program.Call(Dialog, "P4075SettingsDialog_Load", Dialog, EventArgs.Empty)
+                Assert.Equal({"*IDN?", "IP?", "MAC?", "TIME?", "UNIT?"}, Meter.NextCommands(5))
+                Assert.Equal("TelviZa Prüf- und Messtechnik GmbH", TextOf(Dialog, "txtManufacturer"))
+                Assert.Equal("TelviZa 4075|40750001|1.00", TextOf(Dialog, "txtModel") & "|" & TextOf(Dialog, "txtSerial") & "|" & TextOf(Dialog, "txtVersion"))
+                Assert.Equal(New Date(2024, 6, 15, 12, 30, 0).ToString(App.L("DateTimeFormat"), App.SCul), TextOf(Dialog, "txtClock"))
+                Assert.Equal("192.168.1.25|00:1A:2B:3C:4D:5E", TextOf(Dialog, "txtIP") & "|" & TextOf(Dialog, "txtMAC"))
+                Assert.Equal(0, DirectCast(Program.Member(Dialog, "cboDegree"), ComboBox).SelectedIndex)
 
-                    Dev.Time = New Date(2024, 6, 15, 13, 45, 10)
-                    Assert.Equal("TIME:SET 2024-06-15-13-45", Meter.NextCommand())
+                Dev.Time = New Date(2024, 6, 15, 13, 45, 10)
+                Assert.Equal("TIME:SET 2024-06-15-13-45", Meter.NextCommand())
 
-                    DirectCast(Program.Member(Dialog, "txtIP"), TextBox).Text = "192.168.1.77"
-                    DirectCast(Program.Member(Dialog, "txtMAC"), TextBox).Text = "00:1A:2B:3C:4D:77"
-                    DirectCast(Program.Member(Dialog, "cboDegree"), ComboBox).SelectedIndex = 1
-                    Program.Call(Dialog, "OnOk")
-                    Assert.Equal({"MAC?", "IP?", "UNIT?", "MAC:SET 00.1A.2B.3C.4D.77", "IP:SET 192.168.1.77", "UNIT:F"}, Meter.NextCommands(6))
-                    Assert.False(App.Connection.IsConnected)
-                End Using
-            Finally
-                Meter.Disconnect()
-            End Try
+                DirectCast(Program.Member(Dialog, "txtIP"), TextBox).Text = "192.168.1.77"
+                DirectCast(Program.Member(Dialog, "txtMAC"), TextBox).Text = "00:1A:2B:3C:4D:77"
+                DirectCast(Program.Member(Dialog, "cboDegree"), ComboBox).SelectedIndex = 1
+                Program.Call(Dialog, "OnOk")
+                Assert.Equal({"MAC?", "IP?", "UNIT?", "MAC:SET 00.1A.2B.3C.4D.77", "IP:SET 192.168.1.77", "UNIT:F"}, Meter.NextCommands(6))
+                Assert.False(App.Connection.IsConnected)
+            End Using
         End Using
     End Sub
 
     <Fact>
     Public Sub LoggingIsSetStartedAndStoppedWithTheMetersAcknowledgements()
         Program.Start()
-        Using Meter As New UdpMeter(), Host As New Form()
-            Dim Dev As TelviZa_4075 = Meter.Connect(Host)
-            Try
-                Meter.Replies("MMEM:USB") = "USBdisk Logger set OK"
-                Meter.Replies("MMEM:START") = "Logger Start"
-                Meter.Replies("MEM:STOP") = "Logger Stop"
-                Dev.LoggingConfig = New TelviZa_4075.LogInfo With {.Target = TelviZa_4075.LoggingTarget.ExternalUSB, .Samples = 31424, .Interval = 5}
-                Dev.StartLog(False)
-                Dev.StopLog(True)
-                Assert.Equal({"MMEM:USB 31424,5", "MMEM:START", "MEM:STOP"}, Meter.NextCommands(3))
+        Using Meter As New UdpMeter()
+            Dim Dev As TelviZa_4075 = Meter.Connect()
+            Meter.Replies("MMEM:USB") = "USBdisk Logger set OK"
+            Meter.Replies("MMEM:START") = "Logger Start"
+            Meter.Replies("MEM:STOP") = "Logger Stop"
+            Dev.LoggingConfig = New TelviZa_4075.LogInfo With {.Target = TelviZa_4075.LoggingTarget.ExternalUSB, .Samples = 31424, .Interval = 5}
+            Dev.StartLog(False)
+            Dev.StopLog(True)
+            Assert.Equal({"MMEM:USB 31424,5", "MMEM:START", "MEM:STOP"}, Meter.NextCommands(3))
 
-                Meter.Replies("MEM:START") = "Logger Stop"
-                Assert.Throws(Of UnknownDataException)(Sub() Dev.StartLog(True))
-            Finally
-                Meter.Disconnect()
-            End Try
+            Meter.Replies("MEM:START") = "Logger Stop"
+            Assert.Throws(Of UnknownDataException)(Sub() Dev.StartLog(True))
         End Using
     End Sub
 
@@ -188,7 +180,8 @@ Public Class DeviceFunctionTests
     ''' <summary>
     ''' The meter's end of a loopback UDP line to the program's UdpNet: bound to 127.0.0.1:Port
     ''' beside the program's socket and connected to it, so it gets the program's commands; it
-    ''' answers those in Replies from a socket on another port.
+    ''' answers those in Replies from a socket on another port. Disposing it ends the program's
+    ''' connection.
     ''' </summary>
     Private NotInheritable Class UdpMeter
         Implements IDisposable
@@ -199,6 +192,7 @@ Public Class DeviceFunctionTests
         Private ReadOnly Listener As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
         Private ReadOnly Sender As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
         Private ReadOnly Peer As New IPEndPoint(IPAddress.Loopback, Port)
+        Private ReadOnly Host As New Form()
 
         Friend Sub New()
             Listener.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
@@ -212,7 +206,7 @@ Public Class DeviceFunctionTests
         ''' <summary>
         ''' Selects a 4075 and connects the program to this meter over UdpNet.
         ''' </summary>
-        Friend Function Connect(ByVal Host As Form) As TelviZa_4075
+        Friend Function Connect() As TelviZa_4075
             Dim Dev As New TelviZa_4075(New Byte() {})
             App.SelectedDevice = Dev
             App.Connection = New TelviZa.Connection.UdpNet(Host)
@@ -220,11 +214,6 @@ Public Class DeviceFunctionTests
             Assert.Equal("READ:GOON", NextCommand())
             Return Dev
         End Function
-
-        Friend Sub Disconnect()
-            App.Connection.Dispose()
-            App.Connection = Nothing
-        End Sub
 
         Private Sub Listen()
             Dim Buffer(1499) As Byte
@@ -255,8 +244,11 @@ Public Class DeviceFunctionTests
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
+            If App.Connection IsNot Nothing Then App.Connection.Dispose()
+            App.Connection = Nothing
             Listener.Close()
             Sender.Close()
+            Host.Dispose()
         End Sub
     End Class
 End Class
