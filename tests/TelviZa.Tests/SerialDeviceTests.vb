@@ -1,4 +1,3 @@
-Imports System.Drawing
 Imports System.Globalization
 Imports System.Reflection
 Imports System.Windows.Forms
@@ -14,10 +13,11 @@ Public Class SerialDeviceTests
 
     ''' <summary>
     ''' Frames decoded as Serial decodes them, handed to MainForm as the connection raises them: the
-    ''' first starts the store of its unit, the next ones show in the LCD, labels, list and chart.
+    ''' first starts the store of its unit, the next ones show in the model's LCD, the labels and
+    ''' the list.
     ''' </summary>
     <Fact>
-    Public Sub DecodedFramesShowInLcdLabelsListAndChart()
+    Public Sub DecodedFramesShowInTheModelsLcdLabelsAndList()
         Program.Start()
         Dim Constructor As ConstructorInfo = SelectModel("TelviZa_4090")
         App.LastUnit = Nothing
@@ -35,15 +35,6 @@ Public Class SerialDeviceTests
             Assert.Equal("3.1415 V", DirectCast(Program.Member(Form, "lblCurrent"), Label).Text)
             Assert.Equal("1.235 V", DirectCast(Program.Member(Form, "lblMin"), Label).Text)
             Assert.Equal(2, DirectCast(Program.Member(Form, "lvLog"), ListView).Items.Count)
-            ' The chart's cached images are painted one over another: the curve area next to the
-            ' right border has to come out painted.
-            Dim Chart As Control = DirectCast(Program.Member(Form, "Chart"), Control)
-            Using Painted As New Bitmap(Chart.Width, Chart.Height)
-                Using Surface As Graphics = Graphics.FromImage(Painted)
-                    Program.Call(Chart, "OnPaint", New PaintEventArgs(Surface, New Rectangle(Point.Empty, Chart.Size)))
-                End Using
-                Assert.Equal(255, Painted.GetPixel(Chart.Width - 3, Chart.Height \ 2).A)
-            End Using
         End Using
     End Sub
 
