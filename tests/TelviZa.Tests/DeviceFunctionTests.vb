@@ -90,16 +90,15 @@ Public Class DeviceFunctionTests
 
     ''' <summary>
     ''' Chunks as they arrive ("|" splits them, "\n" is the CRLF that ends a line), decoded by
-    ''' PreProcessData and the frame constructor as a connection does.
+    ''' PreProcessData and the frame constructor as a connection does, with the AC/DC flag. The
+    ''' 4075's sample lines and its rejected line are in SerialDeviceTests.
     ''' </summary>
     <Theory>
     <InlineData("+1.23|45 V DC\n", "1.2345 V DC")>
-    <InlineData("-0.012345 mV DC\n", "-12.345 mV DC")>
     <InlineData("M +230.01 V AC\n|S +5|0.00 Hz\n", "230.01 V AC / 50 Hz")>
     <InlineData("+4700 pF CAP\n", "4.7 nF")>
     <InlineData("+74.1 FER TCK\n", "74.1 °F")>
     <InlineData("+0.5123 V\n", "0.5123 V")>
-    <InlineData("+1.234 V XX\n", "rejected")>
     Public Sub ReadingLinesDecode(ByVal Chunks As String, ByVal Expected As String)
         Program.Start()
         Dim Dev As New TelviZa_4075(New Byte() {})
@@ -107,10 +106,6 @@ Public Class DeviceFunctionTests
         For Each Chunk As String In Chunks.Replace("\n", vbCrLf).Split("|"c)
             Frame = Dev.PreProcessData(System.Text.Encoding.GetEncoding("iso-8859-1").GetBytes(Chunk))
         Next
-        If Expected = "rejected" Then
-            Assert.Throws(Of UnknownDataException)(Function() New TelviZa_4075(Frame))
-            Return
-        End If
         Dim Reading As New TelviZa_4075(Frame)
         Dim P As SampleData = Reading.Primary
         Dim Shown As String = String.Format(App.ICul, "{0} {1}{2}{3}", Math.Round(P.Value, 6), If(P.Range, "").Trim(), P.Unit, If(Reading.AC, " AC", If(Reading.DC, " DC", "")))
