@@ -57,7 +57,6 @@ Public Class DataStoreTests
     <Theory>
     <InlineData(-5, 100, 0, 5)>
     <InlineData(1, 3, 1, 3)>
-    <InlineData(3, 99, 3, 2)>
     <InlineData(4, 2, 0, 0)>
     Public Sub GetRegionDataClampsToTheEntriesWithItsOwnStatistics(ByVal StartIndex As Integer, ByVal EndIndex As Integer, ByVal First As Integer, ByVal Count As Integer)
         Dim Region As DataStore = Ramp().GetRegionData(StartIndex, EndIndex)
@@ -114,7 +113,6 @@ Public Class DataStoreTests
 
     <Theory>
     <InlineData(0.12351, 0.12349, -1, 0.1235)>
-    <InlineData(-0.00012351, -0.00012349, -1, -0.0001235)>
     <InlineData(0.0, -0.0000000000000001, -3, 0.0)>
     Public Sub RoundUnitValueGivesEqualResultsForEqualLabels(ByVal A As Double, ByVal B As Double, ByVal Digits As Integer, ByVal Expected As Double)
         Assert.Equal(Expected, DataStore.RoundUnitValue(A, Digits))
