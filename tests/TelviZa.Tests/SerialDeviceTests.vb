@@ -6,7 +6,8 @@ Imports TelviZa
 ''' <summary>
 ''' Each model's decoder as Serial.HandleDataReceived drives it: every read goes through
 ''' PreProcessData of App.SelectedDevice, and what that returns through the model's public
-''' New(Byte()). Reads are separated by "|"; a read is hex bytes, or text when it ends in CR LF.
+''' New(Byte()). Reads are separated by "|"; a read is hex bytes ("N*" in front repeats them N
+''' times), or text when it ends in CR LF.
 ''' </summary>
 Public Class SerialDeviceTests
     Inherits AppState
@@ -41,7 +42,8 @@ Public Class SerialDeviceTests
     ''' <summary>
     ''' The sample frames of each model. Second rows: a 3440 BT3 frame read together with the next
     ''' frame's first byte; a 4075 resistance above the continuity limit; a 1670 frame whose tail
-    ''' byte is D5, read together with the next frame.
+    ''' byte is D5, read together with the next frame. The 8005 decodes once it holds more than 206
+    ''' bytes, all its messages merged into one reading.
     ''' </summary>
     <Theory>
     <InlineData("TelviZa_2025", "2B 31 32 33 34 20 31 30 00 00 80 00 0D 0A|2D 30 35 36 37 20 32 10 00 40 80 00 0D 0A|2B 30 31 32 33 20 32 20 00 20 20 00 0D 0A", "1.234 V|-5.67 mV|1.23 kΩ")>
@@ -63,6 +65,7 @@ Public Class SerialDeviceTests
     <InlineData("TelviZa_3445", "D5 F0 00 00 02 04 03 02 01 03 01 00 00 50 00 0D", "1.234 V")>
     <InlineData("TelviZa_1670", "D5 00 00 11 00 00 00 00 00 02 21 FA 0A BC 9E 4E 00 00 00 00 7F 00", "1.234 V")>
     <InlineData("TelviZa_1670", "D5 00 00 11 00 00 00 00 00 02 21 FA 0A BC 9E 4E 00 00 00 00 7F D5 D5 00 00 11 00 00 00 00 00 02 21 FA 0A BC 9E 4E 00 00 00 00 7F 00|D5 00 00 11 00 00 00 00 00 02 21 FA 0A BC 9E 4E 00 00 00 00 7F 00", "1.234 V|1.234 V")>
+    <InlineData("TelviZa_8005", "18*A5 1B A5 02 A5 30 A5 0D 06 54 00 0B|18*A5 1C A5 03 A5 4C A5 0D 09 12 00 0B", "65.4 dBA|91.2 dBC")>
     Public Sub SampleFramesGiveTheirReadings(ByVal Model As String, ByVal Reads As String, ByVal Readings As String)
         Assert.Equal(Readings.Split("|"c), Receive(SelectModel(Model), Reads))
     End Sub
@@ -110,10 +113,12 @@ Public Class SerialDeviceTests
     End Function
 
     ''' <summary>
-    ''' Text when the read ends in CR LF, else hex bytes.
+    ''' Text when the read ends in CR LF, else hex bytes, repeated when "N*" stands in front.
     ''' </summary>
     Private Shared Function Bytes(ByVal Read As String) As Byte()
         If Read.EndsWith(vbCrLf) Then Return System.Text.Encoding.ASCII.GetBytes(Read)
+        Dim Times As String() = Read.Split("*"c)
+        If Times.Length = 2 Then Return Enumerable.Repeat(Bytes(Times(1)), CInt(Times(0))).SelectMany(Function(b) b).ToArray()
         Return Read.Split(" "c).Select(Function(x) Convert.ToByte(x, 16)).ToArray()
     End Function
 
