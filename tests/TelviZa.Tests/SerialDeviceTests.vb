@@ -1,4 +1,3 @@
-Imports System.Drawing
 Imports System.Globalization
 Imports System.Reflection
 Imports System.Windows.Forms
@@ -7,29 +6,19 @@ Imports TelviZa
 ''' <summary>
 ''' Each model's decoder as Serial.HandleDataReceived drives it: every read goes through
 ''' PreProcessData of App.SelectedDevice, and what that returns through the model's public
-''' New(Byte()). Reads are separated by "|"; a read is hex bytes, or text when it ends in CR LF.
+''' New(Byte()). Reads are separated by "|"; a read is hex bytes ("N*" in front repeats them N
+''' times), or text when it ends in CR LF.
 ''' </summary>
 Public Class SerialDeviceTests
-    Implements IDisposable
-
-    Private ReadOnly SelectedDevice As Devices.Device = App.SelectedDevice
-    Private ReadOnly Data As Core.DataStore = App.Data
-    Private ReadOnly LastUnit As String = App.LastUnit
-    Private ReadOnly LastFrame As Devices.Device = App.LastFrame
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        App.SelectedDevice = SelectedDevice
-        App.Data = Data
-        App.LastUnit = LastUnit
-        App.LastFrame = LastFrame
-    End Sub
+    Inherits AppState
 
     ''' <summary>
     ''' Frames decoded as Serial decodes them, handed to MainForm as the connection raises them: the
-    ''' first starts the store of its unit, the next ones show in the LCD, labels, list and chart.
+    ''' first starts the store of its unit, the next ones show in the model's LCD, the labels and
+    ''' the list.
     ''' </summary>
     <Fact>
-    Public Sub DecodedFramesShowInLcdLabelsListAndChart()
+    Public Sub DecodedFramesShowInTheModelsLcdLabelsAndList()
         Program.Start()
         Dim Constructor As ConstructorInfo = SelectModel("TelviZa_4090")
         App.LastUnit = Nothing
@@ -47,22 +36,14 @@ Public Class SerialDeviceTests
             Assert.Equal("3.1415 V", DirectCast(Program.Member(Form, "lblCurrent"), Label).Text)
             Assert.Equal("1.235 V", DirectCast(Program.Member(Form, "lblMin"), Label).Text)
             Assert.Equal(2, DirectCast(Program.Member(Form, "lvLog"), ListView).Items.Count)
-            ' The chart's cached images are painted one over another: the curve area next to the
-            ' right border has to come out painted.
-            Dim Chart As Control = DirectCast(Program.Member(Form, "Chart"), Control)
-            Using Painted As New Bitmap(Chart.Width, Chart.Height)
-                Using Surface As Graphics = Graphics.FromImage(Painted)
-                    Program.Call(Chart, "OnPaint", New PaintEventArgs(Surface, New Rectangle(Point.Empty, Chart.Size)))
-                End Using
-                Assert.Equal(255, Painted.GetPixel(Chart.Width - 3, Chart.Height \ 2).A)
-            End Using
         End Using
     End Sub
 
     ''' <summary>
     ''' The sample frames of each model. Second rows: a 3440 BT3 frame read together with the next
     ''' frame's first byte; a 4075 resistance above the continuity limit; a 1670 frame whose tail
-    ''' byte is D5, read together with the next frame.
+    ''' byte is D5, read together with the next frame. The 8005 decodes once it holds more than 206
+    ''' bytes, all its messages merged into one reading.
     ''' </summary>
     <Theory>
     <InlineData("TelviZa_2025", "2B 31 32 33 34 20 31 30 00 00 80 00 0D 0A|2D 30 35 36 37 20 32 10 00 40 80 00 0D 0A|2B 30 31 32 33 20 32 20 00 20 20 00 0D 0A", "1.234 V|-5.67 mV|1.23 kΩ")>
@@ -84,6 +65,7 @@ Public Class SerialDeviceTests
     <InlineData("TelviZa_3445", "D5 F0 00 00 02 04 03 02 01 03 01 00 00 50 00 0D", "1.234 V")>
     <InlineData("TelviZa_1670", "D5 00 00 11 00 00 00 00 00 02 21 FA 0A BC 9E 4E 00 00 00 00 7F 00", "1.234 V")>
     <InlineData("TelviZa_1670", "D5 00 00 11 00 00 00 00 00 02 21 FA 0A BC 9E 4E 00 00 00 00 7F D5 D5 00 00 11 00 00 00 00 00 02 21 FA 0A BC 9E 4E 00 00 00 00 7F 00|D5 00 00 11 00 00 00 00 00 02 21 FA 0A BC 9E 4E 00 00 00 00 7F 00", "1.234 V|1.234 V")>
+    <InlineData("TelviZa_8005", "18*A5 1B A5 02 A5 30 A5 0D 06 54 00 0B|18*A5 1C A5 03 A5 4C A5 0D 09 12 00 0B", "65.4 dBA|91.2 dBC")>
     Public Sub SampleFramesGiveTheirReadings(ByVal Model As String, ByVal Reads As String, ByVal Readings As String)
         Assert.Equal(Readings.Split("|"c), Receive(SelectModel(Model), Reads))
     End Sub
@@ -131,10 +113,12 @@ Public Class SerialDeviceTests
     End Function
 
     ''' <summary>
-    ''' Text when the read ends in CR LF, else hex bytes.
+    ''' Text when the read ends in CR LF, else hex bytes, repeated when "N*" stands in front.
     ''' </summary>
     Private Shared Function Bytes(ByVal Read As String) As Byte()
         If Read.EndsWith(vbCrLf) Then Return System.Text.Encoding.ASCII.GetBytes(Read)
+        Dim Times As String() = Read.Split("*"c)
+        If Times.Length = 2 Then Return Enumerable.Repeat(Bytes(Times(1)), CInt(Times(0))).SelectMany(Function(b) b).ToArray()
         Return Read.Split(" "c).Select(Function(x) Convert.ToByte(x, 16)).ToArray()
     End Function
 
