@@ -286,9 +286,11 @@ Public NotInheritable Class TelviZa_8005
                         'Clean the buffer from unused bytes
                         Buffer.RemoveRange(0, Index)
                         'Go back to the first while loop
-                        Exit For
+                        Continue Do
                     End If
                 Next
+                ' No start byte in the buffer: none of its bytes can be used.
+                Buffer.Clear()
             Loop
         End SyncLock
     End Sub

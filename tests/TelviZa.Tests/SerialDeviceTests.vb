@@ -91,6 +91,7 @@ Public Class SerialDeviceTests
     <InlineData("TelviZa_3442", "D5 F0 00 00 02 05 04 03 02 01 03 0F 00 00 50 0D", True, "D5 F0 00 00 02 05 04 03 02 01 03 01 00 00 50 0D", "1.2345 V")>
     <InlineData("TelviZa_3445", "D5 F0 00 00 02 04 03 02 01 03 0F 00 00 50 00 0D", True, "D5 F0 00 00 02 04 03 02 01 03 01 00 00 50 00 0D", "1.234 V")>
     <InlineData("TelviZa_1670", "D5 00 00 11 00 00 00 00 00 02 21 FA 0A BC 9E 4E 00 00 00 00 FD 00", True, "D5 00 00 11 00 00 00 00 00 02 21 FA 0A BC 9E 4E 00 00 00 00 7F 00", "1.234 V")>
+    <InlineData("TelviZa_8005", "210*00", False, "18*A5 1B A5 02 A5 30 A5 0D 06 54 00 0B", "65.4 dBA")>
     Public Sub MalformedFrameIsRejectedAndTheNextDecodes(ByVal Model As String, ByVal Bad As String, ByVal AsUnknownData As Boolean, ByVal Good As String, ByVal Reading As String)
         Dim Constructor As ConstructorInfo = SelectModel(Model)
         If AsUnknownData Then
