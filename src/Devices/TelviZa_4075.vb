@@ -145,6 +145,7 @@ Public NotInheritable Class TelviZa_4075
 
     Public Overrides Function CreateRemoteControlMenu() As MenuItem
         Dim RemoteControlMenu As New MenuItem
+        AddHandler RemoteControlMenu.Popup, AddressOf MenuRCMeasure_Popup
 
         RemoteControlMenu.Text = App.L("MainForm.Menu.Function.RemoteControl")
         RemoteControlMenu.MenuItems.AddRange(New MenuItem() {
@@ -1185,9 +1186,10 @@ Public NotInheritable Class TelviZa_4075
             Return True
         Else
             Dim Modellist() As String = {"TelviZa 4075", "TelviZa", "4075"}
+            Dim Model As String = Me.ID.Model
 
             For Each Modelname As String In Modellist
-                If String.Equals(Modelname, Me.ID.Model, StringComparison.InvariantCultureIgnoreCase) Then
+                If String.Equals(Modelname, Model, StringComparison.InvariantCultureIgnoreCase) Then
                     Return True
                 End If
             Next

@@ -773,6 +773,7 @@ Namespace UI
         ''' </summary>
         Private Sub btnTrigger_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnTrigger.Click
             App.Data.AddEntry(App.LastFrame)
+            UpdateLabels(App.LastFrame)
             UpdateListView(App.LastFrame, DateTime.Now)
             Chart.Update()
             If App.Server IsNot Nothing Then App.Server.SendUpdate()
@@ -1217,9 +1218,8 @@ Namespace UI
                                 'Whoops'
                                 Throw New App.DeveloperOutOfCoffeeException("Whoops! Unsupported file type selected!")
                         End Select
-
+                        UnsavedData = False
                     End If
-                    UnsavedData = False
                 Catch ex As Exception
                     MsgBox(String.Format(App.L("MainForm.Error.SaveFile"), ex.Message), MsgBoxStyle.Critical)
                 End Try

@@ -14,26 +14,6 @@ Public Class AdvancedTests
         Return App.Data.Items.Select(Function(x) x.UnitValue).ToArray()
     End Function
 
-    ''' <summary>
-    ''' Runs Action and answers each modal window it opens with OK, after Fill has set the window
-    ''' up. Returns how many windows were answered.
-    ''' </summary>
-    Private Shared Function Answer(ByVal Action As Action, Optional ByVal Fill As Action(Of Form) = Nothing) As Integer
-        Dim Count As Integer
-        Using T As New Timer With {.Interval = 50}
-            AddHandler T.Tick, Sub()
-                                   Dim Open As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Modal AndAlso f.DialogResult = DialogResult.None)
-                                   If Open Is Nothing Then Return
-                                   If Fill IsNot Nothing Then Fill(Open)
-                                   Open.DialogResult = DialogResult.OK
-                                   Count += 1
-                               End Sub
-            T.Start()
-            Action()
-        End Using
-        Return Count
-    End Function
-
     Private Sub Popup()
         Program.Call(Form, "MenuAdvanced_Popup", Nothing, EventArgs.Empty)
     End Sub
@@ -47,6 +27,7 @@ Public Class AdvancedTests
 
         Program.Call(Form, "btnTrigger_Click", Nothing, EventArgs.Empty)
         Assert.Equal({0.7}, Logged())
+        Assert.Equal(DataStore.UnitValueToString(0.7, "V", -3), DirectCast(Program.Member(Form, "lblMin"), Label).Text)
     End Sub
 
     <Theory>

@@ -23,6 +23,11 @@ Public Class DeviceFunctionTests
 
             DirectCast(Program.Member(Dev, "MenuRCMeasTempK"), MenuItem).PerformClick()
             Assert.Equal("CONF:TCK", Meter.NextCommand())
+            ' Opening the remote control menu asks the meter's function and checks its item.
+            Meter.Replies("CONFIG?") = "Thermocouple K type"
+            Program.Call(DirectCast(Program.Member(Form, "MenuFunction"), MenuItem).MenuItems(0), "OnPopup", EventArgs.Empty)
+            Assert.Equal("CONFIG?", Meter.NextCommand())
+            Assert.True(DirectCast(Program.Member(Dev, "MenuRCMeasTempK"), MenuItem).Checked)
             Meter.Send("+23.4 CEL TCK")
             Meter.Send("+23.5 CEL TCK")
             Assert.True(Program.WaitFor(Function() App.Data.Count > 0 AndAlso App.Data(App.Data.Count - 1).UnitValue = 23.5))
@@ -31,6 +36,26 @@ Public Class DeviceFunctionTests
             Program.Click(Form, "MenuConnectionDisConnect")
             Assert.Null(App.Connection)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' A serial 4075 that does not answer is asked its identity once, and refused after one
+    ''' message.
+    ''' </summary>
+    <Fact>
+    Public Sub SilentMeterIsAskedItsIdentityOnceAndRefused()
+        Program.Start()
+        Dim Dev As New TelviZa_4075(New Byte() {})
+        Dim Line As New TestLine()
+        App.Connection = Line
+        Try
+            Dim Valid As Boolean = True
+            Assert.Equal(1, Answer(Sub() Valid = Dev.ValidateDevice()))
+            Assert.False(Valid)
+            Assert.Equal({"2A 49 44 4E 3F 0D 0A"}, Line.Sent.ToArray())
+        Finally
+            App.Connection = Nothing
+        End Try
     End Sub
 
     ''' <summary>

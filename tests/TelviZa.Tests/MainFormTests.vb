@@ -25,4 +25,14 @@ Public Class MainFormTests
         Program.WaitFor(Function() False, 1.2)
         Assert.Equal(Count, App.Data.Count)
     End Sub
+
+    ''' <summary>
+    ''' A cancelled Save as leaves the readings unsaved, so Exit still asks about them.
+    ''' </summary>
+    <Fact>
+    Public Sub CancelledSaveAsLeavesTheReadingsUnsaved()
+        Feed(0.5)
+        Assert.Equal(1, Answer(Sub() Program.Click(Form, "MenuFileSave"), Sub(f) f.DialogResult = DialogResult.Cancel))
+        Assert.True(CBool(Program.Member(Form, "UnsavedData")))
+    End Sub
 End Class

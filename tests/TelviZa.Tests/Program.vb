@@ -61,6 +61,26 @@ Friend Module Program
     End Sub
 
     ''' <summary>
+    ''' Runs Action and answers each modal window it opens with OK, after Fill has set the window
+    ''' up (or answered it itself). Returns how many windows were answered.
+    ''' </summary>
+    Friend Function Answer(ByVal Action As Action, Optional ByVal Fill As Action(Of Form) = Nothing) As Integer
+        Dim Count As Integer
+        Using T As New Timer With {.Interval = 50}
+            AddHandler T.Tick, Sub()
+                                   Dim Open As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Modal AndAlso f.DialogResult = DialogResult.None)
+                                   If Open Is Nothing Then Return
+                                   If Fill IsNot Nothing Then Fill(Open)
+                                   If Open.DialogResult = DialogResult.None Then Open.DialogResult = DialogResult.OK
+                                   Count += 1
+                               End Sub
+            T.Start()
+            Action()
+        End Using
+        Return Count
+    End Function
+
+    ''' <summary>
     ''' Runs the message loop until the condition holds or the time is up.
     ''' </summary>
     Friend Function WaitFor(ByVal Condition As Func(Of Boolean), Optional ByVal Seconds As Double = 10) As Boolean

@@ -105,6 +105,19 @@ Public Class SerialDeviceTests
     End Sub
 
     ''' <summary>
+    ''' A 3440 BT3 reading in the frame's milliamperes keeps its value in amperes for the
+    ''' statistics and the chart.
+    ''' </summary>
+    <Fact>
+    Public Sub PrefixedBt3ReadingGivesItsValueInBaseUnits()
+        Dim Constructor As ConstructorInfo = SelectModel("TelviZa_3440_BT3")
+        Dim Frame() As Byte = App.SelectedDevice.PreProcessData(Bytes("A0 80 08 00 E3 A5 BB C1 00 00 70 42 36 30 6D 41 00 24 06 15 12 30 45 00 00 00 A1"))
+        Dim Meter As Devices.Device = DirectCast(Constructor.Invoke({Frame}), Devices.Device)
+        Assert.Equal("m", Meter.Primary.Range)
+        Assert.Equal(-0.023456, Meter.Primary.UnitValue, 6)
+    End Sub
+
+    ''' <summary>
     ''' Selects the model as the device dialog does and returns the frame constructor Serial uses.
     ''' </summary>
     Private Shared Function SelectModel(ByVal Model As String) As ConstructorInfo
