@@ -119,23 +119,23 @@ Class ReportView
         Data.Add("Name", txtName.Text)
         Data.Add("E-Mail", txtEmail.Text)
 
+        Dim s As String = String.Empty
         Try
             ' The button stays disabled during the upload to block repeat sends. Finally
             ' re-enables it even if SendForm throws.
             btnSend.Enabled = False
-            Dim s As String = Online.SendForm(Data, New Uri("https://reports.example/test49576.php"))
-            ' Success is judged only by the response text containing "200 OK".
-            If s.Contains("200 OK") Then
-                MessageBox.Show(App.L("TroubleshootDialog.Steps.6.SendReport.Success.Message"), App.L("TroubleshootDialog.Steps.6.SendReport.Success.Header"), MessageBoxButtons.OK, MessageBoxIcon.Information)
-            Else
-                MessageBox.Show(App.L("TroubleshootDialog.Steps.6.SendReport.Error.Message"), App.L("TroubleshootDialog.Steps.6.SendReport.Error.Header"), MessageBoxButtons.OK, MessageBoxIcon.Error)
-            End If
+            s = Online.SendForm(Data, New Uri("https://reports.example/test49576.php"))
         Catch ex As Net.WebException
             ' SendForm lets a server it cannot reach throw; that is a failed send too.
-            MessageBox.Show(App.L("TroubleshootDialog.Steps.6.SendReport.Error.Message"), App.L("TroubleshootDialog.Steps.6.SendReport.Error.Header"), MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
             btnSend.Enabled = True
         End Try
+        ' Success is judged only by the response text containing "200 OK".
+        If s.Contains("200 OK") Then
+            MessageBox.Show(App.L("TroubleshootDialog.Steps.6.SendReport.Success.Message"), App.L("TroubleshootDialog.Steps.6.SendReport.Success.Header"), MessageBoxButtons.OK, MessageBoxIcon.Information)
+        Else
+            MessageBox.Show(App.L("TroubleshootDialog.Steps.6.SendReport.Error.Message"), App.L("TroubleshootDialog.Steps.6.SendReport.Error.Header"), MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End If
     End Sub
 End Class
 End Namespace

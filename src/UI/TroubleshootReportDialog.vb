@@ -167,8 +167,10 @@ Class TroubleshootReportDialog : Inherits DialogBase
 	End Sub
 
 	Private Sub UpdateView(ByRef View As UserControl)
-		' The group box shows exactly one view at a time.
-		grpbxControls.Controls.Clear()
+		' The group box shows exactly one view at a time; the view it replaces is disposed.
+		For Each Old As Control In grpbxControls.Controls.Cast(Of Control)().ToArray()
+			Old.Dispose()
+		Next
 		grpbxControls.Controls.Add(View)
 	End Sub
 
@@ -251,16 +253,18 @@ Class TroubleshootReportDialog : Inherits DialogBase
 		Core.TroubleshootReportModule.Reset()
 		Core.TroubleshootReportModule.Start()
 	End Sub
-	Private Sub Finished()
-		' A closed dialog stays subscribed and leaves the next run's report to the open one.
-		If IsDisposed Then Return
+	Private Sub Finished(sender As Object, e As EventArgs)
 		' The report and the state machine are touched only on the UI thread.
 		If Me.InvokeRequired Then
-			Me.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf Finished))
+			Me.Invoke(New EventHandler(AddressOf Finished), sender, e)
 		Else
 			Report = Core.TroubleshootReportModule.Report
 			StateController.StepForward()
 		End If
+	End Sub
+	Protected Overrides Sub Dispose(disposing As Boolean)
+		RemoveHandler Core.TroubleshootReportModule.ReportCreated, AddressOf Finished
+		MyBase.Dispose(disposing)
 	End Sub
 	Protected Overrides Sub DialogBase_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Shown
 		' Gives Next the keyboard focus so that Enter activates it.
@@ -330,8 +334,6 @@ Public Class ProgressView : Inherits UserControl
 	End Sub
 
 	Private Sub TroubleshootReportModule_OnTimerTick(sender As Object, args As Core.TroubleshootReportModule.TimerCurrentTickCountEvent)
-		' A view closed with its dialog stays subscribed; it must not stop the ticks reaching the next one.
-		If IsDisposed Then Return
 		' Tick events may arrive on another thread and are re-invoked on the UI thread with the
 		' same arguments.
 		If Me.InvokeRequired Then
@@ -341,6 +343,11 @@ Public Class ProgressView : Inherits UserControl
 			' CurrentTickCount must stay between 0 and 20.
 			pbProgress.Value = pbProgress.Maximum - args.CurrentTickCount
 		End If
+	End Sub
+
+	Protected Overrides Sub Dispose(disposing As Boolean)
+		RemoveHandler Core.TroubleshootReportModule.TimerTick, AddressOf TroubleshootReportModule_OnTimerTick
+		MyBase.Dispose(disposing)
 	End Sub
 
 	Private WithEvents pbProgress As New ProgressBar()

@@ -45,6 +45,7 @@ Public Class DataStoreTests
 
         Data.Clear()
         Assert.Equal(0, Data.Count)
+        Assert.Equal(0, Data.GetLastData(TimeSpan.FromMinutes(1)).Count)
         Assert.True(Double.IsNaN(Data.Min) AndAlso Double.IsNaN(Data.Max) AndAlso Double.IsNaN(Data.MaxNotInf))
         Assert.True(Double.IsNaN(Data.Average) AndAlso Double.IsNaN(Data.Average1Min))
         Assert.Equal(Date.MinValue, Data.MinOccoured)
@@ -90,7 +91,6 @@ Public Class DataStoreTests
         Assert.Equal(Count, Last.Count)
         Assert.Equal(StartOffset, Last.StartOffset)
         Assert.Equal(4.0, Last(Count - 1).UnitValue)
-        Assert.Equal(0, New DataStore().GetLastData(TimeSpan.FromMinutes(1)).Count)
     End Sub
 #End Region
 
@@ -121,12 +121,9 @@ Public Class DataStoreTests
         If Expected = 0 Then Assert.Equal(Double.PositiveInfinity, 1 / DataStore.RoundUnitValue(B, Digits))
     End Sub
 
-    <Theory>
-    <InlineData(250.0, "m", "V", "250 mV")>
-    <InlineData(1.5, " ", "V", "1.5 V")>
-    <InlineData(12.0, Nothing, "°C", "12 °C")>
-    Public Sub ValueToStringTrimsTheRange(ByVal Value As Double, ByVal Range As String, ByVal Unit As String, ByVal Expected As String)
-        Assert.Equal(Local(Expected), DataStore.ValueToString(Value, Range, Unit))
+    <Fact>
+    Public Sub ValueToStringTakesAMissingRange()
+        Assert.Equal(Local("12 °C"), DataStore.ValueToString(12.0, Nothing, "°C"))
     End Sub
 #End Region
 

@@ -9,21 +9,18 @@ Imports System.Windows.Forms
 ''' </summary>
 Friend Module Program
     Private Const AnyMember As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic
-    Private ReadOnly TextsLoaded As Boolean = LoadTexts()
-
-    Private Function LoadTexts() As Boolean
-        Using Stream As IO.Stream = GetType(TelviZa.App).Assembly.GetManifestResourceStream("TelviZa.Application.loc")
-            TelviZa.App.L.Load(Stream)
-        End Using
-        TelviZa.App.L.Language = "en"
-        Return True
-    End Function
+    Private TextsLoaded As Boolean
 
     ''' <summary>
     ''' Loads the texts once; every test that builds a form or a message calls it first.
     ''' </summary>
     Friend Sub Start()
-        Assert.True(TextsLoaded)
+        If TextsLoaded Then Return
+        Using Stream As IO.Stream = GetType(TelviZa.App).Assembly.GetManifestResourceStream("TelviZa.Application.loc")
+            TelviZa.App.L.Load(Stream)
+        End Using
+        TelviZa.App.L.Language = "en"
+        TextsLoaded = True
     End Sub
 
     ''' <summary>
