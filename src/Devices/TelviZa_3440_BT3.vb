@@ -533,7 +533,7 @@ Public Class TelviZa_3440_BT3
 
                 Data.UnitValue = Data.Value
             Case Else
-                Data.UnitValue = If(String.IsNullOrEmpty(Data.Range), Data.Value, AdjustForUnitPrefix(Data.Value, Data.Range))
+                Data.UnitValue = AdjustForUnitPrefix(Data.Value, If(Data.Range, ""))
         End Select
 
         ' ------------ MUL Replace Range
