@@ -60,9 +60,8 @@ Namespace Connection
                 Thread.Sleep(100)
             End While
 
-            halCC2540.stateInit = CC2540.halCC2540.stateInitType.DevInit_GAP_DeviceInit_Done
-            halCC2540.SendGAP_DeviceInit(GAP_DeviceInit)
             halCC2540.stateInit = CC2540.halCC2540.stateInitType.DevInit_GAP_DeviceInit_pending
+            halCC2540.SendGAP_DeviceInit(GAP_DeviceInit)
         End Sub
 
         Friend Overrides Sub HandleDataReceived()

@@ -87,22 +87,19 @@ Namespace Core
       Try
         Dim resp As HttpWebResponse = DirectCast(req.GetResponse(), HttpWebResponse)
         If resp.StatusCode = HttpStatusCode.OK Then
-          Dim bar As Byte() = New Byte(CInt(resp.ContentLength - 1)) {}
-          Using stream As System.IO.Stream = resp.GetResponseStream
-            stream.Read(bar, 0, bar.Length)
+          ' Read to its end: a reply may come in parts, or chunked with no content length.
+          Using reader As New StreamReader(resp.GetResponseStream, le)
+            Return "200 OK" & CrLf & reader.ReadToEnd()
           End Using
-          Return "200 OK" & CrLf & le.GetString(bar)
         End If
       Catch ex As System.Net.WebException
         ' An error status such as 404 still carries a response. Its body is read so the server's
         ' text reaches the caller.
         Dim resp As HttpWebResponse = DirectCast(ex.Response, HttpWebResponse)
         If resp Is Nothing Then Return "500 " & ex.Message
-        Dim bar As Byte() = New Byte(CInt(resp.ContentLength - 1)) {}
-        Using stream As System.IO.Stream = resp.GetResponseStream
-          stream.Read(bar, 0, bar.Length)
+        Using reader As New StreamReader(resp.GetResponseStream, le)
+          Return CInt(resp.StatusCode) & " " & resp.StatusDescription & CrLf & reader.ReadToEnd()
         End Using
-        Return CInt(resp.StatusCode) & " " & resp.StatusDescription & CrLf & le.GetString(bar)
       Catch ex As Exception
         MessageBox.Show(L("Online.ServerConnectionError.Message"), L("Online.ServerConnectionError.Head"), MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
       End Try

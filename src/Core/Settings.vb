@@ -21,7 +21,8 @@ Namespace Core
     Friend Property LastUpdateCheck() As DateTime
       Get
         ' The value is stored as ticks, so the round trip is exact. Because it is compared with
-        ' DateTime.UtcNow, it must be written as UTC.
+        ' DateTime.UtcNow, it must be written as UTC. Unset, it is the earliest date.
+        If String.IsNullOrEmpty(Value("LastUpdateCheck")) Then Return New DateTime(0)
         Return New DateTime(CLng(Value("LastUpdateCheck")))
       End Get
       Set(ByVal value As DateTime)
@@ -285,6 +286,7 @@ Namespace Core
         Dim regSoftware As Microsoft.Win32.RegistryKey = HKCU.OpenSubKey("Software", False)
         If regSoftware Is Nothing Then Return String.Empty
         Dim regDMMTool As Microsoft.Win32.RegistryKey = regSoftware.OpenSubKey("DMM Tool", False)
+        regSoftware.Close()
         If regDMMTool Is Nothing Then Return String.Empty
         Value = DirectCast(regDMMTool.GetValue(Name), String)
         regDMMTool.Close()

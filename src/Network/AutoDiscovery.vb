@@ -72,8 +72,9 @@ Namespace Network
         End Sub
 
         Private Sub ReceiveWorker()
-            Try
-                While Clients IsNot Nothing
+            While Clients IsNot Nothing
+                ' A bad datagram or a failing handler ends only this pass, not the worker.
+                Try
                     For Each Entry As ADClient In Clients
                         If Entry.Client.Available > 0 Then
 
@@ -96,14 +97,15 @@ Namespace Network
                             End If
                         End If
                     Next Entry
-                    Thread.Sleep(250)
-                End While
-            Catch
+                Catch
 
-            End Try
+                End Try
+                Thread.Sleep(250)
+            End While
         End Sub
 
         Private Function CompareBytes(ByVal Data1() As Byte, ByVal Data2() As Byte) As Boolean
+            If Data1.Length < Data2.Length Then Return False
             For Counter As Integer = 0 To Math.Min(Data1.Length, Data2.Length) - 1
                 If Not Data1(Counter) = Data2(Counter) Then Return False
             Next Counter

@@ -55,47 +55,50 @@ Namespace Network
         Friend Sub SendUpdate()
             Dim Ptr As Integer = 0
 
-            ' Manual index loop, because entries are removed while scanning; Ptr advances only for
-            ' kept entries, since RemoveAt shifts the next entry into the same slot.
-            While Ptr < Clients.Count
-                If Clients(Ptr).Client.Connected Then
-                    Ptr += 1
-                    GoTo Over
-                End If
+            ' Accept adds viewers on a pool thread, so the list is locked while it is scanned.
+            SyncLock Clients
+                ' Manual index loop, because entries are removed while scanning; Ptr advances only for
+                ' kept entries, since RemoveAt shifts the next entry into the same slot.
+                While Ptr < Clients.Count
+                    If Clients(Ptr).Client.Connected Then
+                        Ptr += 1
+                        GoTo Over
+                    End If
 
-                Try
-                    Clients(Ptr).Writer.Close()
-                Catch
-                End Try
-                Clients(Ptr).Buffer.Dispose()
-                Clients(Ptr).Stream.Dispose()
+                    Try
+                        Clients(Ptr).Writer.Close()
+                    Catch
+                    End Try
+                    Clients(Ptr).Buffer.Dispose()
+                    Clients(Ptr).Stream.Dispose()
 
-                Clients.RemoveAt(Ptr)
+                    Clients.RemoveAt(Ptr)
 Over:
-            End While
+                End While
 
-            Dim Pkt As New Packet()
-            Pkt.Version = 1
-            Pkt.ContainsFrame = App.LastFrame IsNot Nothing
-            ' Updates carry only the current frame; device data goes out once, in the packet sent
-            ' on connect.
-            Pkt.ContainsData = False
-            Pkt.Frame = App.LastFrame
-            Pkt.Data = Nothing
+                Dim Pkt As New Packet()
+                Pkt.Version = 1
+                Pkt.ContainsFrame = App.LastFrame IsNot Nothing
+                ' Updates carry only the current frame; device data goes out once, in the packet sent
+                ' on connect.
+                Pkt.ContainsData = False
+                Pkt.Frame = App.LastFrame
+                Pkt.Data = Nothing
 
-            For Each Client As Connection In Clients
-                Try
-                    SyncLock Client
-                        Pkt.SequenceNr = Client.SequenceNr
-                        Pkt.Write(Client.Writer)
-                        Client.Writer.Flush()
-                        Client.SequenceNr += 1
-                    End SyncLock
-                Catch ex As IOException
-                Catch
-                    Throw
-                End Try
-            Next Client
+                For Each Client As Connection In Clients
+                    Try
+                        SyncLock Client
+                            Pkt.SequenceNr = Client.SequenceNr
+                            Pkt.Write(Client.Writer)
+                            Client.Writer.Flush()
+                            Client.SequenceNr += 1
+                        End SyncLock
+                    Catch ex As IOException
+                    Catch
+                        Throw
+                    End Try
+                Next Client
+            End SyncLock
         End Sub
 
         Private Sub Accept(ar As IAsyncResult)
@@ -103,11 +106,15 @@ Over:
                 Dim Con As New Connection()
 
                 Con.Client = z.EndAcceptTcpClient(ar)
+                ' The next viewer is accepted even when this one leaves before its first packet.
+                z.BeginAcceptTcpClient(New AsyncCallback(AddressOf Accept), Nothing)
                 Con.Stream = Con.Client.GetStream()
                 Con.Buffer = New BufferedStream(Con.Stream)
                 Con.Writer = New BinaryWriter(Con.Buffer)
 
-                Clients.Add(Con)
+                SyncLock Clients
+                    Clients.Add(Con)
+                End SyncLock
 
                 SyncLock Con
                     Dim Pkt As New Packet()
@@ -124,8 +131,6 @@ Over:
                 ' The first packet carries sequence number 0, so every later update to this viewer
                 ' continues from 1.
                 Con.SequenceNr += 1
-
-                z.BeginAcceptTcpClient(New AsyncCallback(AddressOf Accept), Nothing)
             Catch ex As ObjectDisposedException
             Catch ex As NullReferenceException
             Catch ex As IOException

@@ -35,4 +35,25 @@ Public Class MainFormTests
         Assert.Equal(1, Answer(Sub() Program.Click(Form, "MenuFileSave"), Sub(f) f.DialogResult = DialogResult.Cancel))
         Assert.True(CBool(Program.Member(Form, "UnsavedData")))
     End Sub
+
+    ''' <summary>
+    ''' A troubleshooting run ended by Reset (as a cancelled report dialog does) can start again,
+    ''' and its countdown ticks.
+    ''' </summary>
+    <Fact>
+    Public Sub TroubleshootRunEndedByResetStartsAgain()
+        Dim Ticks As Integer
+        Dim Tick As Core.TroubleshootReportModule.TimerTickEventHandler = Sub(s, e) Ticks += 1
+        Core.TroubleshootReportModule.Start()
+        Core.TroubleshootReportModule.Reset()
+        Assert.False(Core.TroubleshootReportModule.IsRunning)
+        AddHandler Core.TroubleshootReportModule.TimerTick, Tick
+        Try
+            Core.TroubleshootReportModule.Start()
+            Assert.True(Program.WaitFor(Function() Ticks > 0, 3))
+        Finally
+            RemoveHandler Core.TroubleshootReportModule.TimerTick, Tick
+            Core.TroubleshootReportModule.Reset()
+        End Try
+    End Sub
 End Class

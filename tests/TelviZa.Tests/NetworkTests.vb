@@ -55,6 +55,10 @@ Public Class NetworkTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The discovery reply, and the prefix check that a datagram passes before it is answered:
+    ''' one shorter than the prefix is no request.
+    ''' </summary>
     <Fact>
     Public Sub DiscoveryReplyNamesPortMachineAndDeviceAlsoForALinkWithoutDeviceName()
         Program.Start()
@@ -69,9 +73,34 @@ Public Class NetworkTests
                     Assert.Equal(Environment.MachineName, Reader.ReadString())
                     Assert.Equal("", Reader.ReadString())
                 End Using
+                Dim AD As Object = Program.Member(Server, "AD")
+                Assert.False(CBool(Program.Call(AD, "CompareBytes", New Byte() {152, 68}, Program.Member(AD, "RequestPrefix"))))
             Finally
                 App.Connection = Nothing
             End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A viewer that leaves at once makes the server's first write fail (its stored log is larger
+    ''' than what the socket takes); the next viewer is still served.
+    ''' </summary>
+    <Fact>
+    Public Sub ServerServesTheNextViewerAfterOneLeavesAtOnce()
+        Program.Start()
+        App.SelectedDevice = New Devices.Simulator(New Byte() {})
+        For Counter As Integer = 1 To 5000
+            App.Data.AddEntry(New Devices.Simulator(New Byte() {}))
+        Next Counter
+        Dim Port As Integer = FreePort()
+        Using Server As New Network.Server("127.0.0.1", Port)
+            Using Gone As New TcpClient("127.0.0.1", Port)
+                Gone.LingerState = New LingerOption(True, 0)
+            End Using
+            Using Viewer As New TcpClient("127.0.0.1", Port)
+                Viewer.ReceiveTimeout = 5000
+                Assert.Equal(137, Viewer.GetStream().ReadByte())
+            End Using
         End Using
     End Sub
 

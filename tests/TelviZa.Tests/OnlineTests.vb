@@ -5,7 +5,7 @@ Imports TelviZa.Core
 Public Class OnlineTests
     ''' <summary>
     ''' A loopback HTTP server of the test's own: answers each post with Status and Answer (with a
-    ''' Content-Length, as SendForm needs) and keeps the User-Agent and body of each post.
+    ''' Content-Length, or chunked without one) and keeps the User-Agent and body of each post.
     ''' </summary>
     Private NotInheritable Class Server
         Implements IDisposable
@@ -14,6 +14,7 @@ Public Class OnlineTests
         Friend ReadOnly Posts As New List(Of String)
         Friend Status As Integer = 200
         Friend Answer As String = String.Empty
+        Friend Chunked As Boolean
 
         Friend Sub New()
             Dim Probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
@@ -34,7 +35,7 @@ Public Class OnlineTests
             End Using
             Dim Data As Byte() = Text.Encoding.ASCII.GetBytes(Answer)
             Context.Response.StatusCode = Status
-            Context.Response.ContentLength64 = Data.Length
+            If Chunked Then Context.Response.SendChunked = True Else Context.Response.ContentLength64 = Data.Length
             Context.Response.OutputStream.Write(Data, 0, Data.Length)
             Context.Response.Close()
         End Sub
@@ -45,10 +46,12 @@ Public Class OnlineTests
     End Class
 
     <Theory>
-    <InlineData(200, "200 OK")>
-    <InlineData(503, "503 Service Unavailable")>
-    Public Sub SendFormPostsTheFormAndReturnsStatusAndAnswer(ByVal Status As Integer, ByVal Head As String)
-        Using S As New Server With {.Status = Status, .Answer = "kept 0001"}
+    <InlineData(200, "200 OK", False)>
+    <InlineData(503, "503 Service Unavailable", False)>
+    <InlineData(200, "200 OK", True)>
+    <InlineData(503, "503 Service Unavailable", True)>
+    Public Sub SendFormPostsTheFormAndReturnsStatusAndAnswer(ByVal Status As Integer, ByVal Head As String, ByVal Chunked As Boolean)
+        Using S As New Server With {.Status = Status, .Answer = "kept 0001", .Chunked = Chunked}
             Dim Form As New Dictionary(Of String, String) From {{"Name      ", "Ada Tester"}, {"Feedback  ", "fast & fine"}}
             Assert.Equal(Head & App.CrLf & "kept 0001", Online.SendForm(Form, New Uri(S.Url & "mailer/feedback.php")))
             Assert.Equal("TelviZa DMM Tool " & App.Version.ToString() & vbLf & "Name++++++=Ada+Tester&Feedback++=fast+%26+fine" & vbCrLf, S.Posts.Single())

@@ -34,8 +34,8 @@ Namespace Core.CC2540
 
         Friend thrdRxProc As Thread
         ''' <summary>
-        ''' Set by BLE around SendGAP_DeviceInit. The receive thread does not read it: it reacts to
-        ''' GAP_DeviceInitDone whatever the order of these assignments.
+        ''' Set to pending by BLE before SendGAP_DeviceInit, and to done by the receive thread when
+        ''' GAP_DeviceInitDone arrives.
         ''' </summary>
         Friend stateInit As stateInitType
         Friend ReadOnly CmdBLE As New DataQueue
@@ -227,6 +227,7 @@ Namespace Core.CC2540
             If dbgLevel > 1 Then Log("event " & Code.ToString("X4") & " status " & Status.ToString("X2"))
             Select Case Code
                 Case &H600 ' GAP_DeviceInitDone: the first discovery starts here, whatever the status
+                    stateInit = stateInitType.DevInit_GAP_DeviceInit_Done
                     AutoScan()
                 Case &H60D ' GAP_DeviceInformation
                     If Status = 0 Then AddDeviceInformation(Evt)

@@ -125,8 +125,8 @@ Namespace Core.USBHID
                     End If
                     MemberIndex += 1UI 'Try again.
                 End While
-                'No device found.
-                _IsConnected = False
+                'No device found: a device that was connected has gone, so its link is closed.
+                Disconnect()
                 Return If(found, TriState.UseDefault, TriState.False)
             Catch ex As Exception
                 ' Every failure, including one thrown by Connect, leaves as a HidException
