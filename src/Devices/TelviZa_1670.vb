@@ -111,17 +111,17 @@ Namespace Devices
                     Case MainMode.Curent_A_1000, MainMode.Current_A_50, MainMode.Current_uA
                         Primary.Unit = "A"
                         If PMax Or Not String.IsNullOrEmpty(secondaryMinMax) Then
+                            Secondary.Range = Primary.Range
                             SetSecondary()
                             Secondary.Unit = "A"
-                            Secondary.Range = Primary.Range
                         End If
 
                     Case MainMode.Voltage_V, MainMode.Voltage_mV
                         Primary.Unit = "V"
                         If PMax Or Not String.IsNullOrEmpty(secondaryMinMax) Then
+                            Secondary.Range = Primary.Range
                             SetSecondary()
                             Secondary.Unit = "V"
-                            Secondary.Range = Primary.Range
                         End If
 
                     Case MainMode.Temperature_FC
@@ -134,9 +134,9 @@ Namespace Devices
                         Primary.Unit = "Hz"
                         ' In frequency mode the secondary reading is always decoded, as a
                         ' percentage with no prefix.
+                        Secondary.Range = " "
                         SetSecondary()
                         Secondary.Unit = "%"
-                        Secondary.Range = " "
 
                     Case MainMode.Multi_RCD
                         Select Case sMode
@@ -144,35 +144,35 @@ Namespace Devices
                             Case SubMode.Resistance
                                 Primary.Unit = "Ω"
                                 If Not String.IsNullOrEmpty(secondaryMinMax) Then
+                                    Secondary.Range = Primary.Range
                                     SetSecondary()
                                     Secondary.Unit = "Ω"
-                                    Secondary.Range = Primary.Range
                                 End If
 
                             Case SubMode.Beep
                                 Primary.Unit = "Ω"
                                 Beep = True
                                 If Not String.IsNullOrEmpty(secondaryMinMax) Then
+                                    Secondary.Range = Primary.Range
                                     SetSecondary()
                                     Secondary.Unit = "Ω"
-                                    Secondary.Range = Primary.Range
                                 End If
 
                             Case SubMode.Diodetest
                                 Primary.Unit = "V"
                                 Diode = True
                                 If Not String.IsNullOrEmpty(secondaryMinMax) Then
+                                    Secondary.Range = Primary.Range
                                     SetSecondary()
                                     Secondary.Unit = "V"
-                                    Secondary.Range = Primary.Range
                                 End If
 
                             Case SubMode.Capacity
                                 Primary.Unit = "F"
                                 If Not String.IsNullOrEmpty(secondaryMinMax) Then
+                                    Secondary.Range = Primary.Range
                                     SetSecondary()
                                     Secondary.Unit = "F"
-                                    Secondary.Range = Primary.Range
                                 End If
 
                             Case SubMode.Unknown

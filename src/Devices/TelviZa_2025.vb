@@ -78,11 +78,11 @@ Namespace Devices
                         Else
                             '#Message is complete
                             Dim Buf(PacketSize - 1) As Byte
-                            ' Takes the first PacketSize bytes and removes just those. Leftovers
-                            ' stay buffered, and only one packet is returned per call even if more
-                            ' are complete.
-                            Buffer.CopyTo(0, Buf, 0, Buf.Length)
-                            Buffer.RemoveRange(0, Buf.Length)
+                            ' Takes the PacketSize bytes that end at the marker and removes the
+                            ' buffer up to it. Leftovers stay buffered, and only one packet is
+                            ' returned per call even if more are complete.
+                            Buffer.CopyTo(i + 1 - PacketSize, Buf, 0, Buf.Length)
+                            Buffer.RemoveRange(0, i + 1)
                             Return Buf
                         End If
                     End If

@@ -173,17 +173,17 @@ Namespace Devices
                     'Check if message is complete or if the end marker is somewhere else in the data
                     If i + 1 < PacketSize Then
                         'WrongPos data in buffer, discard it
-                        Buffer.Clear()
+                        Buffer.RemoveRange(0, i + 1)
                         ' A terminator before PacketSize bytes means the packet start was missed.
-                        ' The whole buffer goes, including any bytes after the terminator.
+                        ' The bytes up to the terminator go; any bytes after it stay.
                         Return Nothing
                     Else
                         'Message is complete
                         Dim Buf(PacketSize - 1) As Byte
-                        ' Copies the first PacketSize bytes from the buffer start, then clears the
-                        ' buffer, so bytes beyond the terminator are dropped.
-                        Buffer.CopyTo(0, Buf, 0, Buf.Length)
-                        Buffer.Clear()
+                        ' Copies the PacketSize bytes that end at the terminator, then removes
+                        ' the buffer up to it, so bytes beyond the terminator stay.
+                        Buffer.CopyTo(i + 1 - PacketSize, Buf, 0, Buf.Length)
+                        Buffer.RemoveRange(0, i + 1)
                         Return Buf
                     End If
                 End If
@@ -219,7 +219,13 @@ Namespace Devices
         End Function
 
         Private Function ExtractDecimalPosition(ByVal DecPosByte As Byte) As Integer
-            Return DecPosByte And &HF
+            ' The low nibble marks the point after the first (1), second (2) or third (4) of the
+            ' four digits, which leaves 3, 2 or 1 decimals.
+            Select Case DecPosByte And &HF
+                Case 1 : Return 3
+                Case 4 : Return 1
+                Case Else : Return DecPosByte And &HF
+            End Select
         End Function
 
         ''' <summary>

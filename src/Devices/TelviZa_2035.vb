@@ -172,17 +172,17 @@ Namespace Devices
                     'Check if message is complete or if the end marker is somewhere else in the data
                     If i + 1 < PacketSize Then
                         'WrongPos data in buffer, discard it
-                        Buffer.Clear()
-                        ' A terminator too early means a partial packet. Everything buffered is
-                        ' discarded, including any data after the terminator.
+                        Buffer.RemoveRange(0, i + 1)
+                        ' A terminator too early means a partial packet. The bytes up to the
+                        ' terminator are discarded; any data after it stays.
                         Return Nothing
                     Else
                         'Message is complete
                         Dim Buf(PacketSize - 1) As Byte
-                        ' The packet is the first PacketSize bytes of the buffer. The buffer is
-                        ' then emptied, so any trailing bytes are lost.
-                        Buffer.CopyTo(0, Buf, 0, Buf.Length)
-                        Buffer.Clear()
+                        ' The packet is the PacketSize bytes that end at the terminator. The
+                        ' buffer is emptied up to it, so any trailing bytes stay.
+                        Buffer.CopyTo(i + 1 - PacketSize, Buf, 0, Buf.Length)
+                        Buffer.RemoveRange(0, i + 1)
                         Return Buf
                     End If
                 End If
@@ -217,7 +217,13 @@ Namespace Devices
         End Function
 
         Private Function ExtractDecimalPosition(ByVal DecPosByte As Byte) As Integer
-            Return DecPosByte And &HF
+            ' The low nibble marks the point after the first (1), second (2) or third (4) of the
+            ' four digits, which leaves 3, 2 or 1 decimals.
+            Select Case DecPosByte And &HF
+                Case 1 : Return 3
+                Case 4 : Return 1
+                Case Else : Return DecPosByte And &HF
+            End Select
         End Function
 
         ''' <summary>

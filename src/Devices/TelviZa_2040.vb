@@ -120,19 +120,19 @@ Public NotInheritable Class TelviZa_2040
         For i = 1 To Buffer.Count - 1
             If Buffer.Count < 1 Then Return Nothing
             If Buffer(i - 1) = &HD AndAlso Buffer(i) = &HA Then
-                ' The 0x0A sits at index i, so the buffer holds i + 1 bytes at this point. With
-                ' fewer than PacketSize bytes the frame is short, and the whole buffer is
+                ' The 0x0A sits at index i, so the buffer holds i + 1 bytes up to it. With
+                ' fewer than PacketSize bytes the frame is short, and those bytes are
                 ' discarded.
                 If i + 1 < PacketSize Then
-                    Buffer.Clear()
+                    Buffer.RemoveRange(0, i + 1)
                     Return Nothing
                 Else
                     Dim Result(PacketSize - 1) As Byte
-                    ' The frame is copied from the start of the buffer, so it holds the first 14
-                    ' bytes received up to the 0x0D 0x0A pair. The check above guarantees that at
-                    ' least 14 bytes are present. Clear drops anything after those 14 bytes.
-                    Buffer.CopyTo(0, Result, 0, Result.Length)
-                    Buffer.Clear()
+                    ' The frame is the 14 bytes that end at the 0x0D 0x0A pair; the check above
+                    ' guarantees that they are present. Bytes before them go, and bytes after
+                    ' them (the start of the next frame) stay buffered.
+                    Buffer.CopyTo(i + 1 - PacketSize, Result, 0, Result.Length)
+                    Buffer.RemoveRange(0, i + 1)
                     Return Result
                 End If
             End If
@@ -171,7 +171,13 @@ Public NotInheritable Class TelviZa_2040
     End Function
 
     Private Function ExtractDecimalPosition(DecPosByte As Byte) As Integer
-        Return DecPosByte And &HF 'dec byte low
+        ' The low nibble marks the point after the first (1), second (2) or third (4) of the four
+        ' digits, which leaves 3, 2 or 1 decimals.
+        Select Case DecPosByte And &HF 'dec byte low
+            Case 1 : Return 3
+            Case 4 : Return 1
+            Case Else : Return DecPosByte And &HF
+        End Select
     End Function
 
     Private Function ExtractRawValue(ValueBytes() As Byte) As Integer

@@ -417,6 +417,9 @@ Public NotInheritable Class TelviZa_3315
         Try
             'Search packet in buffer
             For i = 0 To Buffer.Count - 1
+                ' The bound was fixed when the loop began; a frame removed below shortens the
+                ' buffer, and the scan stops at its new end.
+                If i >= Buffer.Count Then Exit For
                 If Buffer(i) = &HA Then
 
 
@@ -445,17 +448,16 @@ Public NotInheritable Class TelviZa_3315
 
                                 ' The toggle above runs for serial input too, so on every
                                 ' connection only every second complete frame is returned and the
-                                ' frame before it is dropped. The frame is taken as the first
-                                ' PacketSize bytes counted from the start of the buffer, not
-                                ' counted back from the 0x0A.
-                                Buffer.CopyTo(0, Result, 0, Result.Length)
+                                ' frame before it is dropped. The frame is the PacketSize bytes
+                                ' that end at the 0x0A; stray bytes before them go with it.
+                                Buffer.CopyTo(i + 1 - PacketSize, Result, 0, Result.Length)
                             Catch ex As ArgumentOutOfRangeException
                                 Throw New ArgumentOutOfRangeException("[1]" & ex.ToString)
                             End Try
                             'Delete frame from buffer
                             Try
 
-                                Buffer.RemoveRange(0, Result.Length)
+                                Buffer.RemoveRange(0, i + 1)
                             Catch ex As ArgumentOutOfRangeException
                                 Throw New ArgumentOutOfRangeException("[2]" & ex.ToString)
                             End Try
@@ -464,9 +466,10 @@ Public NotInheritable Class TelviZa_3315
                             'Delete the doubled frame from buffer
                             Try
 
-                                ' This removes PacketSize bytes from the front, which can differ
-                                ' from the i + 1 bytes that ended at the 0x0A.
-                                Buffer.RemoveRange(0, PacketSize)
+                                ' This removes the i + 1 bytes that end at the 0x0A, and the
+                                ' scan starts again at the front of what is left.
+                                Buffer.RemoveRange(0, i + 1)
+                                i = -1
                             Catch ex As ArgumentOutOfRangeException
                                 Throw New ArgumentOutOfRangeException("[3]" & ex.ToString)
                             End Try

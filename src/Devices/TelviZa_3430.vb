@@ -398,16 +398,10 @@ Namespace Devices
                         ReDim Result(PacketSize - 1)
 
                         'Copy to Result
-                        Buffer.CopyTo(0, Result, 0, Result.Length)
+                        Buffer.CopyTo(i + 1 - PacketSize, Result, 0, Result.Length)
 
                         'Remove from Buffer
-                        Buffer.RemoveRange(0, Result.Length)
-
-                        ' Any bytes after the extracted packet are discarded, including the start
-                        ' of a following packet. Framing then resumes at the next terminator.
-                        If Buffer.Count > 0 Then
-                            Buffer.Clear()
-                        End If
+                        Buffer.RemoveRange(0, i + 1)
 
                         'Return Result
                         Return Result

@@ -339,6 +339,9 @@ Public Class TelviZa_3440_BT3
 
             ' Post Process Secondary/Tertiary
             If Secondary.IsSet Then
+                ' PostProcessData scales by the unit, so the value takes Primary's unit first; the
+                ' duty cycle keeps its "%".
+                If CType(RawData(1), FrameContent) <> FrameContent.Frequency Then Secondary.Unit = Primary.Unit
                 PostProcessData(Secondary, OverloadValue)
 
                 ' Special case for FrequencyDuty
@@ -352,22 +355,15 @@ Public Class TelviZa_3440_BT3
                     Secondary.Range = ""
                     Secondary.DecimalPos = 2
                 Else ' All other cases
-                    ' The unit is copied only after PostProcessData, so the scaling there used the
-                    ' unit Secondary already held.
+                    ' The same unit as set before PostProcessData.
                     Secondary.Unit = Primary.Unit
                 End If
             End If
 
             If Tertiary.IsSet Then
-                PostProcessData(Tertiary, OverloadValue)
-
+                ' Set before PostProcessData, which scales by the unit.
                 Tertiary.Unit = Primary.Unit
-            End If
-
-            If Tertiary.IsSet Then
                 PostProcessData(Tertiary, OverloadValue)
-
-                Tertiary.Unit = Primary.Unit
             End If
 
         Catch ex As Exception

@@ -129,9 +129,9 @@ Public Class TelviZa_3442
             ' Bytes ahead of a D5 F0 header are dropped one at a time until a header lines up.
             While Buffer.Count >= TOTAL_LENGTH
                 If Buffer(0) = Controller.Initializer1 And Buffer(1) = Controller.Initializer2 Then
-                    ' The finisher search starts at index 7, so a 0D among the first payload bytes
-                    ' is not taken as the end.
-                    For I As Integer = HEAD_LENGTH + 5 To Buffer.Count - 1
+                    ' The finisher search starts at index 15, where the shortest frame ends, so a
+                    ' 0D among the payload bytes is not taken as the end.
+                    For I As Integer = TOTAL_LENGTH To Buffer.Count - 1
                         If Buffer(I) = Controller.Finisher Then
                             MessageLength = I - HEAD_LENGTH - TAIL_LENGTH
                             Exit For

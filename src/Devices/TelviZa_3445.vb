@@ -140,9 +140,9 @@ Public NotInheritable Class TelviZa_3445
             ' the buffer holds at least 15 bytes.
             While Buffer.Count >= TOTAL_LENGTH
                 If Buffer(0) = Controller.Initializer1 And Buffer(1) = Controller.Initializer2 Then
-                    ' The finisher search starts at index 5, so a 0D in the first payload bytes is
-                    ' not taken as the end.
-                    For I As Integer = HEAD_LENGTH + 3 To Buffer.Count - 1
+                    ' The finisher search starts at index 15, where the shortest frame ends, so a
+                    ' 0D among the payload bytes is not taken as the end.
+                    For I As Integer = TOTAL_LENGTH To Buffer.Count - 1
                         If Buffer(I) = Controller.Finisher Then
                             MessageLength = I - HEAD_LENGTH - TAIL_LENGTH
                             Exit For

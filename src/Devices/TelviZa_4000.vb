@@ -102,7 +102,7 @@ Public NotInheritable Class TelviZa_4000
                 ' Bytes 4 to 8 are decimal digits, most significant first, so digits 1,2,3,4,5
                 ' give RawValue 12345. Any arithmetic exception while combining them is reported
                 ' as an unknown packet rather than propagating.
-                Primary.RawValue = (RawData(4) * 10000US)
+                Primary.RawValue = (RawData(4) * 10000L)
                 Primary.RawValue += (RawData(5) * 1000US)
                 Primary.RawValue += (RawData(6) * 100US)
                 Primary.RawValue += (RawData(7) * 10US)

@@ -521,9 +521,9 @@ Public NotInheritable Class TelviZa_4075
                     End If
                 Next
 
-                ' The address is parsed from the reply without its first three characters. A
-                ' timeout returns IPAddress.None.
-                Return Net.IPAddress.Parse(CommandResult.Substring(3))
+                ' The address is parsed from the reply, empty octets read as 0, without its first
+                ' three characters. A timeout returns IPAddress.None.
+                Return Net.IPAddress.Parse(Temp.ToString().Substring(3))
             Else
                 CurrentCommand = CommandType.Read
                 Helper.ShowExclamation(App.L("RequestTimeout"))
@@ -673,7 +673,8 @@ Public NotInheritable Class TelviZa_4075
         End Get
         Set(ByVal value As ConfigType)
             ' Sends "CONF:" plus a short code, e.g. PT100 becomes "CONF:PT1H", and does not wait
-            ' for a reply. Unknown throws InvalidOperationException before anything is written.
+            ' for a reply; without a connection it shows the connect message instead. Unknown
+            ' throws InvalidOperationException before anything is written.
             Dim Temp As String = ""
             Select Case value
                 Case TelviZa_4075.ConfigType.VoltDC
@@ -734,7 +735,11 @@ Public NotInheritable Class TelviZa_4075
                     Throw New InvalidOperationException("Unknown config type!")
             End Select
 
-            App.Connection.Write(Enc.GetBytes("CONF:" & Temp & vbNewLine))
+            If ConnectionIntact() Then
+                App.Connection.Write(Enc.GetBytes("CONF:" & Temp & vbNewLine))
+            Else
+                MessageBox.Show(App.L("MainForm.Menu.Function.PleaseConnectBeforeControllingTheDevice.Message"), App.L("MainForm.Menu.Function.PleaseConnectBeforeControllingTheDevice.Header"), MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            End If
         End Set
     End Property
 
@@ -949,11 +954,12 @@ Public NotInheritable Class TelviZa_4075
         ' bare CRLF. The empty line is dropped and the search runs again.
         Do
             With Me.Buffer.ToString
-                ' LastIndexOf takes everything up to the last CRLF, so several complete lines
-                ' arriving together come out as one multi-line string and only the unfinished tail
-                ' stays buffered. Example: "M 1.0 V DC", CRLF, "S 50 Hz", CRLF, "+1" yields the
-                ' two lines joined by a CRLF and leaves "+1" in the buffer.
-                Dim EndPos As Integer = .LastIndexOf(vbNewLine)
+                ' One line is taken at a time, and a main-value line together with the line after
+                ' it; later lines stay buffered for the next call. Example: "M 1.0 V DC", CRLF,
+                ' "S 50 Hz", CRLF, "+1" yields the two lines joined by a CRLF and leaves "+1" in
+                ' the buffer.
+                Dim EndPos As Integer = .IndexOf(vbNewLine)
+                If .StartsWith("M ") AndAlso EndPos <> -1 Then EndPos = .IndexOf(vbNewLine, EndPos + 2)
                 If EndPos = -1 Then
                     Return Nothing
                 Else
@@ -965,14 +971,15 @@ Public NotInheritable Class TelviZa_4075
             End With
         Loop Until Not String.IsNullOrEmpty(Line)
 
-        ' A main-value line is held back until its secondary "S " line is present. If both came in
-        ' the same batch, the buffer is cleared and the pair is returned together. Otherwise the
-        ' "M " text goes back to the front of the buffer and is retried with the next data.
+        ' A main-value line is held back above until the line after it is present. If that is its
+        ' secondary "S " line, the pair leaves the buffer and is returned together. Otherwise the
+        ' "M " line alone is dropped, and the line after it is taken with the next data.
         If Line.StartsWith("M ") Then
             Me.Buffer.Insert(0, Line & vbNewLine)
             If Line.Contains(vbNewLine & "S ") Then
-                Me.Buffer.Remove(0, Me.Buffer.Length)
+                Me.Buffer.Remove(0, Line.Length + vbNewLine.Length)
             Else
+                Me.Buffer.Remove(0, Line.IndexOf(vbNewLine) + vbNewLine.Length)
                 Return Nothing
             End If
         ElseIf Line.StartsWith("S ") Then
@@ -982,11 +989,12 @@ Public NotInheritable Class TelviZa_4075
             Return Enc.GetBytes(Line)
         Else
             ' CurrentCommand is not consulted here. Any line not recognised as a reading completes
-            ' whichever request is waiting, so only one request may be outstanding at a time.
+            ' whichever request is waiting, so only one request may be outstanding at a time. A
+            ' reading that came in the same batch is looked for next.
             Me.CommandResult = Line
             CommandLock.Set()
 
-            Return Nothing
+            Return PreProcessData(New Byte() {})
         End If
     End Function
 

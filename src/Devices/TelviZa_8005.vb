@@ -439,9 +439,9 @@ Public NotInheritable Class TelviZa_8005
 
             response = MessageBox.Show(App.L("MainForm.Warning.UnsavedLog"), App.L("MainForm.Warning.Warning"), MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
 
-            ' The warning is shown on every click, but the answer is only checked until the user
+            ' The warning is shown on every click, and a No always ends here, also after the user
             ' has agreed once. That flag is reset when a download starts to fill.
-            If AlreadyAgreedToRemoveAllEntries = False Then
+            If AlreadyAgreedToRemoveAllEntries = False OrElse response <> 6 Then
 
                 ' 6 is DialogResult.Yes.
                 If response <> 6 Then
@@ -512,6 +512,8 @@ Public NotInheritable Class TelviZa_8005
         Me.ResponseTimerTimeOutCount -= 1
         If Me.ResponseTimerTimeOutCount <= 0 Then
             Me.StopAndResetTimer()
+            ' The menus locked for the download are given back, so the user can try again.
+            Me.RequestGuiLock(False)
             MessageBox.Show(App.L("Devices.TelviZa8005.CouldntStartDownload.Message"), App.L("Devices.TelviZa8005.CouldntStartDownload.Header"), MessageBoxButtons.OK, MessageBoxIcon.Information)
             Exit Sub
         End If

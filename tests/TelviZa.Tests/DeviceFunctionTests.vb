@@ -35,6 +35,8 @@ Public Class DeviceFunctionTests
 
             Program.Click(Form, "MenuConnectionDisConnect")
             Assert.Null(App.Connection)
+            ' Not connected, an item shows the connect message.
+            Assert.Equal(1, Program.Answer(Sub() DirectCast(Program.Member(Dev, "MenuRCMeasTempK"), MenuItem).PerformClick()))
         End Using
     End Sub
 
@@ -84,6 +86,10 @@ Public Class DeviceFunctionTests
 
                 Dev.Time = New Date(2024, 6, 15, 13, 45, 10)
                 Assert.Equal("TIME:SET 2024-06-15-13-45", Meter.NextCommand())
+                ' An empty octet in the reply reads as 0.
+                Meter.Replies("IP?") = "IP:192.168..25"
+                Assert.Equal(IPAddress.Parse("192.168.0.25"), Dev.IpAddress)
+                Assert.Equal("IP?", Meter.NextCommand())
 
                 DirectCast(Program.Member(Dialog, "txtIP"), TextBox).Text = "192.168.1.77"
                 DirectCast(Program.Member(Dialog, "txtMAC"), TextBox).Text = "00:1A:2B:3C:4D:77"
@@ -115,12 +121,16 @@ Public Class DeviceFunctionTests
 
     ''' <summary>
     ''' Chunks as they arrive ("|" splits them, "\n" is the CRLF that ends a line), decoded by
-    ''' PreProcessData and the frame constructor as a connection does, with the AC/DC flag. The
-    ''' 4075's sample lines and its rejected line are in SerialDeviceTests.
+    ''' PreProcessData and the frame constructor as a connection does, with the AC/DC flag: the
+    ''' first reading of the last chunk. The 4075's sample lines and its rejected line are in
+    ''' SerialDeviceTests.
     ''' </summary>
     <Theory>
     <InlineData("+1.23|45 V DC\n", "1.2345 V DC")>
+    <InlineData("+1.2345 V DC\n+1.2346 V DC\n", "1.2345 V DC")>
+    <InlineData("IP:192.168.1.25\n+1.2345 V DC\n", "1.2345 V DC")>
     <InlineData("M +230.01 V AC\n|S +5|0.00 Hz\n", "230.01 V AC / 50 Hz")>
+    <InlineData("M +230.01 V AC\nS +50.00 Hz\n+1.23|45 V DC\n", "1.2345 V DC")>
     <InlineData("+4700 pF CAP\n", "4.7 nF")>
     <InlineData("+74.1 FER TCK\n", "74.1 °F")>
     <InlineData("+0.5123 V\n", "0.5123 V")>
@@ -174,6 +184,36 @@ Public Class DeviceFunctionTests
             Assert.Null(App.Connection)
             Assert.False(Dev.IsDownloading)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' The logger menu's warning: Yes starts polling the meter; when that times out the menus come
+    ''' back, and No on the next click starts nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub LoggerMenuPollsOnlyAfterYes()
+        Program.Start()
+        Dim Dev As New TelviZa_8005(New Byte() {})
+        App.SelectedDevice = Dev
+        App.Connection = New TestLine()
+        Dim Locks As New List(Of Boolean)
+        AddHandler Dev.RequestGuiLockEvent, Sub(Lock) Locks.Add(Lock)
+        Try
+            Dim Menu As MenuItem = DirectCast(Program.Member(Dev, "InternalDeviceDataLoggerMenu"), MenuItem)
+            Dim Polling As Timers.Timer = DirectCast(Program.Member(Dev, "ResponseTimer"), Timers.Timer)
+            Assert.Equal(1, Program.Answer(Sub() Menu.PerformClick(), Sub(Box) Box.DialogResult = DialogResult.Yes))
+            Assert.True(Polling.Enabled)
+            ' The last tick of the 5 s, with its message.
+            Polling.Stop()
+            Threading.Thread.Sleep(200)
+            GetType(TelviZa_8005).GetField("ResponseTimerTimeOutCount", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(Dev, 1)
+            Assert.Equal(1, Program.Answer(Sub() Program.Call(Dev, "ResponseTimer_Elapsed", Nothing, Nothing)))
+            Assert.Equal({True, False}, Locks)
+            Assert.Equal(1, Program.Answer(Sub() Menu.PerformClick(), Sub(Box) Box.DialogResult = DialogResult.No))
+            Assert.False(Polling.Enabled)
+        Finally
+            App.Connection = Nothing
+        End Try
     End Sub
 
     ''' <summary>
