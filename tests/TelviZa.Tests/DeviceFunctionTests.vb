@@ -212,6 +212,7 @@ Public Class DeviceFunctionTests
             Assert.Equal(1, Program.Answer(Sub() Menu.PerformClick(), Sub(Box) Box.DialogResult = DialogResult.No))
             Assert.False(Polling.Enabled)
         Finally
+            DirectCast(Program.Member(Dev, "ResponseTimer"), Timers.Timer).Stop()
             App.Connection = Nothing
         End Try
     End Sub
