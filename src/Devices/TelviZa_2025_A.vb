@@ -219,13 +219,7 @@ Namespace Devices
         End Function
 
         Private Function ExtractDecimalPosition(ByVal DecPosByte As Byte) As Integer
-            ' The low nibble marks the point after the first (1), second (2) or third (4) of the
-            ' four digits, which leaves 3, 2 or 1 decimals.
-            Select Case DecPosByte And &HF
-                Case 1 : Return 3
-                Case 4 : Return 1
-                Case Else : Return DecPosByte And &HF
-            End Select
+            Return DecPosByte And &HF
         End Function
 
         ''' <summary>

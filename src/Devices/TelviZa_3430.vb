@@ -403,6 +403,12 @@ Namespace Devices
                         'Remove from Buffer
                         Buffer.RemoveRange(0, i + 1)
 
+                        ' Any bytes after the extracted packet are discarded, including the start
+                        ' of a following packet. Framing then resumes at the next terminator.
+                        If Buffer.Count > 0 Then
+                            Buffer.Clear()
+                        End If
+
                         'Return Result
                         Return Result
                     End If

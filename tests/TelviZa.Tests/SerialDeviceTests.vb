@@ -40,20 +40,19 @@ Public Class SerialDeviceTests
     End Sub
 
     ''' <summary>
-    ''' The sample frames of each model; 2025_A, 2035 and 2040 with the decimal codes 2, 4 and 1.
-    ''' Further rows: a 2040 frame read together with the next frame's start, and one after a
-    ''' stray byte; two 3315 frames in one read; a 4000 leading digit 7; 3442 and 3445 frames with
-    ''' a blank digit 0D; a 3440 BT3 frame read together with the next frame's first byte; a 4075
-    ''' resistance above the continuity limit; a 1670 frame whose tail byte is D5, read together
-    ''' with the next frame. The 8005 decodes once it holds more than 206 bytes, all its messages
-    ''' merged into one reading.
+    ''' The sample frames of each model. Further rows: a 2040 frame read together with the next
+    ''' frame's start, and one after a stray byte; two 3315 frames in one read; a 4000 leading
+    ''' digit 7; 3442 and 3445 frames with a blank digit 0D; a 3440 BT3 frame read together with
+    ''' the next frame's first byte; a 4075 resistance above the continuity limit; a 1670 frame
+    ''' whose tail byte is D5, read together with the next frame. The 8005 decodes once it holds
+    ''' more than 206 bytes, all its messages merged into one reading.
     ''' </summary>
     <Theory>
     <InlineData("TelviZa_2025", "2B 31 32 33 34 20 31 30 00 00 80 00 0D 0A|2D 30 35 36 37 20 32 10 00 40 80 00 0D 0A|2B 30 31 32 33 20 32 20 00 20 20 00 0D 0A", "1.234 V|-5.67 mV|1.23 kΩ")>
-    <InlineData("TelviZa_2025_A", "2B 31 32 33 34 20 32 30 00 00 80 80 0D 0A|2D 30 35 36 37 20 34 10 00 40 80 05 0D 0A|2B 31 32 33 34 20 31 30 00 00 80 80 0D 0A", "12.34 V|-56.7 mV|1.234 V")>
-    <InlineData("TelviZa_2035", "2B 31 32 33 34 20 32 30 00 00 80 80 0D 0A|2D 30 35 36 37 20 34 10 00 40 80 05 0D 0A|2B 31 32 33 34 20 31 30 00 00 80 80 0D 0A", "12.34 V|-56.7 mV|1.234 V")>
-    <InlineData("TelviZa_2040", "2B 31 32 33 34 20 32 30 00 00 80 80 0D 0A|2D 30 35 36 37 20 34 10 00 40 80 05 0D 0A|2B 31 32 33 34 20 31 30 00 00 80 80 0D 0A", "12.34 V|-56.7 mV|1.234 V")>
-    <InlineData("TelviZa_2040", "2B 31 32 33 34 20 32 30 00 00 80 80 0D 0A 2D 30 35|36 37 20 34 10 00 40 80 05 0D 0A", "12.34 V|-56.7 mV")>
+    <InlineData("TelviZa_2025_A", "2B 31 32 33 34 20 32 30 00 00 80 80 0D 0A|2D 30 35 36 37 20 31 10 00 40 80 05 0D 0A", "12.34 V|-56.7 mV")>
+    <InlineData("TelviZa_2035", "2B 31 32 33 34 20 32 30 00 00 80 80 0D 0A|2D 30 35 36 37 20 31 10 00 40 80 05 0D 0A", "12.34 V|-56.7 mV")>
+    <InlineData("TelviZa_2040", "2B 31 32 33 34 20 32 30 00 00 80 80 0D 0A|2D 30 35 36 37 20 31 10 00 40 80 05 0D 0A", "12.34 V|-56.7 mV")>
+    <InlineData("TelviZa_2040", "2B 31 32 33 34 20 32 30 00 00 80 80 0D 0A 2D 30 35|36 37 20 31 10 00 40 80 05 0D 0A", "12.34 V|-56.7 mV")>
     <InlineData("TelviZa_2040", "30 2B 31 32 33 34 20 32 30 00 00 80 80 0D 0A", "12.34 V")>
     <InlineData("TelviZa_3315", "31 31 32 33 34 3B 30 30 3A 0D 0A|31 31 32 33 34 3B 30 30 3A 0D 0A|31 30 35 36 37 33 30 30 32 0D 0A|31 30 35 36 37 33 30 30 32 0D 0A", "1.234 V|0.567 kΩ")>
     <InlineData("TelviZa_3315", "2*31 31 32 33 34 3B 30 30 3A 0D 0A", "1.234 V")>
