@@ -245,8 +245,9 @@ Friend NotInheritable Class ChartControl
 							gp2.AddLine(Me.ChartBounds.Width, ZeroPos, 0, ZeroPos)
 						End If
 						gp2.CloseAllFigures()
-						' The zero line is the lightest point of the fill blend. Clamping keeps
-						' that stop a few pixels inside the chart.
+						' The zero line is the lightest point of the fill blend, whose positions
+						' run over the brush's height, ChartBounds.Height. Clamping keeps that
+						' stop a few pixels inside the chart, so it stays between 0 and 1.
 						Dim ZeroPosClipped As Integer = ZeroPos
 						If (ZeroPosClipped < 3) Then ZeroPosClipped = 3
 						If (ZeroPosClipped > Me.ChartBounds.Height - 3) Then ZeroPosClipped = Me.ChartBounds.Height - 3
@@ -256,17 +257,17 @@ Friend NotInheritable Class ChartControl
 							Case "V"
 								Me.FillBrush.InterpolationColors = New ColorBlend() With { _
 									.Colors = New Color() {Me.VoltColorMax, Me.VoltColorMin, Me.VoltColorMax}, _
-									.Positions = New Single() {0, ZeroPosClipped / (Me.ChartBounds.Height - 4), 1} _
+									.Positions = New Single() {0, ZeroPosClipped / Me.ChartBounds.Height, 1} _
 								}
 							Case "A"
 								Me.FillBrush.InterpolationColors = New ColorBlend() With { _
 									.Colors = New Color() {Me.AmpereColorMax, Me.AmpereColorMin, Me.AmpereColorMax}, _
-									.Positions = New Single() {0, ZeroPosClipped / (Me.ChartBounds.Height - 4), 1} _
+									.Positions = New Single() {0, ZeroPosClipped / Me.ChartBounds.Height, 1} _
 								}
 							Case Else
 								Me.FillBrush.InterpolationColors = New ColorBlend() With { _
 									.Colors = New Color() {Me.OtherColorMax, Me.OtherColorMin, Me.OtherColorMax}, _
-									.Positions = New Single() {0, ZeroPosClipped / (Me.ChartBounds.Height - 4), 1} _
+									.Positions = New Single() {0, ZeroPosClipped / Me.ChartBounds.Height, 1} _
 								}
 						End Select
 						g.FillPath(Me.FillBrush, gp2)
@@ -831,8 +832,8 @@ Friend NotInheritable Class ChartControl
 		If (Me.Size = Size.Empty) Then Return
 		If (Me.ForceRedraw OrElse Me.ControlBackground Is Nothing OrElse Me.LastSize <> Me.Size) Then Me.CreateBackground()
 		' Fewer than two samples cannot be plotted, because PtWidth divides by Count - 1. The
-		' chart and legend are cleared instead.
-		If (App.Data Is Nothing OrElse App.Data.Count <= 1) Then
+		' chart and legend are cleared instead, also for a detail selection that narrow.
+		If (App.Data Is Nothing OrElse App.Data.Count <= 1 OrElse (Me.IsInDetail AndAlso Me.ChartData.Count <= 1)) Then
 			Me.DestroyContent()
 			Me.Invalidate()
 			Return

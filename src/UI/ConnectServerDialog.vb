@@ -103,11 +103,14 @@ Partial Friend NotInheritable Class ConnectServerDialog
             Using br As New System.IO.BinaryReader(ms, System.Text.Encoding.ASCII)
 
                 ' The read order must match the reply layout: a 4-byte little-endian port, then
-                ' two length-prefixed ASCII strings. A short reply throws EndOfStreamException
-                ' here.
-                Port = br.ReadInt32()
-                Name = br.ReadString()
-                Version = br.ReadString()
+                ' two length-prefixed ASCII strings. A short or malformed reply is ignored.
+                Try
+                    Port = br.ReadInt32()
+                    Name = br.ReadString()
+                    Version = br.ReadString()
+                Catch ex As Exception When TypeOf ex Is System.IO.EndOfStreamException OrElse TypeOf ex Is FormatException
+                    Return
+                End Try
 
             End Using
 
@@ -134,13 +137,14 @@ Partial Friend NotInheritable Class ConnectServerDialog
             'Name (IP:Port) - Version
             Dim itemText As String = lvAD.SelectedItems(0).Text
 
-            ' The first "(" and ")" delimit host and port, so Name must contain neither.
-            Dim p1 As Integer = itemText.IndexOf("(") + 1
-            Dim p2 As Integer = itemText.IndexOf(")")
+            ' Host and port lie between the last " (" before the first ") - " and that ") - ",
+            ' so Name may hold parentheses; the port follows the last ":", after an IPv6 host.
+            Dim p2 As Integer = itemText.IndexOf(") - ")
+            Dim p1 As Integer = itemText.LastIndexOf(" (", p2) + 2
 
             Dim hostAndPort As String = itemText.Substring(p1, p2 - p1)
-            Me.txtHostOrIP.Text = hostAndPort.Substring(0, hostAndPort.IndexOf(":"))
-            Me.nudPort.Value = CInt(hostAndPort.Substring(hostAndPort.IndexOf(":") + 1))
+            Me.txtHostOrIP.Text = hostAndPort.Substring(0, hostAndPort.LastIndexOf(":"))
+            Me.nudPort.Value = CInt(hostAndPort.Substring(hostAndPort.LastIndexOf(":") + 1))
         End If
     End Sub
 

@@ -28,10 +28,11 @@ Partial Friend NotInheritable Class DebugConsoleForm : Inherits Form
     End Sub
 
     ''' <summary>
-    ''' Closing is cancelled and the form only hidden, so the instance and its handle stay usable.
-    ''' The log is cleared each time.
+    ''' Closing by the user is cancelled and the form only hidden, so the instance and its handle
+    ''' stay usable. The log is cleared each time. Application exit and shutdown close it.
     ''' </summary>
     Private Sub LogForm_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
+        If e.CloseReason <> CloseReason.UserClosing Then Return
         debugTextBox.Clear()
         e.Cancel = True
         Me.Hide()

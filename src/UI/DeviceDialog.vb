@@ -104,26 +104,25 @@ Partial Friend NotInheritable Class DeviceDialog
             Dim bmp As Bitmap = Nothing
 
             ' Any failure here, including the thrown missing-resource exception, is swallowed and
-            ' leads to the fallback image. A missing fallback image is not caught.
+            ' leads to the fallback image. A missing fallback image is not caught. A bitmap reads
+            ' its stream for as long as it lives, so the resource streams are left open.
             Try
-                Using s As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(ResourceString)
-                    If s Is Nothing Then
-                        Throw New DeveloperOutOfCoffeeException("?! Can't locate my own contents...")
-                    End If
+                Dim s As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(ResourceString)
+                If s Is Nothing Then
+                    Throw New DeveloperOutOfCoffeeException("?! Can't locate my own contents...")
+                End If
 
-                    bmp = New Bitmap(s)
-                    pbImage.SizeMode = PictureBoxSizeMode.StretchImage
-                End Using
+                bmp = New Bitmap(s)
+                pbImage.SizeMode = PictureBoxSizeMode.StretchImage
             Catch
             End Try
             If bmp Is Nothing Then
-                Using s As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(App.RootNameSpace & ".FallbackImage.png")
-                    If s Is Nothing Then
-                        Throw New DeveloperOutOfCoffeeException("?! Can't locate my own contents...")
-                    End If
+                Dim s As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(App.RootNameSpace & ".FallbackImage.png")
+                If s Is Nothing Then
+                    Throw New DeveloperOutOfCoffeeException("?! Can't locate my own contents...")
+                End If
 
-                    bmp = New Bitmap(s)
-                End Using
+                bmp = New Bitmap(s)
                 ' The fallback is shown unscaled. Device photos are stretched.
                 pbImage.SizeMode = PictureBoxSizeMode.CenterImage
             End If

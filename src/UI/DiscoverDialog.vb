@@ -25,8 +25,8 @@ Namespace UI
             Devices.Columns.Add(L("DiscoverDialog.MacAddress"), CInt(110F * MulX), HorizontalAlignment.Right)
             Devices.FullRowSelect = True
             ' Placeholder row shown until the first device arrives. AddToList removes it, and the
-            ' selection handler refuses to let it stay selected.
-            Devices.Items.Add(L("DiscoverDialog.Scanning"))
+            ' selection handler refuses to let it stay selected. Its MAC column is empty.
+            Devices.Items.Add(L("DiscoverDialog.Scanning")).SubItems.Add("")
             Devices.MultiSelect = False
             Devices.View = View.Details
 

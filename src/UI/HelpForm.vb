@@ -7,7 +7,7 @@ Namespace UI
 Partial Friend NotInheritable Class HelpForm : Inherits Form
     ''' <summary>
     ''' GetTempFileName creates an empty file at its returned path. The help goes to that path plus
-    ''' ".mht", which is a separate file.
+    ''' ".mht", which is a separate file. Closing deletes both.
     ''' </summary>
     Private TempFile As String = Path.GetTempFileName & ".mht"
 
@@ -72,6 +72,7 @@ Partial Friend NotInheritable Class HelpForm : Inherits Form
         ' A failed delete is ignored, so closing never throws.
         Try
             File.Delete(TempFile)
+            File.Delete(Path.ChangeExtension(TempFile, Nothing))
         Catch
         End Try
     End Sub

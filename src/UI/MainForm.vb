@@ -641,9 +641,10 @@ Namespace UI
 
             DisconnectDevice()
 
+            ' Only this process ends here; other instances of the program keep running.
             Dim thisProc() As System.Diagnostics.Process = System.Diagnostics.Process.GetProcessesByName("DMM Tool")
             For Each proc In thisProc
-                proc.Kill()
+                If proc.Id = System.Diagnostics.Process.GetCurrentProcess().Id Then proc.Kill()
             Next
         End Sub
 
@@ -1699,7 +1700,7 @@ Namespace UI
 
 
         Private Sub LogContextAutoScroll_Click(ByVal sender As Object, ByVal e As EventArgs) Handles LogContextAutoScroll.Click
-            lvLog.EnsureVisible(lvLog.Items.Count - 1)
+            If lvLog.Items.Count > 0 Then lvLog.EnsureVisible(lvLog.Items.Count - 1)
         End Sub
 
         Private Sub LogContextClearSelection_Click(ByVal sender As Object, ByVal e As EventArgs) Handles LogContextClearSelection.Click
@@ -2549,7 +2550,8 @@ Namespace UI
         End Sub
 
         ''' <summary>
-        ''' Rebuilds the log from App.Data and shows only primary columns. HideNoData suppresses
+        ''' Rebuilds the log from App.Data with primary values only; the store keeps no secondary
+        ''' values, so each row's two secondary cells stay empty. HideNoData suppresses
         ''' no-data warnings during the rebuild. Progress is I/Count, so with 200 entries I = 100
         ''' gives 50%. The loop reaches at most 99%, and the warning is redrawn only when the
         ''' percentage changes.
@@ -2563,7 +2565,7 @@ Namespace UI
 
             lvLog.Items.Clear()
             For I As Integer = 0 To App.Data.Count - 1
-                lvLog.Items.Add(New ListViewItem({""}.Concat(App.Data.RowText(I)).ToArray()))
+                lvLog.Items.Add(New ListViewItem({""}.Concat(App.Data.RowText(I)).Concat({"", ""}).ToArray()))
                 Progress = CInt((I / App.Data.Count) * 100)
                 If Progress <> ProgressHelper Then
                     UpdateWarnRegion(WarnState.Processing, Progress)
@@ -2629,7 +2631,7 @@ Namespace UI
         End Function
 
         ''' <summary>
-        ''' Standby is held off only while the option is checked and no connection is live; in every
+        ''' Standby is held off only while the option is checked and a connection is live; in every
         ''' other case the execution state is reset.
         ''' </summary>
         Private Sub ApplyStandbySetting()
@@ -2637,9 +2639,9 @@ Namespace UI
             If Not MenuFileDisableStandby.Checked Then
                 PreventStandby = False
             ElseIf App.Connection IsNot Nothing AndAlso App.Connection.IsConnected Then
-                PreventStandby = False
-            Else
                 PreventStandby = True
+            Else
+                PreventStandby = False
             End If
 
             If PreventStandby Then

@@ -153,8 +153,8 @@ Namespace UI
 				tbSamples.Maximum = 31424
 				nudSamples.Maximum = 31424L
 
-				tbInterval.Maximum = 31424
-				nudInterval.Maximum = 31424L
+				tbInterval.Maximum = 65535
+				nudInterval.Maximum = 65535L
 			Else
 				tbSamples.Maximum = 65535
 				nudSamples.Maximum = 65535L

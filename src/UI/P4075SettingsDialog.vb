@@ -110,6 +110,7 @@ Namespace UI
             ' DirectCast throws InvalidCastException if the selected device is not a
             ' TelviZa_4075.
             Dim Dmm As TelviZa_4075 = DirectCast(App.SelectedDevice, TelviZa_4075)
+            If Dmm Is Nothing Then Me.Close() : Return
             Dim Id As TelviZa_4075.IdInfo = Dmm.ID
 
             If Dmm Is Nothing OrElse String.IsNullOrEmpty(Id.Manufacturer) OrElse

@@ -171,7 +171,7 @@ Friend NotInheritable Class ShortcutDialog : Inherits DialogBase
             cboConnect.Items.Add(App.L("ShortcutDialog.DontConnect"))
 
             For Each T As Type In Assembly.GetExecutingAssembly().GetTypes()
-                If T.BaseType Is GetType(Device) AndAlso (T.Name = DirectCast(cboDevice.SelectedItem, String).Replace(" "c, "_"c)) Then
+                If (T.BaseType Is GetType(Device) OrElse T.BaseType Is GetType(TelviZa_3440_BT3)) AndAlso (T.Name = DirectCast(cboDevice.SelectedItem, String).Replace(" "c, "_"c)) Then
                     ' A throwaway instance is built through its public Byte() constructor, with an
                     ' empty array, only to read Type, Connection and LanSettings. A type without
                     ' that constructor makes GetConstructor return Nothing, and Invoke then
@@ -245,8 +245,12 @@ Friend NotInheritable Class ShortcutDialog : Inherits DialogBase
         If cboDevice.SelectedIndex = 0 Then
 
             Dim remote As String = cboConnect.Text
-            ' Only the text before the first space is passed as the remote.
-            If remote.Contains(" ") Then
+            ' A discovered entry, "Name (IP:Port) - Info", passes its IP:Port as the remote; of a
+            ' typed host only the text before the first space is passed.
+            If remote.Contains(") - ") Then
+                remote = remote.Remove(remote.IndexOf(") - "))
+                remote = remote.Substring(remote.LastIndexOf(" (") + 2)
+            ElseIf remote.Contains(" ") Then
                 remote = remote.Substring(0, remote.IndexOf(" "c))
             End If
 
@@ -295,8 +299,8 @@ Friend NotInheritable Class ShortcutDialog : Inherits DialogBase
 
     Private Delegate Sub AddADEntryDelegate(ByVal Label As String)
     ''' <summary>
-    ''' Payload layout: an Int32 port, then two length-prefixed ASCII strings. A short payload
-    ''' throws EndOfStreamException while reading.
+    ''' Payload layout: an Int32 port, then two length-prefixed ASCII strings. A short or
+    ''' malformed payload is ignored.
     ''' </summary>
     Private Sub AD_ResponseReceived(ByVal sender As Object, ByVal e As TelviZa.Network.ResponseEventArgs) Handles AD.ResponseReceived
         Dim Port As Integer
@@ -307,9 +311,13 @@ Friend NotInheritable Class ShortcutDialog : Inherits DialogBase
             MS.Position = 0
 
             Using BR As New BinaryReader(MS, Encoding.ASCII)
-                Port = BR.ReadInt32()
-                Name = BR.ReadString()
-                Info = BR.ReadString()
+                Try
+                    Port = BR.ReadInt32()
+                    Name = BR.ReadString()
+                    Info = BR.ReadString()
+                Catch ex As Exception When TypeOf ex Is EndOfStreamException OrElse TypeOf ex Is FormatException
+                    Return
+                End Try
             End Using
         End Using
 

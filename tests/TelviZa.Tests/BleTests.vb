@@ -139,6 +139,16 @@ Public Class BleTests
     End Sub
 
     <Fact>
+    Public Sub FirstDiscoveredDeviceReplacesTheScanningRow()
+        Program.Start()
+        Using Dialog As New UI.DiscoverDialog()
+            Dialog.AddToList(New KeyValuePair(Of String, String)("TelviZa 3442", MeterAddress))
+            Dim List As ListView = DirectCast(Program.Member(Dialog, "Devices"), ListView)
+            Assert.Equal({"TelviZa 3442 " & MeterAddress}, List.Items.Cast(Of ListViewItem)().Select(Function(x) x.Text & " " & x.SubItems(1).Text))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DoubleClickOnAChooserRowActsAsConnect()
         Program.Start()
         Dim Devices As New List(Of App.DiscoveredDeviceDescription) From {New App.DiscoveredDeviceDescription With {.Number = 0, .Name = "TelviZa 3442", .Address = MeterAddress}}

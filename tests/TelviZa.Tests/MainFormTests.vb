@@ -35,4 +35,53 @@ Public Class MainFormTests
         Assert.Equal(1, Answer(Sub() Program.Click(Form, "MenuFileSave"), Sub(f) f.DialogResult = DialogResult.Cancel))
         Assert.True(CBool(Program.Member(Form, "UnsavedData")))
     End Sub
+
+    ''' <summary>
+    ''' A log rebuilt from the store (after opening a file) keeps the secondary columns of a log with
+    ''' secondary values, empty, and Copy all copies them.
+    ''' </summary>
+    <Fact>
+    Public Sub RebuiltLogWithSecondaryColumnsIsCopied()
+        Dim Frame As New Devices.Simulator(New Byte() {})
+        Frame.Primary.UnitValue = 0.5
+        Frame.Secondary.IsSet = True
+        Program.Call(Form, "Connection_DataReceived", Nothing, New Connection.DataReceivedEventArgs(Frame))
+        Program.Call(Form, "ResetListview")
+        Program.Click(Form, "MenuFileCopyAll")
+        Assert.Equal(String.Join(vbTab, App.Data.RowText(0)) & vbTab & vbTab & Environment.NewLine, Clipboard.GetText())
+    End Sub
+
+    ''' <summary>
+    ''' Closing the window ends only this instance: another process under the program's name keeps
+    ''' running.
+    ''' </summary>
+    <Fact>
+    Public Sub ClosingLeavesOtherInstancesRunning()
+        Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        IO.Directory.CreateDirectory(Folder)
+        IO.File.Copy("/bin/sleep", IO.Path.Combine(Folder, "DMM Tool"))
+        Using Other As Diagnostics.Process = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo(IO.Path.Combine(Folder, "DMM Tool"), "30") With {.UseShellExecute = False})
+            Try
+                Program.Call(Form, "Me_FormClosing", Form, New FormClosingEventArgs(CloseReason.UserClosing, False))
+                Assert.False(Other.WaitForExit(500))
+            Finally
+                If Not Other.HasExited Then Other.Kill()
+                IO.Directory.Delete(Folder, True)
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The debug console only hides when the user closes it; application exit closes it.
+    ''' </summary>
+    <Theory>
+    <InlineData(CloseReason.UserClosing, True)>
+    <InlineData(CloseReason.ApplicationExitCall, False)>
+    Public Sub DebugConsoleHidesOnlyWhenTheUserClosesIt(ByVal Reason As CloseReason, ByVal Cancelled As Boolean)
+        Using Window As New UI.DebugConsoleForm()
+            Dim Closing As New FormClosingEventArgs(Reason, False)
+            Program.Call(Window, "LogForm_FormClosing", Window, Closing)
+            Assert.Equal(Cancelled, Closing.Cancel)
+        End Using
+    End Sub
 End Class

@@ -75,6 +75,67 @@ Public Class NetworkTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A discovery reply as the server's (port, machine, device), and one too short for it.
+    ''' </summary>
+    Private Shared Function Replies(ByVal Port As Integer, ByVal Name As String, ByVal Address As String) As Network.ResponseEventArgs()
+        Using Stream As New MemoryStream(), Writer As New BinaryWriter(Stream, Text.Encoding.ASCII)
+            Writer.Write(Port)
+            Writer.Write(Name)
+            Writer.Write("TelviZa 4075")
+            Writer.Flush()
+            Return {New Network.ResponseEventArgs(New Byte() {4, 0}, New IPEndPoint(IPAddress.Loopback, 3775)),
+                    New Network.ResponseEventArgs(Stream.ToArray(), New IPEndPoint(IPAddress.Parse(Address), 3775))}
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' The short reply adds no entry; selecting the server's entry fills its address and port, also
+    ''' with parentheses in its name or from an IPv6 address.
+    ''' </summary>
+    <Theory>
+    <InlineData("Lab (2)", "192.168.1.5")>
+    <InlineData("Lab", "fe80::1")>
+    Public Sub DiscoveredServerGivesItsAddressAndPort(ByVal Name As String, ByVal Address As String)
+        Program.Start()
+        Using Dialog As New UI.ConnectServerDialog()
+            Dialog.Show()
+            For Each Reply As Network.ResponseEventArgs In Replies(4000, Name, Address)
+                Program.Call(Dialog, "AD_ResponseReceived", Nothing, Reply)
+            Next
+            DirectCast(Program.Member(Dialog, "lvAD"), ListView).Items.Cast(Of ListViewItem)().Single().Selected = True
+            Assert.Equal(Address, Dialog.IFaceIP)
+            Assert.Equal(4000, Dialog.Port)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The shortcut dialog up to its Save: a 3440 BT4 (a 3440 BT3 kind) offers the serial ports, and
+    ''' a discovered instance connects by its address and port.
+    ''' </summary>
+    <Fact>
+    Public Sub ShortcutOffersTheBt4sPortsAndADiscoveredInstancesAddress()
+        Program.Start()
+        Using Dialog As New UI.ShortcutDialog()
+            Dim Device As ComboBox = DirectCast(Program.Member(Dialog, "cboDevice"), ComboBox)
+            Dim Connect As ComboBox = DirectCast(Program.Member(Dialog, "cboConnect"), ComboBox)
+            Try
+                Device.SelectedItem = "TelviZa 3440 BT4"
+                Assert.NotEmpty(Connection.Serial.ComPorts(False))
+                Assert.Equal(1 + Connection.Serial.ComPorts(False).Count, Connect.Items.Count)
+
+                Device.SelectedIndex = 0
+                For Each Reply As Network.ResponseEventArgs In Replies(3775, "Lab", "192.168.1.5")
+                    Program.Call(Dialog, "AD_ResponseReceived", Nothing, Reply)
+                Next
+                Connect.SelectedIndex = 0
+                Assert.Equal("/netclient 192.168.1.5:3775 /connect", DirectCast(Program.Member(Dialog, "txtArguments"), TextBox).Text)
+            Finally
+                Program.Call(Dialog, "Me_FormClosing", Dialog, New FormClosingEventArgs(CloseReason.UserClosing, False))
+            End Try
+        End Using
+    End Sub
+
     <Fact>
     Public Sub MissingSequenceNumbersAreReportedAsLostPackets()
         Program.Start()

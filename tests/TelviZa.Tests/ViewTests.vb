@@ -21,16 +21,22 @@ Public Class ViewTests
         Assert.True(Log.TopItem.Index > 0)
     End Sub
 
-    <Fact>
-    Public Sub DetailZoomSelectsItsRowsAndShowsThemInTheLog()
+    ''' <summary>
+    ''' A selection as narrow as one sample clears the chart, which cannot plot it.
+    ''' </summary>
+    <Theory>
+    <InlineData(60, New Integer() {1, 2, 3, 4, 5})>
+    <InlineData(11, New Integer() {1})>
+    Public Sub DetailZoomSelectsItsRowsAndShowsThemInTheLog(ByVal Right As Integer, ByVal Rows As Integer())
         Dim Chart As Object = Program.Member(Form, "Chart")
         Dim Left As Integer = DirectCast(Program.Member(Chart, "ChartBounds"), Rectangle).Left
         Program.Call(Chart, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, Left + 10, 20, 0))
-        Program.Call(Chart, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, Left + 60, 20, 0))
+        Program.Call(Chart, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, Left + Right, 20, 0))
 
         Dim Log As ListView = DirectCast(Program.Member(Form, "lvLog"), ListView)
-        Assert.Equal({1, 2, 3, 4, 5}, Log.SelectedIndices.Cast(Of Integer)().ToArray())
+        Assert.Equal(Rows, Log.SelectedIndices.Cast(Of Integer)().ToArray())
         Assert.Equal(0, Log.TopItem.Index)
+        Assert.Equal(Rows.Length > 1, Program.Member(Chart, "ChartImage") IsNot Nothing)
     End Sub
 
     <Fact>
