@@ -2573,7 +2573,7 @@ Namespace UI
                 End If
             Next
             lvLog.EndUpdate()
-            lvLog.EnsureVisible(lvLog.Items.Count - 1)
+            If lvLog.Items.Count > 0 Then lvLog.EnsureVisible(lvLog.Items.Count - 1)
             HideNoData = False
             If (App.Connection Is Nothing) Then
                 UpdateWarnRegion(WarnState.NotConnected, 0)
