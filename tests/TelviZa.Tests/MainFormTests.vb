@@ -37,7 +37,6 @@ Public Class MainFormTests
     End Sub
 
     ''' <summary>
-<<<<<<< HEAD
     ''' A troubleshooting run ended by Reset (as a cancelled report dialog does) can start again,
     ''' and its countdown ticks.
     ''' </summary>
@@ -56,7 +55,9 @@ Public Class MainFormTests
             RemoveHandler Core.TroubleshootReportModule.TimerTick, Tick
             Core.TroubleshootReportModule.Reset()
         End Try
-=======
+    End Sub
+
+    ''' <summary>
     ''' A log rebuilt from the store (after opening a file) keeps the secondary columns of a log with
     ''' secondary values, empty, and Copy all copies them.
     ''' </summary>
@@ -103,6 +104,5 @@ Public Class MainFormTests
             Program.Call(Window, "LogForm_FormClosing", Window, Closing)
             Assert.Equal(Cancelled, Closing.Cancel)
         End Using
->>>>>>> issue19
     End Sub
 End Class
