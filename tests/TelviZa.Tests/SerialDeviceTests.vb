@@ -120,7 +120,7 @@ Public Class SerialDeviceTests
     ''' <summary>
     ''' Selects the model as the device dialog does and returns the frame constructor Serial uses.
     ''' </summary>
-    Private Shared Function SelectModel(ByVal Model As String) As ConstructorInfo
+    Friend Shared Function SelectModel(ByVal Model As String) As ConstructorInfo
         Dim Constructor As ConstructorInfo = GetType(App).Assembly.GetType("TelviZa.Devices." & Model).GetConstructor({GetType(Byte())})
         App.SelectedDevice = DirectCast(Constructor.Invoke({New Byte() {}}), Devices.Device)
         Return Constructor
@@ -129,7 +129,7 @@ Public Class SerialDeviceTests
     ''' <summary>
     ''' Text when the read ends in CR LF, else hex bytes, repeated when "N*" stands in front.
     ''' </summary>
-    Private Shared Function Bytes(ByVal Read As String) As Byte()
+    Friend Shared Function Bytes(ByVal Read As String) As Byte()
         If Read.EndsWith(vbCrLf) Then Return System.Text.Encoding.ASCII.GetBytes(Read)
         Dim Times As String() = Read.Split("*"c)
         If Times.Length = 2 Then Return Enumerable.Repeat(Bytes(Times(1)), CInt(Times(0))).SelectMany(Function(b) b).ToArray()

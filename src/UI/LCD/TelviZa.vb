@@ -138,10 +138,12 @@ Namespace UI.LCD
             ElseIf Double.IsNegativeInfinity(Data.Secondary.Value) Then
               DrawSmallLCD("  UL  ", PosLcd2, e.Graphics)
             Else
-              ' The value is left-padded with zeros and cut to five digits, or six characters when
-              ' there is a decimal point. For example, -3.5 becomes "000003.5", then "0003.5",
-              ' then "-0003.5". 42 becomes "0000042", then "00042", then " 00042".
-              Dim Tmp As String = "00000" & Data.Secondary.Value.ToString(App.ICul).TrimStart("-"c)
+              ' The magnitude is rounded to the decimals that fit five digits beside its integer
+              ' part, left-padded with zeros and cut to five digits, or six characters when there
+              ' is a decimal point, so the cut drops only padding. For example, -3.5 becomes
+              ' "000003.5", then "0003.5", then "-0003.5". 42 becomes "0000042", then "00042",
+              ' then " 00042". 1234.567 becomes "1234.6".
+              Dim Tmp As String = "00000" & Math.Round(Math.Abs(Data.Secondary.Value), Math.Max(0, 5 - Math.Truncate(Math.Abs(Data.Secondary.Value)).ToString(App.ICul).Length)).ToString(App.ICul)
               Tmp = Tmp.Substring(Tmp.Length - If(Tmp.Contains("."), 6, 5))
               If Data.Secondary.Value < 0 Then
                 Tmp = "-" & Tmp
@@ -268,7 +270,7 @@ Namespace UI.LCD
       Else
         e.Graphics.FillRectangle(BackBrush, 0, 0, Width, Height)
         'decide which type of multi-line to use
-        If Data.Tertiary.IsSet Then
+        If Data.Quaternary.IsSet Then
           OnPaint4Line(e, DeviceData)
         ElseIf Data.Tertiary.IsSet Then
           OnPaint3Line(e, DeviceData)
@@ -393,7 +395,7 @@ Namespace UI.LCD
       e.Graphics.DrawString(Result1, MultiLineFontSec4, ForeBrush, posX4Line2nd * Helper.MulX, posY4Line2nd * Helper.MulY)
       Dim Result2 As String = FormatValue(Data.Tertiary.Value) & " " & Data.Tertiary.Range & Data.Tertiary.Unit
       e.Graphics.DrawString(Result2, MultiLineFontSec4, ForeBrush, posX4Line3rd * Helper.MulX, posY4Line3rd * Helper.MulY)
-      Dim Result3 As String = FormatValue(Data.Tertiary.Value) & " " & Data.Tertiary.Range & Data.Tertiary.Unit
+      Dim Result3 As String = FormatValue(Data.Quaternary.Value) & " " & Data.Quaternary.Range & Data.Quaternary.Unit
       e.Graphics.DrawString(Result3, MultiLineFontSec4, ForeBrush, posX4Line4th * Helper.MulX, posY4Line4th * Helper.MulY)
     End Sub
 

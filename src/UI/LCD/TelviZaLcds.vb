@@ -25,6 +25,10 @@ Namespace UI.LCD
         Private Const XDistance1 As Integer = 40
 
         Private OldValue As Double
+        ''' <summary>
+        ''' The MinMaxCancel mode OldValue was held in; a new Max or Min hold starts afresh.
+        ''' </summary>
+        Private OldMode As String
 
         ''' <summary>
         ''' Fonts and brushes are Shared, so all instances of this control use the same objects.
@@ -176,6 +180,9 @@ Namespace UI.LCD
                 e.Graphics.DrawString("Slow", SmallFont, ForeBrush, PosSlow)
             End If
 
+            ' Entering Max or Min, or switching between them, starts the hold at the live reading.
+            If Data.AdditionalData("MinMaxCancel") <> OldMode Then OldValue = Data.Primary.Value
+            OldMode = Data.AdditionalData("MinMaxCancel")
             If Data.AdditionalData("MinMaxCancel") = "Max" Then
                 e.Graphics.DrawString("Max", SmallFont, ForeBrush, PosMax)
 
@@ -189,7 +196,7 @@ Namespace UI.LCD
                 End If
             ElseIf Data.AdditionalData("MinMaxCancel") = "Min" Then
                 e.Graphics.DrawString("Min", SmallFont, ForeBrush, PosMin)
-                ' Same hold rule as Max, in the other direction. OldValue is shared with Max mode.
+                ' Same hold rule as Max, in the other direction.
                 If CDbl(Data.Primary.Value) < OldValue Then
                     DrawBigLCD(FormatValue(Data.Primary.Value), PosValue, e.Graphics)
                     OldValue = CDbl(Data.Primary.Value)

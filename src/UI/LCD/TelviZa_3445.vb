@@ -142,9 +142,9 @@ Namespace UI.LCD
 
 			DrawSymbol(LcdSymbol.BLE, PosBle, e.Graphics)
 
-			' Only positive infinity counts as overload. The dot position in the overload text
-			' depends on unit and range.
-			If Data.Primary.Value = Double.PositiveInfinity Then
+			' Both infinities count as overload; a negative one keeps its minus bars from
+			' Data.Negative below. The dot position in the overload text depends on unit and range.
+			If Double.IsInfinity(Data.Primary.Value) Then
 				Select Case Data.Primary.Unit
 					Case "Ω"
 						If Data.Primary.Range = "M" Then

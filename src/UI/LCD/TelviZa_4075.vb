@@ -53,9 +53,8 @@ Namespace UI.LCD
 
         Protected Overrides Sub OnPaint(e As PaintEventArgs)
             MyBase.OnPaint(e)
-            ' Any exception while painting is caught here, including the one thrown for values
-            ' outside the display range. Whatever was drawn before it stays, and the rest of the
-            ' frame is skipped.
+            ' Any exception while painting is caught here, and breaks only into an attached
+            ' debugger. Whatever was drawn before it stays, and the rest of the frame is skipped.
             Try
                 e.Graphics.TextRenderingHint = Drawing.Text.TextRenderingHint.ClearTypeGridFit
                 e.Graphics.TextContrast = 12
@@ -108,16 +107,20 @@ Namespace UI.LCD
                     ' and °F.
                     If (Data.Primary.Unit.StartsWith("°")) Then e.Graphics.DrawString("TC", TextFont, ForeBrush, PosTC)
                     If (Data.Secondary.Unit = "%") Then e.Graphics.DrawString("П%", TextFont, ForeBrush, PosPercent)
+                    If (Data.Secondary.Range = "k") Then e.Graphics.DrawString("k", TextFont, ForeBrush, PosK2)
                     If (Data.Secondary.Unit = "Hz") Then e.Graphics.DrawString("Hz", TextFont, ForeBrush, PosHz2)
                     If (Double.IsPositiveInfinity(Data.Primary.Value)) Then
                         DrawLCD("  .  OL  ", PosLcd, e.Graphics)
                     ElseIf (Double.IsNegativeInfinity(Data.Primary.Value)) Then
                         DrawLCD("  UL  ", PosLcd, e.Graphics)
+                    ElseIf (Not Math.Abs(Data.Primary.Value) < 100000) Then
+                        ' A reading past the five digits, or NaN, shows as overload too.
+                        DrawLCD("  .  OL  ", PosLcd, e.Graphics)
                     Else
                         ' The readout holds five digits, so the number of decimals shrinks as the
                         ' magnitude grows. Select Case takes the first matching range, so boundary
                         ' values fall into the lower range: 10 gets 4 decimals and 100 gets 3.
-                        ' Values above 100000 and NaN reach Case Else and throw.
+                        ' Values from 100000 up and NaN took the overload branch above.
                         Dim Value = Math.Abs(Data.Primary.Value), Decimals As Integer, Text As String
                         Select Case (Value)
                             Case 0 To 10
@@ -156,11 +159,12 @@ Namespace UI.LCD
                         ElseIf (Double.IsNegativeInfinity(Data.Secondary.Value)) Then
                             DrawLCD("  UL  ", PosLcd2, e.Graphics)
                         Else
-                            ' The minus sign is removed before padding so it cannot end up between
-                            ' digits; it is put back in front below. Unlike the main readout, this
-                            ' value is not rounded. For example, 50.25 becomes "0000050.25" and is
-                            ' cut to "050.25".
-                            Dim X = "00000" & Data.Secondary.Value.ToString(App.ICul).TrimStart("-"c)
+                            ' The magnitude is padded so the minus sign cannot end up between
+                            ' digits; it is put back in front below. It is rounded to the decimals
+                            ' that fit five digits beside its integer part, so the cut drops only
+                            ' padding. For example, 50.25 becomes "0000050.25" and is cut to
+                            ' "050.25", and 1234.567 becomes "1234.6".
+                            Dim X = "00000" & Math.Round(Math.Abs(Data.Secondary.Value), Math.Max(0, 5 - Math.Truncate(Math.Abs(Data.Secondary.Value)).ToString(App.ICul).Length)).ToString(App.ICul)
                             X = X.Substring(X.Length - If(X.Contains("."), 6, 5))
                             If (Data.Secondary.Value < 0) Then
                                 X = "-" & X
@@ -172,7 +176,7 @@ Namespace UI.LCD
                     End If
                 End If
             Catch ex As Exception
-                Debugger.Break()
+                If Debugger.IsAttached Then Debugger.Break()
             End Try
         End Sub
 

@@ -121,9 +121,9 @@ Friend Class TelviZa_4960 : Inherits LcdBase
         ' calls below stay in range.
         Dim ret As String = New String(" "c, 5)
 
-        ' At a magnitude of 1000 or more the decimals are dropped to fit four digits. For example,
-        ' 1500.2 gives "1500".
-        If Math.Abs(Value) >= 1000 Then
+        ' At a magnitude of 1000 or more, or at -100 and below, the decimals are dropped to fit
+        ' four characters. For example, 1500.2 gives "1500" and -123.4 gives "-123".
+        If Math.Abs(Value) >= 1000 OrElse Value <= -100 Then
             ret = ret & Value.ToString("###0", App.ICul)
         Else
             ' Below 1000 one decimal place is shown, or two when TwoDecimal is set. For example,

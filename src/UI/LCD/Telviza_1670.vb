@@ -378,13 +378,13 @@ Class TelviZa_1670
             e.Graphics.FillRectangle(ForeBrush, rect)
         End If
         ' PositiveInfinity marks overload. Without a secondary reading, the text is " .OL"; with
-        ' both readings overloaded, each shows " OL.".
+        ' one it is " OL.", and an overloaded secondary shows " OL." too.
         If Data.Primary.Value = Double.PositiveInfinity Then
             If Data.Secondary.IsSet Then
                 If Data.Secondary.Value = Double.PositiveInfinity Then
                     DrawSmallLCD(" OL.", PosSecValue, e.Graphics)
-                    DrawMediumLCD(" OL.", PosMainValue, e.Graphics)
                 End If
+                DrawMediumLCD(" OL.", PosMainValue, e.Graphics)
             Else
                 DrawMediumLCD(" .OL", PosMainValue, e.Graphics)
             End If
