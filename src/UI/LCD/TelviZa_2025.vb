@@ -143,6 +143,7 @@ Namespace UI.LCD
                 DrawBigLCD(If(Data.Primary.Value = Double.NegativeInfinity OrElse Data.Primary.Value < 0, "-", " ") & Value, PosBigLcd, e.Graphics)
             End If
             If Data.Auto = True Then e.Graphics.DrawString("AUTO", TextFont, ForeBrush, PosAuto)
+            If Data.Primary.Unit = "RPM" Then e.Graphics.DrawString("RPM", TextFont, ForeBrush, PosRpm)
             If Data.Primary.Unit = "°C" Then e.Graphics.DrawString("°C", TextFont, ForeBrush, PosDegreeC)
             If Data.Primary.Unit = "°F" Then e.Graphics.DrawString("°F", TextFont, ForeBrush, PosDegreeF)
             If Data.Primary.Range = "M" Then e.Graphics.DrawString("M", TextFont, ForeBrush, PosMega)

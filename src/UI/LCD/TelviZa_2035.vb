@@ -202,7 +202,7 @@ Friend Class TelviZa_2035
 		If Data.Negative Then
 			g.FillRectangle(ForeBrush, minusSignRect)
 		End If
-		DrawBargraph(Data.Bargraph, 40, False, PosBar, g)
+		DrawBargraph(Data.Bargraph, 60, False, PosBar, g)
 	End Sub
 End Class
 End Namespace

@@ -122,8 +122,8 @@ Namespace UI.LCD
             If (Data.Max) Then e.Graphics.DrawString("MAX", TextFont, ForeBrush, PosMax)
             If (Data.Min) Then e.Graphics.DrawString("MIN", TextFont, ForeBrush, PosMin)
             If (Data.REL) Then e.Graphics.DrawString("REL", TextFont, ForeBrush, PosRel)
-            If (Data.PMax) Then e.Graphics.DrawString("P-MAX", TextFont, ForeBrush, PosPMax)
-            If (Data.PMin) Then e.Graphics.DrawString("P-MIN", TextFont, ForeBrush, PosPMin)
+            If (Data.PMax) Then e.Graphics.DrawString("Pmax", TextFont, ForeBrush, PosPMax)
+            If (Data.PMin) Then e.Graphics.DrawString("Pmin", TextFont, ForeBrush, PosPMin)
             If (Data.Batt) Then DrawSymbol(LcdSymbol.Battery, PosBatt, e.Graphics)
             ' PC-LINK is drawn for every reading, while the other annunciators follow flags of
             ' Data.
