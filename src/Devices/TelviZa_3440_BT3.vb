@@ -271,8 +271,9 @@ Public Class TelviZa_3440_BT3
                 Case FrameContent.MinMax,
                      FrameContent.PeakMinMax
 
-                    Tertiary.Value = BitConverter.ToSingle(RawData, 16)
-                    Tertiary.IsSet = True
+                    ' The minimum: the fourth reading, below the average.
+                    Quaternary.Value = BitConverter.ToSingle(RawData, 16)
+                    Quaternary.IsSet = True
                 Case FrameContent.Relative,
                      FrameContent.AcDc
 
@@ -280,8 +281,7 @@ Public Class TelviZa_3440_BT3
                     Tertiary.IsSet = True
             End Select
 
-            ' For MinMax and PeakMinMax this replaces the Tertiary value read from offset 16, so
-            ' offset 12 is the value that is kept.
+            ' For MinMax and PeakMinMax the Tertiary value, the average, is at offset 12.
             If RawData(1) = FrameContent.MinMax OrElse RawData(1) = FrameContent.PeakMinMax Then
                 Tertiary.Value = BitConverter.ToSingle(RawData, 12)
                 Tertiary.IsSet = True
@@ -364,6 +364,11 @@ Public Class TelviZa_3440_BT3
                 ' Set before PostProcessData, which scales by the unit.
                 Tertiary.Unit = Primary.Unit
                 PostProcessData(Tertiary, OverloadValue)
+            End If
+
+            If Quaternary.IsSet Then
+                Quaternary.Unit = Primary.Unit
+                PostProcessData(Quaternary, OverloadValue)
             End If
 
         Catch ex As Exception

@@ -113,6 +113,17 @@ Public Class SerialDeviceTests
     End Sub
 
     ''' <summary>
+    ''' A 3440 BT3 MinMax frame gives its reading, maximum, average and minimum, the four lines of
+    ''' its LCD.
+    ''' </summary>
+    <Fact>
+    Public Sub Bt3MinMaxFrameGivesMaximumAverageAndMinimum()
+        Dim Constructor As ConstructorInfo = SelectModel("TelviZa_3440_BT3")
+        Dim Meter As Devices.Device = DirectCast(Constructor.Invoke({App.SelectedDevice.PreProcessData(Bytes("A0 81 02 00 00 00 80 3F 00 00 00 40 00 00 C0 3F 00 00 00 3F 00 00 C0 40 00 36 56 20 20 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 24 06 15 12 30 45 00 00 A1"))}), Devices.Device)
+        Assert.Equal({1.0, 2.0, 1.5, 0.5}, {Meter.Primary.UnitValue, Meter.Secondary.UnitValue, Meter.Tertiary.UnitValue, Meter.Quaternary.UnitValue})
+    End Sub
+
+    ''' <summary>
     ''' A 3440 BT3 reading in the frame's milliamperes keeps its value in amperes for the
     ''' statistics and the chart; so do the 470 nF of a relative capacitance frame's other two
     ''' values, and a 1670 secondary (MAX) reading in the primary's millivolts.
