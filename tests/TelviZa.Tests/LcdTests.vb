@@ -18,7 +18,8 @@ Public Class LcdTests
     ''' reads: a 4075 secondary with three decimals, or in exponent form, shows as rounded to five
     ''' digits; a 4075 reading past five digits as overload; a 1670 overload beside a secondary
     ''' reading as beside an overloaded one; a 3445 negative overload as a positive one; an 8005
-    ''' Min hold, or a Max hold entered again, starts at the live reading.
+    ''' Min hold, or a Max hold entered again, starts at the live reading; a 3440 BT3 MinMax
+    ''' frame's fourth line shows its minimum, whatever the average.
     ''' </summary>
     <Theory>
     <InlineData("TelviZa_4075", "M +230.01 V AC" & vbCrLf & "S +1234.567 Hz" & vbCrLf, "M +230.01 V AC" & vbCrLf & "S +1234.6 Hz" & vbCrLf, 0, 0, 236, 153)>
@@ -28,6 +29,7 @@ Public Class LcdTests
     <InlineData("TelviZa_3445", "D5 F0 00 00 02 0B 0A 00 0B 03 01 00 80 50 00 0D", "D5 F0 00 00 02 0B 0A 00 0B 03 01 00 00 50 00 0D", 30, 30, 206, 75)>
     <InlineData("TelviZa_8005", "18*A5 1B A5 02 A5 05 A5 30 A5 0D 06 54 00 0B|18*A5 1B A5 02 A5 05 A5 30 A5 0D 07 02 00 0B", "18*A5 1B A5 02 A5 30 A5 0D 06 54 00 0B", 0, 66, 236, 55)>
     <InlineData("TelviZa_8005", "18*A5 1B A5 02 A5 04 A5 30 A5 0D 09 12 00 0B|18*A5 1B A5 02 A5 0E A5 30 A5 0D 06 54 00 0B|18*A5 1B A5 02 A5 04 A5 30 A5 0D 06 54 00 0B", "18*A5 1B A5 02 A5 30 A5 0D 06 54 00 0B", 0, 66, 236, 55)>
+    <InlineData("TelviZa_3440_BT3", "A0 81 02 00 00 00 80 3F 00 00 00 40 00 00 C0 3F 00 00 00 3F 00 00 C0 40 00 36 56 20 20 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 24 06 15 12 30 45 00 00 A1", "A0 81 02 00 00 00 80 3F 00 00 00 40 00 00 00 3F 00 00 00 3F 00 00 C0 40 00 36 56 20 20 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 00 24 06 15 12 30 45 00 00 A1", 45, 91, 150, 14)>
     Public Sub ReadsShowAsTheirTwins(ByVal Model As String, ByVal Reads As String, ByVal Twin As String, ByVal X As Integer, ByVal Y As Integer, ByVal Width As Integer, ByVal Height As Integer)
         Dim Region As New Rectangle(X, Y, Width, Height)
         Assert.Equal(Pixels(Show(Model, Twin), Region), Pixels(Show(Model, Reads), Region))
