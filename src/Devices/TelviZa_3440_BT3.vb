@@ -354,9 +354,6 @@ Public Class TelviZa_3440_BT3
                     Secondary.Unit = "%"
                     Secondary.Range = ""
                     Secondary.DecimalPos = 2
-                Else ' All other cases
-                    ' The same unit as set before PostProcessData.
-                    Secondary.Unit = Primary.Unit
                 End If
             End If
 

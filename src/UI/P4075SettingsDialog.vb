@@ -113,7 +113,7 @@ Namespace UI
             If Dmm Is Nothing Then Me.Close() : Return
             Dim Id As TelviZa_4075.IdInfo = Dmm.ID
 
-            If Dmm Is Nothing OrElse String.IsNullOrEmpty(Id.Manufacturer) OrElse
+            If String.IsNullOrEmpty(Id.Manufacturer) OrElse
                String.IsNullOrEmpty(Id.Model) OrElse
                String.IsNullOrEmpty(Id.Serial) OrElse
                String.IsNullOrEmpty(Id.Version) OrElse

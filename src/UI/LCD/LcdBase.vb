@@ -177,6 +177,14 @@ Namespace UI.LCD
 
 #Region "DrawLCD"
         ''' <summary>
+        ''' The value's magnitude as text, rounded to the decimals that fit five digits beside its
+        ''' integer part: 1234.567 gives "1234.6", 3.5 gives "3.5".
+        ''' </summary>
+        Friend Shared Function FiveDigitMagnitude(ByVal Value As Double) As String
+            Return Math.Round(Math.Abs(Value), Math.Max(0, 5 - Math.Truncate(Math.Abs(Value)).ToString(App.ICul).Length)).ToString(App.ICul)
+        End Function
+
+        ''' <summary>
         ''' Draws a LCD font text at the specified position on the specified graphic object.
         ''' </summary>
         ''' <param name="Text">The text to draw to the LCD.</param>

@@ -138,12 +138,11 @@ Namespace UI.LCD
             ElseIf Double.IsNegativeInfinity(Data.Secondary.Value) Then
               DrawSmallLCD("  UL  ", PosLcd2, e.Graphics)
             Else
-              ' The magnitude is rounded to the decimals that fit five digits beside its integer
-              ' part, left-padded with zeros and cut to five digits, or six characters when there
-              ' is a decimal point, so the cut drops only padding. For example, -3.5 becomes
-              ' "000003.5", then "0003.5", then "-0003.5". 42 becomes "0000042", then "00042",
-              ' then " 00042". 1234.567 becomes "1234.6".
-              Dim Tmp As String = "00000" & Math.Round(Math.Abs(Data.Secondary.Value), Math.Max(0, 5 - Math.Truncate(Math.Abs(Data.Secondary.Value)).ToString(App.ICul).Length)).ToString(App.ICul)
+              ' The magnitude (see FiveDigitMagnitude) is left-padded with zeros and cut to five
+              ' digits, or six characters when there is a decimal point, so the cut drops only
+              ' padding. For example, -3.5 becomes "000003.5", then "0003.5", then "-0003.5". 42
+              ' becomes "0000042", then "00042", then " 00042". 1234.567 becomes "1234.6".
+              Dim Tmp As String = "00000" & FiveDigitMagnitude(Data.Secondary.Value)
               Tmp = Tmp.Substring(Tmp.Length - If(Tmp.Contains("."), 6, 5))
               If Data.Secondary.Value < 0 Then
                 Tmp = "-" & Tmp

@@ -160,11 +160,11 @@ Namespace UI.LCD
                             DrawLCD("  UL  ", PosLcd2, e.Graphics)
                         Else
                             ' The magnitude is padded so the minus sign cannot end up between
-                            ' digits; it is put back in front below. It is rounded to the decimals
-                            ' that fit five digits beside its integer part, so the cut drops only
-                            ' padding. For example, 50.25 becomes "0000050.25" and is cut to
-                            ' "050.25", and 1234.567 becomes "1234.6".
-                            Dim X = "00000" & Math.Round(Math.Abs(Data.Secondary.Value), Math.Max(0, 5 - Math.Truncate(Math.Abs(Data.Secondary.Value)).ToString(App.ICul).Length)).ToString(App.ICul)
+                            ' digits; it is put back in front below. It is rounded as
+                            ' FiveDigitMagnitude says, so the cut drops only padding. For example,
+                            ' 50.25 becomes "0000050.25" and is cut to "050.25", and 1234.567
+                            ' becomes "1234.6".
+                            Dim X = "00000" & FiveDigitMagnitude(Data.Secondary.Value)
                             X = X.Substring(X.Length - If(X.Contains("."), 6, 5))
                             If (Data.Secondary.Value < 0) Then
                                 X = "-" & X
