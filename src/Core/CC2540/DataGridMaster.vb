@@ -17,11 +17,11 @@ Class DataGridMaster
     Default Friend Property Rows(i As Integer) As Row
         Get
             If (i >= _rows.Count) Then
-                ' Pads with empty slots so index i exists: with 3 rows and i = 5, dif is 3 and
+                ' Pads with empty slots so index i exists: with 3 rows and i = 5, Missing is 3 and
                 ' Count becomes 6.
-                Dim dif As Integer = i - _rows.Count + 1
-                Dim tmp(dif - 1) As Row
-                _rows.AddRange(tmp)
+                Dim Missing As Integer = i - _rows.Count + 1
+                Dim Padding(Missing - 1) As Row
+                _rows.AddRange(Padding)
             End If
             ' Padded or cleared slots are filled only when read, so the getter never returns
             ' Nothing.
@@ -33,9 +33,9 @@ Class DataGridMaster
         End Get
         Set(value As Row)
             If (i >= _rows.Count) Then
-                Dim dif As Integer = i - _rows.Count + 1
-                Dim tmp(dif - 1) As Row
-                _rows.AddRange(tmp)
+                Dim Missing As Integer = i - _rows.Count + 1
+                Dim Padding(Missing - 1) As Row
+                _rows.AddRange(Padding)
             End If
             ' Storing Nothing is allowed here, and the next read puts a new Row in its place.
             _rows(i) = value
@@ -52,9 +52,9 @@ Class Row
     Default Friend Property Cells(i As Integer) As Cell
         Get
             If (i >= _cells.Count) Then
-                Dim dif As Integer = i - _cells.Count + 1
-                Dim tmp(dif - 1) As Cell
-                _cells.AddRange(tmp)
+                Dim Missing As Integer = i - _cells.Count + 1
+                Dim Padding(Missing - 1) As Cell
+                _cells.AddRange(Padding)
             End If
             If (_cells(i) Is Nothing) Then
                 _cells(i) = New Cell
@@ -63,9 +63,9 @@ Class Row
         End Get
         Set(value As Cell)
             If (i >= _cells.Count) Then
-                Dim dif As Integer = i - _cells.Count + 1
-                Dim tmp(dif - 1) As Cell
-                _cells.AddRange(tmp)
+                Dim Missing As Integer = i - _cells.Count + 1
+                Dim Padding(Missing - 1) As Cell
+                _cells.AddRange(Padding)
             End If
             _cells(i) = value
 
