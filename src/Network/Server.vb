@@ -16,22 +16,22 @@ Namespace Network
             Friend SequenceNr As Integer
         End Class
 
-        Private z As TcpListener
+        Private Listener As TcpListener
         Private Clients As New List(Of Connection)()
         Private WithEvents AD As AutoDiscovery
 
         Friend Sub New(IFace As String, Port As Integer)
-            z = New TcpListener(IPAddress.Parse(IFace), Port)
-            z.Start()
+            Listener = New TcpListener(IPAddress.Parse(IFace), Port)
+            Listener.Start()
 
             AD = New AutoDiscovery(3775)
 
-            z.BeginAcceptTcpClient(New AsyncCallback(AddressOf Accept), Nothing)
+            Listener.BeginAcceptTcpClient(New AsyncCallback(AddressOf Accept), Nothing)
         End Sub
 
         Friend Sub Dispose() Implements IDisposable.Dispose
-            ' z is cleared at the end, so a second Dispose does nothing.
-            If z IsNot Nothing Then
+            ' Listener is cleared at the end, so a second Dispose does nothing.
+            If Listener IsNot Nothing Then
                 AD.Dispose()
 
                 For Each Client As Connection In Clients
@@ -42,11 +42,11 @@ Namespace Network
                 Next Client
                 Clients.Clear()
 
-                z.Stop()
+                Listener.Stop()
 
-                z.Server.Close(0)
+                Listener.Server.Close(0)
 
-                z = Nothing
+                Listener = Nothing
 
                 GC.SuppressFinalize(Me)
             End If
@@ -105,9 +105,9 @@ Over:
             Try
                 Dim Con As New Connection()
 
-                Con.Client = z.EndAcceptTcpClient(ar)
+                Con.Client = Listener.EndAcceptTcpClient(ar)
                 ' The next viewer is accepted even when this one leaves before its first packet.
-                z.BeginAcceptTcpClient(New AsyncCallback(AddressOf Accept), Nothing)
+                Listener.BeginAcceptTcpClient(New AsyncCallback(AddressOf Accept), Nothing)
                 Con.Stream = Con.Client.GetStream()
                 Con.Buffer = New BufferedStream(Con.Stream)
                 Con.Writer = New BinaryWriter(Con.Buffer)
@@ -144,7 +144,7 @@ Over:
                 Using wrt As New BinaryWriter(str, Encoding.ASCII)
                     ' Reply layout: Int32 port, then machine name and device name as
                     ' length-prefixed ASCII strings; serial and BLE links have no device name.
-                    wrt.Write(DirectCast(z.LocalEndpoint, IPEndPoint).Port)
+                    wrt.Write(DirectCast(Listener.LocalEndpoint, IPEndPoint).Port)
                     wrt.Write(Environment.MachineName)
                     wrt.Write(If(App.Connection.DeviceName, ""))
                 End Using
