@@ -77,7 +77,7 @@ Over:
                 End While
 
                 Dim Pkt As New Packet()
-                Pkt.Version = 1
+                Pkt.Version = Packet.CurrentVersion
                 Pkt.ContainsFrame = App.LastFrame IsNot Nothing
                 ' Updates carry only the current frame; device data goes out once, in the packet sent
                 ' on connect.
@@ -118,7 +118,7 @@ Over:
 
                 SyncLock Con
                     Dim Pkt As New Packet()
-                    Pkt.Version = 1
+                    Pkt.Version = Packet.CurrentVersion
                     Pkt.SequenceNr = Con.SequenceNr
                     Pkt.ContainsFrame = App.LastFrame IsNot Nothing
                     Pkt.ContainsData = App.Data IsNot Nothing
