@@ -26,24 +26,24 @@ Namespace Network
                 If Adapter.OperationalStatus = OperationalStatus.Up OrElse Adapter.OperationalStatus = OperationalStatus.Unknown Then
                     If Not Adapter.NetworkInterfaceType = NetworkInterfaceType.Loopback Then
                         Dim Properties As IPInterfaceProperties = Adapter.GetIPProperties
-                        For Each UnicastAdress As UnicastIPAddressInformation In Properties.UnicastAddresses
-                            If UnicastAdress.Address.AddressFamily = AddressFamily.InterNetwork Then
+                        For Each UnicastAddress As UnicastIPAddressInformation In Properties.UnicastAddresses
+                            If UnicastAddress.Address.AddressFamily = AddressFamily.InterNetwork Then
                                 'IP-Adresse, Subnetzmaske und Broadcastadresse berechnen
-                                Dim IPBytes() As Byte = UnicastAdress.Address.GetAddressBytes
-                                Dim SMBytes() As Byte = UnicastAdress.IPv4Mask.GetAddressBytes
+                                Dim IPBytes() As Byte = UnicastAddress.Address.GetAddressBytes
+                                Dim SMBytes() As Byte = UnicastAddress.IPv4Mask.GetAddressBytes
                                 Dim Broadcast(3) As Byte
                                 For Counter As Integer = 0 To 3
                                     Broadcast(Counter) = IPBytes(Counter) Or Not SMBytes(Counter)
                                 Next Counter
                                 'Client mit lokaler Adresse und Broadcastadresse anlegen
                                 Try
-                                    Clients.Add(New ADClient With {.Address = UnicastAdress.Address, .Broadcast = New IPAddress(Broadcast), .Client = New UdpClient(New IPEndPoint(UnicastAdress.Address, Port)) With {.EnableBroadcast = True}})
+                                    Clients.Add(New ADClient With {.Address = UnicastAddress.Address, .Broadcast = New IPAddress(Broadcast), .Client = New UdpClient(New IPEndPoint(UnicastAddress.Address, Port)) With {.EnableBroadcast = True}})
                                 Catch ex As System.Net.Sockets.SocketException
                                     'irgendwie geht das bei meinem Mac nicht (ist aber eh nur für den Win-Server)
                                 End Try
 
                             End If
-                        Next UnicastAdress
+                        Next UnicastAddress
                     End If
                 End If
             Next Adapter
