@@ -126,7 +126,7 @@ Namespace Connection
                 WaitForAdditionalDeviceTimer.Start()
                 WaitForAdditionalDeviceTimerIsSet = True
             ElseIf DiscoveredDevices.Count > 1 Then
-                HandleAddionalDevicesDiscovered()
+                HandleAdditionalDevicesDiscovered()
             End If
             ' Raised on every report, including ignored duplicates.
             RaiseEvent DiscoveredDevicesListUpdated(Me, EventArgs.Empty)
@@ -153,7 +153,7 @@ Namespace Connection
         ''' <summary>
         ''' Also called directly from the discovery handler when more than one device is listed.
         ''' </summary>
-        Private Sub HandleAddionalDevicesDiscovered() Handles WaitForAdditionalDeviceTimer.Elapsed
+        Private Sub HandleAdditionalDevicesDiscovered() Handles WaitForAdditionalDeviceTimer.Elapsed
             WaitForAdditionalDeviceTimer.Stop()
             WaitForAdditionalDeviceTimer.Dispose()
             RaiseEvent WaitedForAdditionalDevices(Me, EventArgs.Empty)
