@@ -233,9 +233,6 @@ Friend MustInherit Class Connection
     'Data received
     'Realtime data has been received
     Friend Sub RaiseDataReceived(ByVal e As DataReceivedEventArgs)
-        Dim data As Devices.Device
-        data = e.Data
-
         'This code is to give the computer time to process incoming data
         If Form.InvokeRequired Then
             Try
