@@ -94,22 +94,22 @@ Namespace Core.USBHID
 
             'Get the guid and give it to SetupDiGetClassDevs
             'Flags == Present devices & Device Interface (not device driver)
-            Dim dllDeviceInfo As IntPtr = SetupDiGetClassDevs(HidGuid, Nothing, IntPtr.Zero, DIGCF_PRESENT Or DIGCF_DEVICEINTERFACE)
-            Console.WriteLine("InfoSet:" & vbTab & dllDeviceInfo.ToString())
+            Dim DeviceInfoSet As IntPtr = SetupDiGetClassDevs(HidGuid, Nothing, IntPtr.Zero, DIGCF_PRESENT Or DIGCF_DEVICEINTERFACE)
+            Console.WriteLine("InfoSet:" & vbTab & DeviceInfoSet.ToString())
 
             Try
                 'dll isn't c++ so we need to create a new DeviceInterfaceData param with dwSize, then loop until no more devices
                 Dim found As Boolean = False
                 Dim MemberIndex As UInteger = 0
                 Dim DevIntfData As DeviceInterfaceData = New DeviceInterfaceData(True)
-                While (SetupDiEnumDeviceInterfaces(dllDeviceInfo, IntPtr.Zero, HidGuid, MemberIndex, DevIntfData))
+                While (SetupDiEnumDeviceInterfaces(DeviceInfoSet, IntPtr.Zero, HidGuid, MemberIndex, DevIntfData))
                     'Create a structure for the device interface detail data (step 3)
                     Dim interfaceDetail As DeviceInterfaceDetailData = New DeviceInterfaceDetailData(True)
                     Dim requiredSize As UInteger = 0
                     'First call to get the required size. This should "fail" and require size populated
                     'Second call to get the actual info
-                    If Not SetupDiGetDeviceInterfaceDetail(dllDeviceInfo, DevIntfData, IntPtr.Zero, 0, requiredSize, IntPtr.Zero) AndAlso
-                       SetupDiGetDeviceInterfaceDetail(dllDeviceInfo, DevIntfData, interfaceDetail, requiredSize, requiredSize, IntPtr.Zero) AndAlso
+                    If Not SetupDiGetDeviceInterfaceDetail(DeviceInfoSet, DevIntfData, IntPtr.Zero, 0, requiredSize, IntPtr.Zero) AndAlso
+                       SetupDiGetDeviceInterfaceDetail(DeviceInfoSet, DevIntfData, interfaceDetail, requiredSize, requiredSize, IntPtr.Zero) AndAlso
                        interfaceDetail.DevicePath.IndexOf(match, StringComparison.OrdinalIgnoreCase) >= 0 Then
                         'There is one and we should just return the path
                         found = True
@@ -133,7 +133,7 @@ Namespace Core.USBHID
                 ' carrying the full exception text.
                 Throw HidException.GenerateWithWinError(ex.ToString)
             Finally
-                SetupDiDestroyDeviceInfoList(dllDeviceInfo)
+                SetupDiDestroyDeviceInfoList(DeviceInfoSet)
             End Try
         End Function
 
