@@ -54,7 +54,7 @@ Namespace Core.USBHID
         End Sub
 
         Public Overrides Sub DestroyHandle()
-            Dim status As Boolean = UnregisterForUsbEvents(Handle)
+            UnregisterForUsbEvents(Handle)
             MyBase.DestroyHandle()
         End Sub
 
