@@ -103,7 +103,7 @@ Namespace Core.USBHID
                 Dim MemberIndex As UInteger = 0
                 Dim DevIntfData As DeviceInterfaceData = New DeviceInterfaceData(True)
                 While (SetupDiEnumDeviceInterfaces(DeviceInfoSet, IntPtr.Zero, HidGuid, MemberIndex, DevIntfData))
-                    'Create a structure for the device interface detail data (step 3)
+                    'Create a structure for the device interface detail data
                     Dim interfaceDetail As DeviceInterfaceDetailData = New DeviceInterfaceDetailData(True)
                     Dim requiredSize As UInteger = 0
                     'First call to get the required size. This should "fail" and require size populated
