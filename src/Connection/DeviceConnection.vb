@@ -301,10 +301,10 @@ Friend Shared ReadOnly Property ComPorts(Optional RefreshComPortListRequested As
             End If
 
             Dim FixedPorts(ComPortList.Count - 1) As String
-            Dim x As Integer
-            For Each i As String In ComPortList.Keys
-                FixedPorts(x) = i & " (" & ComPortList.Item(i) & ")"
-                x += 1
+            Dim Index As Integer
+            For Each PortId As String In ComPortList.Keys
+                FixedPorts(Index) = PortId & " (" & ComPortList.Item(PortId) & ")"
+                Index += 1
             Next
             ' This is a culture string sort, so "COM10 (...)" comes before "COM2 (...)". Ports
             ' found only by the fallback read like "COM3 ()".
