@@ -61,15 +61,15 @@ Protected Overrides Sub DoConnect(ConnectionString As String)
     If String.IsNullOrEmpty(ConnectionString) Then Throw New ArgumentNullException("ConnectionString", "ConnectionString must contain COM port, baud rate, data bits, parity and stop bits, like ""COM1,9600,8,N,1""")
     ' Exactly five comma-separated fields are required. Parity is matched case-insensitively; stop
     ' bits only as "1", "1.5" or "2".
-    Dim c() As String = ConnectionString.Split(","c)
-    If c.Length <> 5 Then Throw New ArgumentException("ConnectionString must contain COM port, baud rate, data bits, parity and stop bits, like ""COM1,9600,8,N,1""", "ConnectionString")
-    Dim PortName As String = c(0)
+    Dim Fields() As String = ConnectionString.Split(","c)
+    If Fields.Length <> 5 Then Throw New ArgumentException("ConnectionString must contain COM port, baud rate, data bits, parity and stop bits, like ""COM1,9600,8,N,1""", "ConnectionString")
+    Dim PortName As String = Fields(0)
     Dim BaudRate As Integer
-    If Not Integer.TryParse(c(1), BaudRate) Then Throw New ArgumentException("ConnectionString must contain COM port, baud rate, data bits, parity and stop bits, like ""COM1,9600,8,N,1""", "ConnectionString")
+    If Not Integer.TryParse(Fields(1), BaudRate) Then Throw New ArgumentException("ConnectionString must contain COM port, baud rate, data bits, parity and stop bits, like ""COM1,9600,8,N,1""", "ConnectionString")
     Dim DataBits As Integer
-    If Not Integer.TryParse(c(2), DataBits) Then Throw New ArgumentException("ConnectionString must contain COM port, baud rate, data bits, parity and stop bits, like ""COM1,9600,8,N,1""", "ConnectionString")
-    Dim Parity As String = c(3)
-    Dim StopBits As String = c(4)
+    If Not Integer.TryParse(Fields(2), DataBits) Then Throw New ArgumentException("ConnectionString must contain COM port, baud rate, data bits, parity and stop bits, like ""COM1,9600,8,N,1""", "ConnectionString")
+    Dim Parity As String = Fields(3)
+    Dim StopBits As String = Fields(4)
 
     ComPort = New IO.Ports.SerialPort
     ComPort.PortName = PortName
