@@ -393,19 +393,19 @@ Public Module OS
                             Case 950 : Return "Windows 95 a (" & Version.ToString & ")"
                             Case 1111 : Return "Windows 95 b (" & Version.ToString & ")"
                             Case 1381
-                                Dim wprd As String = String.Empty
+                                Dim Edition As String = String.Empty
                                 If OSVIEX > 0 Then
                                     Select Case OSVI.ProductType
-                                        Case ProductType.Workstation : wprd = " Workstation"
+                                        Case ProductType.Workstation : Edition = " Workstation"
                                         Case ProductType.Server
                                             If (OSVI.SuiteMask And SuiteMask.Enterprise) <> 0 Then
-                                                wprd = " Enterprise Server"
+                                                Edition = " Enterprise Server"
                                             Else
-                                                wprd = " Standard Server"
+                                                Edition = " Standard Server"
                                             End If
                                     End Select
                                 End If
-                                Return "Windows NT 4.0" & wprd & " (" & Version.ToString & ")"
+                                Return "Windows NT 4.0" & Edition & " (" & Version.ToString & ")"
                         End Select
                     Case 3
                         Select Case Version.Version.Build
@@ -423,68 +423,68 @@ Public Module OS
                     Case 90 : Return "Windows ME (" & Version.ToString.Replace("Windows 98", "Windows ME") & ")"
                 End Select
             Case 5
-                Dim wprd As String = String.Empty
+                Dim Edition As String = String.Empty
                 If OSVIEX > 0 Then
                     Select Case OSVI.ProductType
                         Case ProductType.Workstation
                             If (OSVI.SuiteMask And SuiteMask.Personal) <> 0 Then
-                                wprd = " Home"
+                                Edition = " Home"
                             Else
-                                wprd = " Professional"
+                                Edition = " Professional"
                             End If
                         Case ProductType.Server
                             If (OSVI.SuiteMask And SuiteMask.DataCenter) <> 0 Then
-                                wprd = " Datacenter Server"
+                                Edition = " Datacenter Server"
                             ElseIf (OSVI.SuiteMask And SuiteMask.Enterprise) <> 0 Then
-                                wprd = " Advanced Server"
+                                Edition = " Advanced Server"
                             Else
-                                wprd = " Server"
+                                Edition = " Server"
                             End If
                         Case ProductType.Domain_Controller
                             If (OSVI.SuiteMask And SuiteMask.DataCenter) <> 0 Then
-                                wprd = " Datacenter"
+                                Edition = " Datacenter"
                             ElseIf (OSVI.SuiteMask And SuiteMask.Enterprise) <> 0 Then
-                                wprd = " Enterprise"
+                                Edition = " Enterprise"
                             ElseIf (OSVI.SuiteMask And SuiteMask.Blade) <> 0 Then
-                                wprd = " Web Edition"
+                                Edition = " Web Edition"
                             Else
-                                wprd = " Standard"
+                                Edition = " Standard"
                             End If
                     End Select
                 End If
                 Select Case Version.Version.Minor
-                    Case 0 : Return "Windows 2000" & wprd & " (" & Version.ToString & ")"
-                    Case 1 : Return "Windows XP" & wprd & " (" & Version.ToString & ")"
-                    Case 2 : Return "Windows XP x64 / Server 2003 / Server 2003 R2" & wprd & " (" & Version.ToString & ")"
+                    Case 0 : Return "Windows 2000" & Edition & " (" & Version.ToString & ")"
+                    Case 1 : Return "Windows XP" & Edition & " (" & Version.ToString & ")"
+                    Case 2 : Return "Windows XP x64 / Server 2003 / Server 2003 R2" & Edition & " (" & Version.ToString & ")"
                 End Select
             Case 6
-                Dim wprd As String = String.Empty
+                Dim Edition As String = String.Empty
                 Dim pt As Product
                 ' The returned enum member's name, with underscores turned into spaces, becomes
                 ' the edition text.
                 If OSVIEX > 0 AndAlso GetProductInfo(OSVI.MajorVersion, OSVI.MinorVersion, OSVI.ServicePackMajor, OSVI.ServicePackMinor, pt) Then
-                    wprd = " " & pt.ToString().Replace("_"c, " "c)
+                    Edition = " " & pt.ToString().Replace("_"c, " "c)
                 End If
                 Select Case Version.Version.Minor
                     Case 0
                         Select Case Version.Version.Build
-                            Case 6000 : Return "Windows Vista" & wprd & " (" & Version.ToString & ")"
-                            Case 6001 : Return "Windows Server 2008" & wprd & " (" & Version.ToString & ")"
+                            Case 6000 : Return "Windows Vista" & Edition & " (" & Version.ToString & ")"
+                            Case 6001 : Return "Windows Server 2008" & Edition & " (" & Version.ToString & ")"
                         End Select
-                    Case 1 : Return "Windows 7 / Server 2008 R2" & wprd & " (" & Version.ToString & ")"
-                    Case 2 : Return "Windows 8 / Server 2012" & wprd & " (" & Version.ToString & ")"
-                    Case 3 : Return "Windows 8.1 / Server 2012 R2" & wprd & " (" & Version.ToString & ")"
+                    Case 1 : Return "Windows 7 / Server 2008 R2" & Edition & " (" & Version.ToString & ")"
+                    Case 2 : Return "Windows 8 / Server 2012" & Edition & " (" & Version.ToString & ")"
+                    Case 3 : Return "Windows 8.1 / Server 2012 R2" & Edition & " (" & Version.ToString & ")"
                     ' 6.4 is also reported as Windows 10.
-                    Case 4 : Return "Windows 10" & wprd & " (" & Version.ToString & ")"
+                    Case 4 : Return "Windows 10" & Edition & " (" & Version.ToString & ")"
                 End Select
             Case 10
-                Dim wprd As String = String.Empty
+                Dim Edition As String = String.Empty
                 Dim pt As Product
                 If OSVIEX > 0 AndAlso GetProductInfo(OSVI.MajorVersion, OSVI.MinorVersion, OSVI.ServicePackMajor, OSVI.ServicePackMinor, pt) Then
-                    wprd = " " & pt.ToString().Replace("_"c, " "c)
+                    Edition = " " & pt.ToString().Replace("_"c, " "c)
                 End If
                 ' Every 10.x version is reported as Windows 10.
-                Return "Windows 10" & wprd & " (" & Version.ToString & ")"
+                Return "Windows 10" & Edition & " (" & Version.ToString & ")"
         End Select
         Return Nothing
 
