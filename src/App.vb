@@ -235,7 +235,7 @@ Module App
             sb.Append("  ")
             For j As Integer = 0 To 15
                 If (i + j) >= Data.Length Then
-                    sb.Append(New String(CChar(" "), 16 - (Data.Length - i)))
+                    sb.Append(New String(" "c, 16 - (Data.Length - i)))
                     If j < 7 Then sb.Append(" "c)
                     Exit For
                 Else
@@ -257,7 +257,7 @@ Module App
         Dim sb As New StringBuilder(Data.Length * 9)
         For i As Integer = 0 To Data.Length - 1
             sb.Append(BinView(Data(i)))
-            sb.Append(CChar(" "))
+            sb.Append(" "c)
         Next
         Return sb.ToString.Trim
     End Function
@@ -272,7 +272,7 @@ Module App
         sb.Append(If((Data And &H4) = 0, "0"c, "1"c))
         sb.Append(If((Data And &H2) = 0, "0"c, "1"c))
         sb.Append(If((Data And &H1) = 0, "0"c, "1"c))
-        sb.Append(CChar(" "))
+        sb.Append(" "c)
         Return sb.ToString
     End Function
 
