@@ -191,9 +191,9 @@ Module App
         If args.Name.ToUpper().StartsWith("LZMA") Then
             Dim decomp As New MemoryStream(32768)
 
-            Using temp As Stream = Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(String.Concat(RootNameSpace, ".LZMAdec.dll.df"))
-                If temp Is Nothing Then Throw New DeveloperOutOfCoffeeException("?! Can't locate my own contents 0.o")
-                Using DeCompressR As New Compression.DeflateStream(temp, CompressionMode.Decompress)
+            Using Resource As Stream = Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(String.Concat(RootNameSpace, ".LZMAdec.dll.df"))
+                If Resource Is Nothing Then Throw New DeveloperOutOfCoffeeException("?! Can't locate my own contents 0.o")
+                Using DeCompressR As New Compression.DeflateStream(Resource, CompressionMode.Decompress)
                     Dim DecompBuffer(32767) As Byte
                     Dim DecompBytes As Integer
                     Do
