@@ -59,7 +59,7 @@ Namespace Core
     ''' return.
     ''' </summary>
     Friend Shared Function SendForm(ByVal FormData As Dictionary(Of String, String), ByVal Url As Uri) As String
-      Dim le As Encoding = Encoding.GetEncoding("iso-8859-1")
+      Dim Latin1 As Encoding = Encoding.GetEncoding("iso-8859-1")
       Dim UA As String = "TelviZa DMM Tool " & Version.ToString
       Dim req As HttpWebRequest
       Dim sb As New StringBuilder
@@ -70,7 +70,7 @@ Namespace Core
       ' negative index and throws.
       sb.Remove(sb.Length - 1, 1)
       sb.Append(CrLf)
-      Dim data As Byte() = le.GetBytes(sb.ToString())
+      Dim data As Byte() = Latin1.GetBytes(sb.ToString())
       req = DirectCast(WebRequest.Create(Url), HttpWebRequest)
       req.UserAgent = UA
       req.Method = "POST"
@@ -88,7 +88,7 @@ Namespace Core
         Dim resp As HttpWebResponse = DirectCast(req.GetResponse(), HttpWebResponse)
         If resp.StatusCode = HttpStatusCode.OK Then
           ' Read to its end: a reply may come in parts, or chunked with no content length.
-          Using reader As New StreamReader(resp.GetResponseStream, le)
+          Using reader As New StreamReader(resp.GetResponseStream, Latin1)
             Return "200 OK" & CrLf & reader.ReadToEnd()
           End Using
         End If
@@ -97,7 +97,7 @@ Namespace Core
         ' text reaches the caller.
         Dim resp As HttpWebResponse = DirectCast(ex.Response, HttpWebResponse)
         If resp Is Nothing Then Return "500 " & ex.Message
-        Using reader As New StreamReader(resp.GetResponseStream, le)
+        Using reader As New StreamReader(resp.GetResponseStream, Latin1)
           Return CInt(resp.StatusCode) & " " & resp.StatusDescription & CrLf & reader.ReadToEnd()
         End Using
       Catch ex As Exception
@@ -147,20 +147,20 @@ Namespace Core
     ''' </summary>
     Friend Shared Function UpdateCheck(ByVal Url As String, Optional ByVal ForcedUpdateCheck As Boolean = False) As Boolean
       Try
-        Dim le As Encoding = Encoding.GetEncoding("iso-8859-1")
-        Dim sd As Dictionary(Of String, String) = GetSystemInfoCollection()
+        Dim Latin1 As Encoding = Encoding.GetEncoding("iso-8859-1")
+        Dim SystemInfo As Dictionary(Of String, String) = GetSystemInfoCollection()
         Dim Now As DateTime = DateTime.UtcNow
         ' Within a day of the last successful check, the stored result is reused without a
         ' request. Example: after a check at 08:00 UTC, a call at 20:00 the same day is answered
         ' from Settings.
         If Now < Settings.LastUpdateCheck.AddDays(UpdateCheckDays) And Not ForcedUpdateCheck Then Return Version < Settings.LatestVersion
         Dim sb As New System.Text.StringBuilder
-        For Each Key As String In sd.Keys
-          sb.Append(HttpUtility.UrlEncode(Key) & "=" & HttpUtility.UrlEncode(sd(Key)) & "&")
+        For Each Key As String In SystemInfo.Keys
+          sb.Append(HttpUtility.UrlEncode(Key) & "=" & HttpUtility.UrlEncode(SystemInfo(Key)) & "&")
         Next
         sb.Remove(sb.Length - 1, 1)
         sb.Append(CrLf)
-        Dim data As Byte() = le.GetBytes(sb.ToString())
+        Dim data As Byte() = Latin1.GetBytes(sb.ToString())
         Dim UA As String = "TelviZa DMM Tool " & Version.ToString
 
         Dim req As HttpWebRequest = DirectCast(WebRequest.Create(Url), HttpWebRequest)
