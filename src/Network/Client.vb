@@ -184,14 +184,13 @@ Namespace Network
                     Dim Count As Integer = Reader.ReadInt32
                     Packet.Data = New Core.DataStore(Count)
                     For Counter As Integer = 0 To Count - 1
-                        Dim NE As Core.DataStore.DataEntry
-                        NE = New Core.DataStore.DataEntry()
-                        NE.DateTime = Date.FromBinary(Reader.ReadInt64)
-                        NE.Value = Reader.ReadDouble
-                        NE.Range = Reader.ReadString
-                        NE.Unit = Reader.ReadString
-                        NE.UnitValue = Reader.ReadDouble
-                        Packet.Data.AddEntry(NE)
+                        Dim Entry As New Core.DataStore.DataEntry()
+                        Entry.DateTime = Date.FromBinary(Reader.ReadInt64)
+                        Entry.Value = Reader.ReadDouble
+                        Entry.Range = Reader.ReadString
+                        Entry.Unit = Reader.ReadString
+                        Entry.UnitValue = Reader.ReadDouble
+                        Packet.Data.AddEntry(Entry)
                         RaiseEvent OnProgressChanged(Packet, New ProgressEventArgs(Counter, Count))
                     Next Counter
 
