@@ -62,8 +62,6 @@ Friend MustInherit Class Connection
     'Name of the connected device
     Protected _DeviceName As String
 
-    'ConnectionString can be anything.
-    'Most likely it will be something like "COM3" or "127.0.0.1:20000"
     Sub New(ByVal Form As Form)
         ' Used only to marshal events to the UI thread. InvokeRequired is False before the form's
         ' handle exists, so events then run on the calling thread.
@@ -84,6 +82,8 @@ Friend MustInherit Class Connection
     End Sub
 
     'Connect
+    'ConnectionString can be anything.
+    'Most likely it will be something like "COM3" or "127.0.0.1:20000"
     Friend Sub Connect(ByVal ConnectionString As String)
         Try
             DoConnect(ConnectionString)
