@@ -27,7 +27,6 @@ Class DataGridMaster
             ' Nothing.
             If (_rows(i) Is Nothing) Then
                 _rows(i) = New Row
-                'get the prop prepared
             End If
             Return _rows(i)
         End Get
