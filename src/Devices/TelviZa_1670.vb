@@ -608,9 +608,9 @@ Namespace Devices
         Private Shared Function GetPrimaryDigitValue(ByVal DigitByte As Byte) As Integer
             Dim DigitBitMask As Byte = &HFE
 
-            Dim DigitMaskA As Integer = &H80 Or &H8 Or &H2 Or &H10 Or &H20 Or &H40
-            Dim DigitMaskE As Integer = &H8 Or &H2
-            Dim DigitMask0 As Integer = &H80 Or &H8 Or &H4 Or &H20 Or &H10
+            Dim DigitMask0 As Integer = &H80 Or &H8 Or &H2 Or &H10 Or &H20 Or &H40
+            Dim DigitMask1 As Integer = &H8 Or &H2
+            Dim DigitMask2 As Integer = &H80 Or &H8 Or &H4 Or &H20 Or &H10
             Dim DigitMask3 As Integer = &H80 Or &H8 Or &H4 Or &H2 Or &H10
             Dim DigitMask4 As Integer = &H40 Or &H8 Or &H4 Or &H2
             Dim DigitMask5 As Integer = &H80 Or &H40 Or &H4 Or &H2 Or &H10
@@ -626,11 +626,10 @@ Namespace Devices
             ' the digit decode whatever those flags are.
             Select Case DigitByte And DigitBitMask
 
-                ' The value returned, not the mask name, is the digit. Any pattern not listed,
-                ' such as a blank position, decodes as 0.
-                Case DigitMaskA : Return 0
-                Case DigitMaskE : Return 1
-                Case DigitMask0 : Return 2
+                ' Any pattern not listed, such as a blank position, decodes as 0.
+                Case DigitMask0 : Return 0
+                Case DigitMask1 : Return 1
+                Case DigitMask2 : Return 2
                 Case DigitMask3 : Return 3
                 Case DigitMask4 : Return 4
                 Case DigitMask5 : Return 5
@@ -650,9 +649,9 @@ Namespace Devices
         Private Shared Function GetSecondaryDigitValue(ByVal DigitByte As Byte) As Integer
             Dim DigitBitMask As Byte = &HEF
 
-            Dim DigitMaskA As Integer = &H8 Or &H80 Or &H20 Or &H1 Or &H2 Or &H4
-            Dim DigitMaskE As Integer = &H80 Or &H20
-            Dim DigitMask0 As Integer = &H8 Or &H80 Or &H40 Or &H2 Or &H1
+            Dim DigitMask0 As Integer = &H8 Or &H80 Or &H20 Or &H1 Or &H2 Or &H4
+            Dim DigitMask1 As Integer = &H80 Or &H20
+            Dim DigitMask2 As Integer = &H8 Or &H80 Or &H40 Or &H2 Or &H1
             Dim DigitMask3 As Integer = &H8 Or &H80 Or &H40 Or &H20 Or &H1
             Dim DigitMask4 As Integer = &H4 Or &H80 Or &H40 Or &H20
             Dim DigitMask5 As Integer = &H8 Or &H4 Or &H40 Or &H20 Or &H1
@@ -667,9 +666,9 @@ Namespace Devices
             ' ExtractSecondaryDecimalPosition, so &HEF drops it before matching.
             Select Case DigitByte And DigitBitMask
 
-                Case DigitMaskA : Return 0
-                Case DigitMaskE : Return 1
-                Case DigitMask0 : Return 2
+                Case DigitMask0 : Return 0
+                Case DigitMask1 : Return 1
+                Case DigitMask2 : Return 2
                 Case DigitMask3 : Return 3
                 Case DigitMask4 : Return 4
                 Case DigitMask5 : Return 5
