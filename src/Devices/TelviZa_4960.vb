@@ -33,20 +33,20 @@ Namespace Devices
 
                 Dim RH As Byte = Me.RawData(2)
 
-                Dim Primary As Int16
-                Dim Secondary As Int16
+                Dim PrimaryWord As Int16
+                Dim SecondaryWord As Int16
                 ' The words are big-endian. Swapping them first makes BitConverter read them
                 ' correctly on a little-endian machine. Example: 0xFF 0x9C is -100, which reads as
                 ' -10.0.
                 If BitConverter.IsLittleEndian Then
                     Dim WordData() As Byte = {Me.RawData(4), Me.RawData(3)}
-                    Primary = BitConverter.ToInt16(WordData, 0)
+                    PrimaryWord = BitConverter.ToInt16(WordData, 0)
                     WordData(0) = Me.RawData(6)
                     WordData(1) = Me.RawData(5)
-                    Secondary = BitConverter.ToInt16(WordData, 0)
+                    SecondaryWord = BitConverter.ToInt16(WordData, 0)
                 Else
-                    Primary = BitConverter.ToInt16(Me.RawData, 3)
-                    Secondary = BitConverter.ToInt16(Me.RawData, 5)
+                    PrimaryWord = BitConverter.ToInt16(Me.RawData, 3)
+                    SecondaryWord = BitConverter.ToInt16(Me.RawData, 5)
                 End If
 
                 If (Me.RawData(15) And CByte(&H1)) = 0 Then
@@ -59,11 +59,11 @@ Namespace Devices
                 Me.Tertiary.Unit = "E"
 
                 'primary
-                Me.Primary.RawValue = Primary
+                Me.Primary.RawValue = PrimaryWord
                 Me.Primary.Range = String.Empty
                 Me.Primary.DecimalPos = 3
                 ' Values are tenths of a degree. Example: 250 becomes 25.0.
-                Me.Primary.Value = Primary / 10
+                Me.Primary.Value = PrimaryWord / 10
                 Me.Primary.UnitValue = Me.Primary.Value
 
                 'secondary
@@ -75,8 +75,8 @@ Namespace Devices
                     Me.Secondary.Value = Double.PositiveInfinity
                     Me.Secondary.UnitValue = Double.PositiveInfinity
                 Else
-                    Me.Secondary.RawValue = Secondary
-                    Me.Secondary.Value = Secondary / 10
+                    Me.Secondary.RawValue = SecondaryWord
+                    Me.Secondary.Value = SecondaryWord / 10
                     Me.Secondary.UnitValue = Me.Secondary.Value
                 End If
 
