@@ -173,14 +173,14 @@ Public Class TelviZa_3442
         ' flagged as secondary in AdditionalData, and codes not listed below throw.
         Dim Expo As Range = RawData(10)
         Dim Symbol As String = ""
-        Dim Secondary As Boolean = False
+        Dim IsSecondary As Boolean = False
 
         Select Case Expo
             Case Range.Kilo1
                 Symbol = "k"
             Case Range.Kilo2
                 Symbol = "k"
-                Secondary = True
+                IsSecondary = True
             Case Range.Mega
                 Symbol = "M"
             Case Range.Nano
@@ -189,17 +189,17 @@ Public Class TelviZa_3442
                 Symbol = "µ"
             Case Range.Micro2
                 Symbol = "µ"
-                Secondary = True
+                IsSecondary = True
             Case Range.Milli1
                 Symbol = "m"
             Case Range.Milli2
                 Symbol = "m"
-                Secondary = True
+                IsSecondary = True
             Case Range.None
             Case Else
                 Throw New UnknownDataException("Unknown Range!", RawData)
         End Select
-        AdditionalData.Add("UnitPrefixIsSecondary", Secondary.ToString())
+        AdditionalData.Add("UnitPrefixIsSecondary", IsSecondary.ToString())
         Return Symbol
     End Function
 
