@@ -314,12 +314,12 @@ Public Class TelviZa_3442
             ' Stays positive whatever the Negative flag says.
             ret = Double.PositiveInfinity
         Else
-            ret = (RawValue / (10 ^ DecimalPoint)) * IsValueNegative()
+            ret = (RawValue / (10 ^ DecimalPoint)) * SignFactor()
         End If
         Return ret
     End Function
 
-    Private Function IsValueNegative() As Integer
+    Private Function SignFactor() As Integer
         If Negative Then
             Return -1
         End If
