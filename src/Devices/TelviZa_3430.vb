@@ -38,7 +38,7 @@ Namespace Devices
         End Sub
 
         Public Overrides Sub ApplyData()
-            Dim tmpPar As ParityState
+            Dim Parity As ParityState
 
             ' Bytes 0 and 11 are rebuilt from their low nibble with upper bits 0x3 and a parity
             ' bit that matches it. They therefore always pass both checks below, and only their
@@ -50,9 +50,9 @@ Namespace Devices
             ' example, 0x31 has three bits set and must arrive as 0x31, while 0x30 has two and
             ' must arrive as 0xB0. Bit 7 is then cleared.
             For i As Integer = 0 To RawData.Length - 1
-                tmpPar = CalculateParityO7(RawData(i))
+                Parity = CalculateParityO7(RawData(i))
 
-                If (tmpPar = ParityState.Even AndAlso (RawData(i) And &H80) = 0) OrElse (tmpPar = ParityState.Odd AndAlso (RawData(i) And &H80) <> 0) Then
+                If (Parity = ParityState.Even AndAlso (RawData(i) And &H80) = 0) OrElse (Parity = ParityState.Odd AndAlso (RawData(i) And &H80) <> 0) Then
                     Throw New UnknownDataException("Wrong parity bit in byte " & CStr(i) & "!", RawData)
                 Else
                     RawData(i) = CByte(RawData(i) And &H7F)
