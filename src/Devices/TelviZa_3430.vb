@@ -43,8 +43,8 @@ Namespace Devices
             ' Bytes 0 and 11 are rebuilt from their low nibble with upper bits 0x3 and a parity
             ' bit that matches it. They therefore always pass both checks below, and only their
             ' low four bits survive.
-            RawData(0) = SimulateParity07(RawData(0))
-            RawData(11) = SimulateParity07(RawData(11))
+            RawData(0) = SimulateParityO7(RawData(0))
+            RawData(11) = SimulateParityO7(RawData(11))
 
             ' Every byte needs odd parity over all 8 bits; otherwise the packet is rejected. For
             ' example, 0x31 has three bits set and must arrive as 0x31, while 0x30 has two and
@@ -457,7 +457,7 @@ Namespace Devices
         ''' nibble. Setting bit 7 exactly when that parity is even gives the byte odd parity
         ''' overall.
         ''' </summary>
-        Private Shared Function SimulateParity07(ByVal Value As Byte) As Byte
+        Private Shared Function SimulateParityO7(ByVal Value As Byte) As Byte
             Dim Parity As Boolean = False
 
             If (Value And 1) <> 0 Then Parity = Not Parity
