@@ -183,19 +183,19 @@ Namespace Devices
         ''' example, Index 2 reads bytes 5 and 6.
         ''' </summary>
         Private Function DecodeDigit(Index As Integer) As Byte
-            Dim digit As Byte = 0
+            Dim Segments As Byte = 0
             Dim Result As Byte
 
-            If (RawData(1 + Index * 2 + 0) And &H8) = &H8 Then digit += CByte(1) 'A
-            If (RawData(1 + Index * 2 + 0) And &H4) = &H4 Then digit += CByte(32) 'B
-            If (RawData(1 + Index * 2 + 0) And &H2) = &H2 Then digit += CByte(16) 'C
-            If (RawData(1 + Index * 2 + 1) And &H8) = &H8 Then digit += CByte(2) 'D
-            If (RawData(1 + Index * 2 + 1) And &H4) = &H4 Then digit += CByte(64) 'E
-            If (RawData(1 + Index * 2 + 1) And &H2) = &H2 Then digit += CByte(4) 'F
-            If (RawData(1 + Index * 2 + 1) And &H1) = &H1 Then digit += CByte(8) 'G
+            If (RawData(1 + Index * 2 + 0) And &H8) = &H8 Then Segments += CByte(1) 'A
+            If (RawData(1 + Index * 2 + 0) And &H4) = &H4 Then Segments += CByte(32) 'B
+            If (RawData(1 + Index * 2 + 0) And &H2) = &H2 Then Segments += CByte(16) 'C
+            If (RawData(1 + Index * 2 + 1) And &H8) = &H8 Then Segments += CByte(2) 'D
+            If (RawData(1 + Index * 2 + 1) And &H4) = &H4 Then Segments += CByte(64) 'E
+            If (RawData(1 + Index * 2 + 1) And &H2) = &H2 Then Segments += CByte(4) 'F
+            If (RawData(1 + Index * 2 + 1) And &H1) = &H1 Then Segments += CByte(8) 'G
 
             ' A pattern not listed returns 0, the same as a displayed zero.
-            Select Case digit
+            Select Case Segments
                 Case 63
                     Result = 0
                 Case 6
