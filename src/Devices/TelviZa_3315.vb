@@ -494,18 +494,18 @@ Public NotInheritable Class TelviZa_3315
     Public Overrides Function CreateInitData() As Byte()
         If TypeOf App.Connection Is Connection.UsbHid Then
             ' This reads the ComSettings of App.SelectedDevice, not of this instance.
-            Dim DW As Integer =
+            Dim BaudRate As Integer =
                 Integer.Parse(App.SelectedDevice.ComSettings.Split(","c)(0), App.ICul)
-            Dim ba(5) As Byte
+            Dim InitData(5) As Byte
 
-            ba(0) = 0
-            ba(1) = CByte(DW And &HFF)
-            ba(2) = CByte((DW >> 8) And &HFF)
-            ba(3) = CByte((DW >> 16) And &HFF)
-            ba(4) = CByte((DW >> 24))
-            ba(5) = &H3
+            InitData(0) = 0
+            InitData(1) = CByte(BaudRate And &HFF)
+            InitData(2) = CByte((BaudRate >> 8) And &HFF)
+            InitData(3) = CByte((BaudRate >> 16) And &HFF)
+            InitData(4) = CByte((BaudRate >> 24))
+            InitData(5) = &H3
 
-            Return ba
+            Return InitData
         Else
             Return Nothing
         End If
