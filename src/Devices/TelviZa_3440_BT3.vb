@@ -641,7 +641,7 @@ Public Class TelviZa_3440_BT3
         Dim Hour As Byte = Bcd2Dec(RawData(Index + 3))
         Dim Minute As Byte = Bcd2Dec(RawData(Index + 4))
         Dim Second As Byte = Bcd2Dec(RawData(Index + 5))
-        Return New DateTime(CType(Year, Integer) + 2000, CType(Month, Integer), CType(Day, Integer), CType(Hour, Integer), CType(Minute, Integer), CType(Second, Integer))
+        Return New DateTime(Year + 2000, Month, Day, Hour, Minute, Second)
     End Function
 
     ''' <summary>
@@ -650,7 +650,7 @@ Public Class TelviZa_3440_BT3
     ''' </summary>
     Private Sub ProcessRangeUnit(FUnit As FrameUnit, Content As FrameContent)
         ' AC & DC Secondary
-        Select Case CType(FUnit, FrameUnit)
+        Select Case FUnit
             Case FrameUnit.Voltage_AC, FrameUnit.mVoltage_AC, FrameUnit.Current_AC, FrameUnit.mCurrent_AC, FrameUnit.µCurrent_AC, FrameUnit.Voltage_AC_Lo
                 AC = True
             Case FrameUnit.Voltage_DC, FrameUnit.mVoltage_DC, FrameUnit.Current_DC, FrameUnit.mCurrent_DC, FrameUnit.µCurrent_DC
@@ -666,7 +666,7 @@ Public Class TelviZa_3440_BT3
         End Select
 
         ' Unit Range
-        Select Case CType(FUnit, FrameUnit)
+        Select Case FUnit
             Case FrameUnit.mVoltage_DC,
                 FrameUnit.mCurrent_DC,
                 FrameUnit.mVoltage_AC,
@@ -691,7 +691,7 @@ Public Class TelviZa_3440_BT3
         End Select
 
         ' Unit
-        Select Case CType(FUnit, FrameUnit)
+        Select Case FUnit
             Case FrameUnit.Voltage_AC,
                 FrameUnit.Voltage_DC,
                 FrameUnit.mVoltage_DC,
@@ -739,7 +739,7 @@ Public Class TelviZa_3440_BT3
                 Throw New UnknownDataException("Unknown frame unit: 0x" + RawData(2).ToString("X2"), RawData)
         End Select
 
-        Select Case CType(Content, FrameContent)
+        Select Case Content
             Case FrameContent.MinMax
                 Min = True
                 Max = True
@@ -752,7 +752,7 @@ Public Class TelviZa_3440_BT3
         End Select
 
         ' Special Flags
-        Select Case CType(FUnit, FrameUnit)
+        Select Case FUnit
             Case FrameUnit.Diode_Voltage
                 Diode = True
             Case FrameUnit.Continuity
