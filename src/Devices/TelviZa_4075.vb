@@ -922,7 +922,7 @@ Public NotInheritable Class TelviZa_4075
         MyBase.Type = DeviceType.TableDMM
         ' Both serial and UDP connections are declared, and several methods branch on which one is
         ' active.
-        MyBase.Connection = CType(ConnectionType.Serial Or ConnectionType.UdpNetwork, ConnectionType)
+        MyBase.Connection = ConnectionType.Serial Or ConnectionType.UdpNetwork
         MyBase.PacketSize = 0
         MyBase.ComSettings = "9600,8,N,1"
         MyBase.LanSettings = "UDP://192.168.1.25:1200"
