@@ -790,19 +790,19 @@ Public NotInheritable Class TelviZa_4075
     ''' </summary>
     Public WriteOnly Property LoggingConfig() As LogInfo
         Set(ByVal value As LogInfo)
-            Dim cmd As String, onrcv As String
+            Dim cmd As String, ExpectedReply As String
             Select Case value.Target
                 Case TelviZa_4075.LoggingTarget.Internal
                     cmd = "MEM:INTERNAL"
-                    onrcv = "INT Logger set OK"
+                    ExpectedReply = "INT Logger set OK"
                     CurrentCommand = CommandType.Memory
                 Case TelviZa_4075.LoggingTarget.ExternalSD
                     cmd = "MMEM:SD"
-                    onrcv = "SD Logger set OK"
+                    ExpectedReply = "SD Logger set OK"
                     CurrentCommand = CommandType.MMemory
                 Case TelviZa_4075.LoggingTarget.ExternalUSB
                     cmd = "MMEM:USB"
-                    onrcv = "USBdisk Logger set OK"
+                    ExpectedReply = "USBdisk Logger set OK"
                     CurrentCommand = CommandType.MMemory
                 Case Else
                     Throw New InvalidOperationException("Unknown target!")
@@ -815,7 +815,7 @@ Public NotInheritable Class TelviZa_4075
 
                 ' A non-matching reply is reported like a timeout when RawData is Nothing or
                 ' empty, and raises UnknownDataException otherwise.
-                If CommandResult <> onrcv Then
+                If CommandResult <> ExpectedReply Then
                     If RawData Is Nothing OrElse RawData.Length = 0 Then
                         Helper.ShowExclamation(App.L("RequestTimeout"))
                     Else
