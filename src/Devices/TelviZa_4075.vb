@@ -1304,7 +1304,7 @@ Public NotInheritable Class TelviZa_4075
 
                                 ' For millivolt files Value is raw times 1000 with range "m", e.g.
                                 ' 0.25 gives 250 m. UnitValue always keeps the parsed number.
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = If(CurrentMV, raw_cur * MaxV, raw_cur), .Range = If(CurrentMV, "m", ""), .Unit = "V", .UnitValue = raw_cur})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = If(CurrentMV, raw_cur * 1000, raw_cur), .Range = If(CurrentMV, "m", ""), .Unit = "V", .UnitValue = raw_cur})
                             ElseIf MainFunction.StartsWith("OHM", StringComparison.InvariantCultureIgnoreCase) Then
                                 raw_cur = Double.Parse(SubLine.Substring(0, SubLine.Length - 3), App.ICul)
                                 ' Only this exact value marks an open input. Any other number is
@@ -1317,15 +1317,15 @@ Public NotInheritable Class TelviZa_4075
                                 Dim value = raw_cur
                                 ' The infinity case comes first, so an open input keeps no prefix
                                 ' instead of being divided. Example: 4700 gives 4.7 with range
-                                ' "k". MaxV serves as the factor 1000 here.
+                                ' "k".
                                 Select Case value
                                     Case Double.PositiveInfinity
 
                                     Case Is > 1000000
                                         value /= 1000000
                                         CurrentUnit = "M"
-                                    Case Is > MaxV
-                                        value /= MaxV
+                                    Case Is > 1000
+                                        value /= 1000
                                         CurrentUnit = "k"
                                 End Select
                                 Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = value, .Range = CurrentUnit, .Unit = "Ω", .UnitValue = raw_cur})
@@ -1360,8 +1360,8 @@ Public NotInheritable Class TelviZa_4075
                                     Case Is > 1000000
                                         raw_cur /= 1000000
                                         CurrentUnit = "M"
-                                    Case Is > MaxV
-                                        raw_cur /= MaxV
+                                    Case Is > 1000
+                                        raw_cur /= 1000
                                         CurrentUnit = "k"
                                 End Select
 
@@ -1380,7 +1380,7 @@ Public NotInheritable Class TelviZa_4075
                                         value *= 1000000
                                         CurrentUnit = "µ"
                                     Case Is < 1
-                                        value *= MaxV
+                                        value *= 1000
                                         CurrentUnit = "m"
                                 End Select
 
