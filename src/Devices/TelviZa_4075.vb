@@ -1224,7 +1224,7 @@ Public NotInheritable Class TelviZa_4075
                 Dim Time As DateTime
                 Dim freq_in_Hz As Double
                 Dim MainFunction As String = ""
-                Dim raw_cur As Double
+                Dim SampleValue As Double
                 Dim unit As String
                 Dim LogFile As Boolean = False
                 Dim SubLine As String
@@ -1283,38 +1283,38 @@ Public NotInheritable Class TelviZa_4075
                             End If
 
                             If MainFunction.StartsWith("Thermoc", StringComparison.InvariantCultureIgnoreCase) OrElse MainFunction.StartsWith("CU50", StringComparison.InvariantCultureIgnoreCase) OrElse MainFunction.StartsWith("NI120", StringComparison.InvariantCultureIgnoreCase) OrElse MainFunction.StartsWith("PT100-392", StringComparison.InvariantCultureIgnoreCase) OrElse MainFunction.StartsWith("PT500-392", StringComparison.InvariantCultureIgnoreCase) OrElse MainFunction.StartsWith("PT1000-392", StringComparison.InvariantCultureIgnoreCase) Then
-                                raw_cur = Double.Parse(SubLine.Substring(0, SubLine.Length - 3), App.ICul)
+                                SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 3), App.ICul)
                                 unit = "°" & SubLine.Substring(SubLine.Length - 3, 1)
 
                                 ' Sample timestamps count from the header time with index 1 at
                                 ' zero. Example: index 3 with interval 5 gives start plus 10
                                 ' seconds. The last three characters are the unit suffix, and the
                                 ' first of them follows "°" as the unit.
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = raw_cur, .Range = "", .Unit = unit, .UnitValue = raw_cur})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = SampleValue, .Range = "", .Unit = unit, .UnitValue = SampleValue})
                             ElseIf MainFunction.StartsWith("Volt", StringComparison.InvariantCultureIgnoreCase) Then
-                                raw_cur = Double.Parse(SubLine.Substring(0, SubLine.Length - 1), App.ICul)
+                                SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 1), App.ICul)
                                 Dim CurrentMV As Boolean = MainFunction.EndsWith("MV", StringComparison.InvariantCultureIgnoreCase)
                                 ' Millivolt files are recognised by the function name ending in MV
                                 ' and overload above 600. Other voltage files overload above MaxV.
-                                If CurrentMV AndAlso raw_cur > 600 Then
-                                    raw_cur = Double.PositiveInfinity
-                                ElseIf Not CurrentMV AndAlso raw_cur > MaxV Then
-                                    raw_cur = Double.PositiveInfinity
+                                If CurrentMV AndAlso SampleValue > 600 Then
+                                    SampleValue = Double.PositiveInfinity
+                                ElseIf Not CurrentMV AndAlso SampleValue > MaxV Then
+                                    SampleValue = Double.PositiveInfinity
                                 End If
 
                                 ' For millivolt files Value is raw times 1000 with range "m", e.g.
                                 ' 0.25 gives 250 m. UnitValue always keeps the parsed number.
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = If(CurrentMV, raw_cur * 1000, raw_cur), .Range = If(CurrentMV, "m", ""), .Unit = "V", .UnitValue = raw_cur})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = If(CurrentMV, SampleValue * 1000, SampleValue), .Range = If(CurrentMV, "m", ""), .Unit = "V", .UnitValue = SampleValue})
                             ElseIf MainFunction.StartsWith("OHM", StringComparison.InvariantCultureIgnoreCase) Then
-                                raw_cur = Double.Parse(SubLine.Substring(0, SubLine.Length - 3), App.ICul)
+                                SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 3), App.ICul)
                                 ' Only this exact value marks an open input. Any other number is
                                 ' stored as read.
-                                If raw_cur = 63045000.0 Then
-                                    raw_cur = Double.PositiveInfinity
+                                If SampleValue = 63045000.0 Then
+                                    SampleValue = Double.PositiveInfinity
                                 End If
 
                                 CurrentUnit = ""
-                                Dim value = raw_cur
+                                Dim value = SampleValue
                                 ' The infinity case comes first, so an open input keeps no prefix
                                 ' instead of being divided. Example: 4700 gives 4.7 with range
                                 ' "k".
@@ -1328,23 +1328,23 @@ Public NotInheritable Class TelviZa_4075
                                         value /= 1000
                                         CurrentUnit = "k"
                                 End Select
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = value, .Range = CurrentUnit, .Unit = "Ω", .UnitValue = raw_cur})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = value, .Range = CurrentUnit, .Unit = "Ω", .UnitValue = SampleValue})
                             ElseIf MainFunction.StartsWith("Cont", StringComparison.InvariantCultureIgnoreCase) Then
-                                raw_cur = Double.Parse(SubLine.Substring(0, SubLine.Length - 3), App.ICul)
+                                SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 3), App.ICul)
                                 ' Only a value exactly equal to MaxCont marks an open input.
-                                If raw_cur = MaxCont Then
-                                    raw_cur = Double.PositiveInfinity
+                                If SampleValue = MaxCont Then
+                                    SampleValue = Double.PositiveInfinity
                                 End If
 
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = raw_cur, .Range = "", .Unit = "Ω", .UnitValue = raw_cur})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = SampleValue, .Range = "", .Unit = "Ω", .UnitValue = SampleValue})
                             ElseIf MainFunction.StartsWith("Diode", StringComparison.InvariantCultureIgnoreCase) Then
-                                raw_cur = Double.Parse(SubLine.Substring(0, SubLine.Length - 1), App.ICul)
+                                SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 1), App.ICul)
                                 ' Only this exact value marks an open diode.
-                                If raw_cur = 2.7969 Then
-                                    raw_cur = Double.PositiveInfinity
+                                If SampleValue = 2.7969 Then
+                                    SampleValue = Double.PositiveInfinity
                                 End If
 
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = raw_cur, .Range = "", .Unit = "V", .UnitValue = raw_cur})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = SampleValue, .Range = "", .Unit = "V", .UnitValue = SampleValue})
                             ElseIf MainFunction.StartsWith("Freq", StringComparison.InvariantCultureIgnoreCase) Then
                                 ' A two-character unit suffix is removed. Frequencies above
                                 ' 60000000 become +Infinity and then keep no prefix.
@@ -1353,27 +1353,27 @@ Public NotInheritable Class TelviZa_4075
                                 If freq_in_Hz > 60000000 Then
                                     freq_in_Hz = Double.PositiveInfinity
                                 End If
-                                raw_cur = freq_in_Hz
-                                Select Case raw_cur
+                                SampleValue = freq_in_Hz
+                                Select Case SampleValue
                                     Case Double.PositiveInfinity
 
                                     Case Is > 1000000
-                                        raw_cur /= 1000000
+                                        SampleValue /= 1000000
                                         CurrentUnit = "M"
                                     Case Is > 1000
-                                        raw_cur /= 1000
+                                        SampleValue /= 1000
                                         CurrentUnit = "k"
                                 End Select
 
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = raw_cur, .Range = CurrentUnit, .Unit = "Hz", .UnitValue = freq_in_Hz})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = SampleValue, .Range = CurrentUnit, .Unit = "Hz", .UnitValue = freq_in_Hz})
                             ElseIf MainFunction.StartsWith("Current", StringComparison.InvariantCultureIgnoreCase) Then
-                                raw_cur = Double.Parse(SubLine.Substring(0, SubLine.Length - 1), App.ICul)
+                                SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 1), App.ICul)
                                 CurrentUnit = ""
-                                Dim value = raw_cur
+                                Dim value = SampleValue
                                 ' The scale is chosen by magnitude, so negative currents get the
                                 ' same prefix as positive ones. Example: 0.0005 gives 500 µ, and
                                 ' 0.25 gives 250 m. Values of 1 A and above stay unprefixed.
-                                Select Case Math.Abs(raw_cur)
+                                Select Case Math.Abs(SampleValue)
                                     Case Double.PositiveInfinity
 
                                     Case Is < 0.001
@@ -1384,7 +1384,7 @@ Public NotInheritable Class TelviZa_4075
                                         CurrentUnit = "m"
                                 End Select
 
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = value, .Range = CurrentUnit, .Unit = "A", .UnitValue = raw_cur})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = value, .Range = CurrentUnit, .Unit = "A", .UnitValue = SampleValue})
                             Else
                                 Throw New UnknownDataException("Unknown data detected in file!", Enc.GetBytes(Line))
                             End If
