@@ -1231,7 +1231,7 @@ Public NotInheritable Class TelviZa_4075
                 Dim EndTemp As String
                 Dim CurrentUnit As String
                 Dim TempUnit As String
-                Dim current_number As Integer
+                Dim SampleIndex As Integer
 
                 While Not sr.EndOfStream
                     Dim Line As String = sr.ReadLine
@@ -1271,7 +1271,7 @@ Public NotInheritable Class TelviZa_4075
                             LogFile = True
                         End If
                     Else
-                        current_number = CInt(Line.Substring(0, 10))
+                        SampleIndex = CInt(Line.Substring(0, 10))
                         ' Lines of 11 characters or fewer carry no value and add no entry.
                         If Line.Length > 11 Then
                             SubLine = Line.Substring(11)
@@ -1290,7 +1290,7 @@ Public NotInheritable Class TelviZa_4075
                                 ' zero. Example: index 3 with interval 5 gives start plus 10
                                 ' seconds. The last three characters are the unit suffix, and the
                                 ' first of them follows "°" as the unit.
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = SampleValue, .Range = "", .Unit = unit, .UnitValue = SampleValue})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = SampleValue, .Range = "", .Unit = unit, .UnitValue = SampleValue})
                             ElseIf MainFunction.StartsWith("Volt", StringComparison.InvariantCultureIgnoreCase) Then
                                 SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 1), App.ICul)
                                 Dim CurrentMV As Boolean = MainFunction.EndsWith("MV", StringComparison.InvariantCultureIgnoreCase)
@@ -1304,7 +1304,7 @@ Public NotInheritable Class TelviZa_4075
 
                                 ' For millivolt files Value is raw times 1000 with range "m", e.g.
                                 ' 0.25 gives 250 m. UnitValue always keeps the parsed number.
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = If(CurrentMV, SampleValue * 1000, SampleValue), .Range = If(CurrentMV, "m", ""), .Unit = "V", .UnitValue = SampleValue})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = If(CurrentMV, SampleValue * 1000, SampleValue), .Range = If(CurrentMV, "m", ""), .Unit = "V", .UnitValue = SampleValue})
                             ElseIf MainFunction.StartsWith("OHM", StringComparison.InvariantCultureIgnoreCase) Then
                                 SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 3), App.ICul)
                                 ' Only this exact value marks an open input. Any other number is
@@ -1328,7 +1328,7 @@ Public NotInheritable Class TelviZa_4075
                                         value /= 1000
                                         CurrentUnit = "k"
                                 End Select
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = value, .Range = CurrentUnit, .Unit = "Ω", .UnitValue = SampleValue})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = value, .Range = CurrentUnit, .Unit = "Ω", .UnitValue = SampleValue})
                             ElseIf MainFunction.StartsWith("Cont", StringComparison.InvariantCultureIgnoreCase) Then
                                 SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 3), App.ICul)
                                 ' Only a value exactly equal to MaxCont marks an open input.
@@ -1336,7 +1336,7 @@ Public NotInheritable Class TelviZa_4075
                                     SampleValue = Double.PositiveInfinity
                                 End If
 
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = SampleValue, .Range = "", .Unit = "Ω", .UnitValue = SampleValue})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = SampleValue, .Range = "", .Unit = "Ω", .UnitValue = SampleValue})
                             ElseIf MainFunction.StartsWith("Diode", StringComparison.InvariantCultureIgnoreCase) Then
                                 SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 1), App.ICul)
                                 ' Only this exact value marks an open diode.
@@ -1344,7 +1344,7 @@ Public NotInheritable Class TelviZa_4075
                                     SampleValue = Double.PositiveInfinity
                                 End If
 
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = SampleValue, .Range = "", .Unit = "V", .UnitValue = SampleValue})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = SampleValue, .Range = "", .Unit = "V", .UnitValue = SampleValue})
                             ElseIf MainFunction.StartsWith("Freq", StringComparison.InvariantCultureIgnoreCase) Then
                                 ' A two-character unit suffix is removed. Frequencies above
                                 ' 60000000 become +Infinity and then keep no prefix.
@@ -1365,7 +1365,7 @@ Public NotInheritable Class TelviZa_4075
                                         CurrentUnit = "k"
                                 End Select
 
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = SampleValue, .Range = CurrentUnit, .Unit = "Hz", .UnitValue = freq_in_Hz})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = SampleValue, .Range = CurrentUnit, .Unit = "Hz", .UnitValue = freq_in_Hz})
                             ElseIf MainFunction.StartsWith("Current", StringComparison.InvariantCultureIgnoreCase) Then
                                 SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 1), App.ICul)
                                 CurrentUnit = ""
@@ -1384,7 +1384,7 @@ Public NotInheritable Class TelviZa_4075
                                         CurrentUnit = "m"
                                 End Select
 
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = value, .Range = CurrentUnit, .Unit = "A", .UnitValue = SampleValue})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = value, .Range = CurrentUnit, .Unit = "A", .UnitValue = SampleValue})
                             Else
                                 Throw New UnknownDataException("Unknown data detected in file!", Enc.GetBytes(Line))
                             End If
