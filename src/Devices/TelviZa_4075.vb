@@ -1229,7 +1229,7 @@ Public NotInheritable Class TelviZa_4075
                 Dim LogFile As Boolean = False
                 Dim SubLine As String
                 Dim EndTemp As String
-                Dim CurrentUnit As String
+                Dim SampleRange As String
                 Dim TempUnit As String
                 Dim SampleIndex As Integer
 
@@ -1313,7 +1313,7 @@ Public NotInheritable Class TelviZa_4075
                                     SampleValue = Double.PositiveInfinity
                                 End If
 
-                                CurrentUnit = ""
+                                SampleRange = ""
                                 Dim value = SampleValue
                                 ' The infinity case comes first, so an open input keeps no prefix
                                 ' instead of being divided. Example: 4700 gives 4.7 with range
@@ -1323,12 +1323,12 @@ Public NotInheritable Class TelviZa_4075
 
                                     Case Is > 1000000
                                         value /= 1000000
-                                        CurrentUnit = "M"
+                                        SampleRange = "M"
                                     Case Is > 1000
                                         value /= 1000
-                                        CurrentUnit = "k"
+                                        SampleRange = "k"
                                 End Select
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = value, .Range = CurrentUnit, .Unit = "Ω", .UnitValue = SampleValue})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = value, .Range = SampleRange, .Unit = "Ω", .UnitValue = SampleValue})
                             ElseIf MainFunction.StartsWith("Cont", StringComparison.InvariantCultureIgnoreCase) Then
                                 SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 3), App.ICul)
                                 ' Only a value exactly equal to MaxCont marks an open input.
@@ -1349,7 +1349,7 @@ Public NotInheritable Class TelviZa_4075
                                 ' A two-character unit suffix is removed. Frequencies above
                                 ' 60000000 become +Infinity and then keep no prefix.
                                 freq_in_Hz = Double.Parse(SubLine.Substring(0, SubLine.Length - 2), App.ICul)
-                                CurrentUnit = ""
+                                SampleRange = ""
                                 If freq_in_Hz > 60000000 Then
                                     freq_in_Hz = Double.PositiveInfinity
                                 End If
@@ -1359,16 +1359,16 @@ Public NotInheritable Class TelviZa_4075
 
                                     Case Is > 1000000
                                         SampleValue /= 1000000
-                                        CurrentUnit = "M"
+                                        SampleRange = "M"
                                     Case Is > 1000
                                         SampleValue /= 1000
-                                        CurrentUnit = "k"
+                                        SampleRange = "k"
                                 End Select
 
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = SampleValue, .Range = CurrentUnit, .Unit = "Hz", .UnitValue = freq_in_Hz})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = SampleValue, .Range = SampleRange, .Unit = "Hz", .UnitValue = freq_in_Hz})
                             ElseIf MainFunction.StartsWith("Current", StringComparison.InvariantCultureIgnoreCase) Then
                                 SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 1), App.ICul)
-                                CurrentUnit = ""
+                                SampleRange = ""
                                 Dim value = SampleValue
                                 ' The scale is chosen by magnitude, so negative currents get the
                                 ' same prefix as positive ones. Example: 0.0005 gives 500 µ, and
@@ -1378,13 +1378,13 @@ Public NotInheritable Class TelviZa_4075
 
                                     Case Is < 0.001
                                         value *= 1000000
-                                        CurrentUnit = "µ"
+                                        SampleRange = "µ"
                                     Case Is < 1
                                         value *= 1000
-                                        CurrentUnit = "m"
+                                        SampleRange = "m"
                                 End Select
 
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = value, .Range = CurrentUnit, .Unit = "A", .UnitValue = SampleValue})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = value, .Range = SampleRange, .Unit = "A", .UnitValue = SampleValue})
                             Else
                                 Throw New UnknownDataException("Unknown data detected in file!", Enc.GetBytes(Line))
                             End If
