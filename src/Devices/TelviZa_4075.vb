@@ -1230,7 +1230,6 @@ Public NotInheritable Class TelviZa_4075
                 Dim SubLine As String
                 Dim EndTemp As String
                 Dim SampleRange As String
-                Dim TempUnit As String
                 Dim SampleIndex As Integer
 
                 While Not sr.EndOfStream
