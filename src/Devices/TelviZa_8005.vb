@@ -441,10 +441,9 @@ Public NotInheritable Class TelviZa_8005
 
             ' The warning is shown on every click, and a No always ends here, also after the user
             ' has agreed once. That flag is reset when a download starts to fill.
-            If AlreadyAgreedToRemoveAllEntries = False OrElse response <> 6 Then
+            If AlreadyAgreedToRemoveAllEntries = False OrElse response <> DialogResult.Yes Then
 
-                ' 6 is DialogResult.Yes.
-                If response <> 6 Then
+                If response <> DialogResult.Yes Then
                     Exit Sub
                 Else
                     AlreadyAgreedToRemoveAllEntries = True
@@ -941,12 +940,11 @@ Public NotInheritable Class TelviZa_8005
             response = MessageBox.Show(App.L("Devices.TelviZa8005.FoundBothUnits.Message"), App.L("Devices.TelviZa8005.FoundBothUnits.Header"), MessageBoxButtons.YesNoCancel, MessageBoxIcon.Warning)
             Me.RequestWarningStateChange(36)
 
-            ' 2 is DialogResult.Cancel and drops the whole download, 6 is Yes and keeps dBC, and
-            ' any other answer keeps dBA.
-            If (response = 2) Then
+            ' Cancel drops the whole download, Yes keeps dBC, and any other answer keeps dBA.
+            If (response = DialogResult.Cancel) Then
                 oListOfLogData = Nothing
                 Canceled = True
-            ElseIf (response = 6) Then
+            ElseIf (response = DialogResult.Yes) Then
                 oListOfLogData = PreProcessDownloadBuffer(True)
             Else
                 oListOfLogData = PreProcessDownloadBuffer(False)
