@@ -826,26 +826,26 @@ Public NotInheritable Class TelviZa_8005
             rollOverCycle = msg(7)
 
             ' search for the download data start (0xAC) in this message
-            Dim hasLastCC As Boolean = False
-            Dim LastCC As Integer
+            Dim HasDataStart As Boolean = False
+            Dim DataStart As Integer
             ' Position of the data start
             For position As Integer = 0 To (msg.Length - 1)
                 ' look if there is an AC in this message as indicator for the data splitting
                 If msg(position) = &HAC Then
-                    hasLastCC = True
-                    LastCC = position
+                    HasDataStart = True
+                    DataStart = position
                     Exit For
                 End If
             Next
 
             ' yes, we have the data start position!
-            If hasLastCC Then
+            If HasDataStart Then
 
                 Dim l As New List(Of TelviZa_8005_LogData)
 
                 ' Values come in pairs after the first 0xAC. A trailing single byte is skipped by
                 ' the check below.
-                For position As Integer = LastCC + 1 To (msg.Length - 1) Step 2
+                For position As Integer = DataStart + 1 To (msg.Length - 1) Step 2
                     If (position + 1) > (msg.Length - 1) Then
                         Exit For
                     End If
