@@ -810,7 +810,7 @@ Public NotInheritable Class TelviZa_8005
             Dim msg As Byte() = iMessages(index)
             Dim msgTime As DateTime = Me.ExtractTime(msg)
             Dim unit As Byte
-            Dim rollOverCycle As Byte
+            Dim Interval As Byte
 
             ' default value
             If msg(0) = &HAA Then
@@ -823,7 +823,7 @@ Public NotInheritable Class TelviZa_8005
 
             ' the value which was logged every 2 seconds
             ' or whatever value is configured...
-            rollOverCycle = msg(7)
+            Interval = msg(7)
 
             ' search for the download data start (0xAC) in this message
             Dim HasDataStart As Boolean = False
@@ -858,7 +858,7 @@ Public NotInheritable Class TelviZa_8005
 
                     ' The interval is added before the first sample is stored, so with a start of
                     ' 12:00:00 and an interval of 2 the samples get 12:00:02, 12:00:04, and so on.
-                    msgTime = msgTime.AddSeconds(rollOverCycle)
+                    msgTime = msgTime.AddSeconds(Interval)
 
                     Dim logDatagramm As New TelviZa_8005_LogData(msgTime, unit, logData)
                     oListOfLogData.Add(logDatagramm)
