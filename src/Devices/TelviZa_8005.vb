@@ -841,8 +841,6 @@ Public NotInheritable Class TelviZa_8005
             ' yes, we have the data start position!
             If HasDataStart Then
 
-                Dim l As New List(Of TelviZa_8005_LogData)
-
                 ' Values come in pairs after the first 0xAC. A trailing single byte is skipped by
                 ' the check below.
                 For position As Integer = DataStart + 1 To (msg.Length - 1) Step 2
