@@ -706,7 +706,7 @@ Public NotInheritable Class TelviZa_8005
 
                 ' get message start
                 For index As Integer = 0 To Me.DownloadBuffer.Count - 1
-                    If Me.DownloadBuffer(index) = &HAA Or Me.DownloadBuffer(index) = &HCC Then
+                    If Me.DownloadBuffer(index) = DownloadCommand.dBA Or Me.DownloadBuffer(index) = DownloadCommand.dBC Then
                         msgStart = index
                         gotMessageStart = True
                         Exit For
@@ -715,11 +715,11 @@ Public NotInheritable Class TelviZa_8005
 
                 ' get message end
                 For index As Integer = msgStart + 1 To Me.DownloadBuffer.Count - 1
-                    If Me.DownloadBuffer(index) = &HAA Or Me.DownloadBuffer(index) = &HCC Then
+                    If Me.DownloadBuffer(index) = DownloadCommand.dBA Or Me.DownloadBuffer(index) = DownloadCommand.dBC Then
                         msgEnd = index
                         gotMessageEnd = True
                         Exit For
-                    ElseIf Me.DownloadBuffer(index) = &HDD Then ' this is the end in our case
+                    ElseIf Me.DownloadBuffer(index) = DownloadCommand.Stopper Then ' this is the end in our case
                         msgEnd = index
                         gotMessageEnd = True
                         Exit For
@@ -764,9 +764,9 @@ Public NotInheritable Class TelviZa_8005
 
         ' AA = dBA   CC = dbC
         If delete_dBA_values Then
-            dbChar = &HAA
+            dbChar = DownloadCommand.dBA
         Else
-            dbChar = &HCC
+            dbChar = DownloadCommand.dBC
         End If
 
         ' check if processed data is ok:
@@ -779,7 +779,7 @@ Public NotInheritable Class TelviZa_8005
             End If
 
             Dim msg() As Byte = oMessages(index)
-            If msg(0) <> &HAA And msg(0) <> &HCC Then
+            If msg(0) <> DownloadCommand.dBA And msg(0) <> DownloadCommand.dBC Then
                 Throw New UnknownDataException(String.Format("Messages weren't parsed correctly. Message(0) = {0}", msg(0)))
             End If
 
@@ -813,10 +813,10 @@ Public NotInheritable Class TelviZa_8005
             Dim Interval As Byte
 
             ' default value
-            If msg(0) = &HAA Then
-                unit = &H1B ' dBA
-            ElseIf msg(0) = &HCC Then
-                unit = &H1C ' dBC
+            If msg(0) = DownloadCommand.dBA Then
+                unit = Command.dBA
+            ElseIf msg(0) = DownloadCommand.dBC Then
+                unit = Command.dBC
             Else
                 Throw New UnknownDataException(String.Format("Unknown unit detected! Message(0) = ""{0}"" is not a valid unit.", msg(0)))
             End If
@@ -831,7 +831,7 @@ Public NotInheritable Class TelviZa_8005
             ' Position of the data start
             For position As Integer = 0 To (msg.Length - 1)
                 ' look if there is an AC in this message as indicator for the data splitting
-                If msg(position) = &HAC Then
+                If msg(position) = DownloadCommand.DownloadDataStart Then
                     HasDataStart = True
                     DataStart = position
                     Exit For
@@ -924,10 +924,10 @@ Public NotInheritable Class TelviZa_8005
         ' ChopDownloadBufferIntoMessages empties DownloadBuffer. Any 0xAA or 0xCC byte anywhere in
         ' the buffer counts here.
         For Each d In Me.DownloadBuffer
-            If Not found_dBA_start AndAlso (d = &HAA) Then
+            If Not found_dBA_start AndAlso (d = DownloadCommand.dBA) Then
                 found_dBA_start = True
             End If
-            If Not found_dBC_start AndAlso (d = &HCC) Then
+            If Not found_dBC_start AndAlso (d = DownloadCommand.dBC) Then
                 found_dBC_start = True
             End If
         Next
