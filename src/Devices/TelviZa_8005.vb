@@ -250,8 +250,8 @@ Public NotInheritable Class TelviZa_8005
             'First look if there is something to process in Buffer
             Do While Buffer.Count >= STD_MESSAGE_LENGTH
                 'Puffer.Contains works but if there is more than one message in puffer then only the index to the first one is given
-                Dim Next_start_byte As Integer = Buffer.Count - 1
-                For Index As Integer = 0 To Next_start_byte
+                Dim LastIndex As Integer = Buffer.Count - 1
+                For Index As Integer = 0 To LastIndex
                     'If Byte = Start-byte
                     If Buffer(Index) = Start Then
                         'Check if there are less bytes in Buffer than needed for one message
