@@ -95,7 +95,7 @@ Namespace Devices
                             ' whatever Range already held.
                             Me.Primary.Unit = "%" : Me.Primary.DecimalPos = 4 : Me.Primary.Value = Me.Primary.RawValue / 10
                         End If
-                    Case CByte(&H33) : Me.Primary.Unit = ChrW(&H3A9)
+                    Case CByte(&H33) : Me.Primary.Unit = Unit.Ohm
                         Select Case Me.RawData(0)
                             Case CByte(&H30) : Me.Primary.Range = "" : Me.Primary.DecimalPos = 3 : Me.Primary.Value = Me.Primary.RawValue / 100
                             Case CByte(&H31) : Me.Primary.Range = "k" : Me.Primary.DecimalPos = 1 : Me.Primary.Value = Me.Primary.RawValue / 10000
@@ -108,13 +108,13 @@ Namespace Devices
                         End Select
                     Case CByte(&H34)
                         If (Me.RawData(7) And CByte(&H8)) = 0 Then
-                            Me.Primary.Unit = ChrW(&HB0) & "C"
+                            Me.Primary.Unit = Unit.Celsius
                         Else
-                            Me.Primary.Unit = ChrW(&HB0) & "F"
+                            Me.Primary.Unit = Unit.Fahrenheit
                         End If
                         Me.Primary.Range = "" : Me.Primary.DecimalPos = 4 : Me.Primary.Value = Me.Primary.RawValue / 10
                     ' This function is ohms with Beep set, which covers continuity mode.
-                    Case CByte(&H35) : Me.Primary.Unit = ChrW(&H3A9) : Me.Primary.Range = "" : Me.Primary.DecimalPos = 3 : Me.Primary.Value = Me.Primary.RawValue / 100 : Me.Beep = True
+                    Case CByte(&H35) : Me.Primary.Unit = Unit.Ohm : Me.Primary.Range = "" : Me.Primary.DecimalPos = 3 : Me.Primary.Value = Me.Primary.RawValue / 100 : Me.Beep = True
                     Case CByte(&H36) : Me.Primary.Unit = "F"
                         Select Case Me.RawData(0)
                             Case CByte(&H30) : Me.Primary.Range = "n" : Me.Primary.DecimalPos = 2 : Me.Primary.Value = Me.Primary.RawValue / 1000
@@ -184,7 +184,7 @@ Namespace Devices
 
 
                 'update temperature
-                If Me.Primary.Unit = ChrW(&HB0) & "F" AndAlso App.IsNumeric(Me.Primary.Value) Then
+                If Me.Primary.Unit = Unit.Fahrenheit AndAlso App.IsNumeric(Me.Primary.Value) Then
                     ' The meter reports tenths of a degree Celsius even when °F is flagged.
                     ' Example: RawValue 250 is 25.0 °C, which becomes 77.0 °F with RawValue 770.
                     Me.Primary.Value = Math.Round((Me.Primary.Value * 1.8) + 32, 1)
@@ -230,7 +230,7 @@ Namespace Devices
                 End If
                 ' Diode mode and the %, °C and °F readings hide the bargraph. Only V outside diode
                 ' mode, Ω, A and Hz show it.
-                Me.BargraphVisible = (Me.Primary.Unit = "V" AndAlso Me.Diode = False) OrElse Me.Primary.Unit = ChrW(&H3A9) OrElse Me.Primary.Unit = "A" OrElse Me.Primary.Unit = "Hz"
+                Me.BargraphVisible = (Me.Primary.Unit = "V" AndAlso Me.Diode = False) OrElse Me.Primary.Unit = Unit.Ohm OrElse Me.Primary.Unit = "A" OrElse Me.Primary.Unit = "Hz"
             Catch ex As Exception
                 Throw
             End Try

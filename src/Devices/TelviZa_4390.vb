@@ -74,7 +74,7 @@ Namespace Devices
                 ' Unit and range bits are tested in order, so a later set bit overrides an earlier
                 ' one. If none is set, Unit or Range keeps whatever it held before.
                 If (Me.RawData(6) And CByte(&H80)) <> 0 Then Me.Primary.Unit = "F"
-                If (Me.RawData(6) And CByte(&H40)) <> 0 Then Me.Primary.Unit = ChrW(&H3A9)
+                If (Me.RawData(6) And CByte(&H40)) <> 0 Then Me.Primary.Unit = Unit.Ohm
                 Me.REL = (Me.RawData(6) And CByte(&H20)) <> 0
 
                 Me.Hold = (Me.RawData(6) And CByte(&H10)) <> 0
@@ -89,8 +89,8 @@ Namespace Devices
                 Me.Diode = (Me.RawData(7) And CByte(&H1)) <> 0
 
 
-                If (Me.RawData(8) And CByte(&H80)) <> 0 Then Me.Primary.Unit = ChrW(&HB0) & "F"
-                If (Me.RawData(8) And CByte(&H40)) <> 0 Then Me.Primary.Unit = ChrW(&HB0) & "C"
+                If (Me.RawData(8) And CByte(&H80)) <> 0 Then Me.Primary.Unit = Unit.Fahrenheit
+                If (Me.RawData(8) And CByte(&H40)) <> 0 Then Me.Primary.Unit = Unit.Celsius
 
                 If (Me.RawData(8) And CByte(&H8)) <> 0 Then Me.Primary.Unit = "A"
                 If (Me.RawData(8) And CByte(&H4)) <> 0 Then Me.Primary.Unit = "V"
@@ -123,7 +123,7 @@ Namespace Devices
                     Me.Bargraph = CInt(Me.Primary.RawValue \ 100)
                 End If
                 Me.BargraphVisible = (Me.Primary.Unit = "V" AndAlso Not Me.Diode) OrElse
-                    Me.Primary.Unit = ChrW(&H3A9) OrElse Me.Primary.Unit = "A"
+                    Me.Primary.Unit = Unit.Ohm OrElse Me.Primary.Unit = "A"
 #If DEBUG Then
                 ' In debug builds, execution halts when no unit bit was recognised.
                 If Me.Primary.Unit Is Nothing Then System.Diagnostics.Debugger.Break()

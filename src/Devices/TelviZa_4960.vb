@@ -50,11 +50,11 @@ Namespace Devices
                 End If
 
                 If (Me.RawData(15) And CByte(&H1)) = 0 Then
-                    Me.Primary.Unit = ChrW(&HB0) & "C"
-                    Me.Secondary.Unit = ChrW(&HB0) & "C"
+                    Me.Primary.Unit = Unit.Celsius
+                    Me.Secondary.Unit = Unit.Celsius
                 Else
-                    Me.Primary.Unit = ChrW(&HB0) & "F"
-                    Me.Secondary.Unit = ChrW(&HB0) & "F"
+                    Me.Primary.Unit = Unit.Fahrenheit
+                    Me.Secondary.Unit = Unit.Fahrenheit
                 End If
                 Me.Tertiary.Unit = "E"
 
