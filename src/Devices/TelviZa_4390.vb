@@ -158,10 +158,10 @@ Namespace Devices
                             'wait for next data from serial port
                             Exit While
                         Else
-                            Dim Data1(Me.PacketSize - 1) As Byte
-                            Me.Buffer.CopyTo(0, Data1, 0, PacketSize)
+                            Dim Packet(Me.PacketSize - 1) As Byte
+                            Me.Buffer.CopyTo(0, Packet, 0, PacketSize)
                             Me.Buffer.RemoveRange(0, PacketSize)
-                            Return Data1
+                            Return Packet
                             'complete raw data
                         End If
                     Else
