@@ -562,10 +562,10 @@ Namespace Devices
         Private Sub DetermineMinMaxPeak(Message As Byte())
             ' The min/max bits only mean peak max/min while the Peak flag (byte 8, bit 0) is set.
             If ExtractPeak(Message) Then
-                Dim Temp = ExtractPrimaryMinMax(Message) 'intentionally swapped!
-                If Temp = "MAX" Then
+                Dim MinMax = ExtractPrimaryMinMax(Message) 'intentionally swapped!
+                If MinMax = "MAX" Then
                     PMax = True
-                ElseIf Temp = "MIN" Then
+                ElseIf MinMax = "MIN" Then
                     PMin = True
                 End If
             End If
