@@ -345,8 +345,7 @@ Namespace Devices
             Dim hi As Integer
             Dim lo As Integer
 
-            Dim lot = CByte(Input And &HF)
-            Select Case lot
+            Select Case CByte(Input And &HF)
                 Case &H0 : lo = 0
                 Case &H1 : lo = 1
                 Case &H2 : lo = 2
@@ -360,8 +359,7 @@ Namespace Devices
                 Case Else : lo = 0
             End Select
 
-            Dim hit = CByte(Input And &HF0)
-            Select Case hit
+            Select Case CByte(Input And &HF0)
                 Case &H0 : hi = 0
                 Case &H10 : hi = 1
                 Case &H20 : hi = 2
