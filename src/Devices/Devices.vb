@@ -49,9 +49,9 @@ Namespace Devices
         Public Const Giga As String = "G"
         Public Const Mega As String = "M"
         Public Const Kilo As String = "k"
-        Public Const Hekto As String = "h"
+        Public Const Hecto As String = "h"
         Public Const Deka As String = "da"
-        Public Const Dezi As String = "d"
+        Public Const Deci As String = "d"
         Public Const Centi As String = "c"
         Public Const Milli As String = "m"
         Public Const Micro As String = "µ"
@@ -65,7 +65,7 @@ Namespace Devices
         Public Const Femto As String = "f"
         Public Const Atto As String = "a"
         Public Const Zepto As String = "z"
-        Public Const Yokto As String = "y"
+        Public Const Yocto As String = "y"
         ''' <summary>
         ''' None is a single space, not an empty string.
         ''' </summary>
