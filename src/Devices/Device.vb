@@ -1,6 +1,5 @@
 Imports TelviZa.Connection
 Imports TelviZa.Core
-Imports TelviZa.Helpers
 
 Namespace Devices
     ''' <summary>

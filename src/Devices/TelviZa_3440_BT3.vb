@@ -1,5 +1,4 @@
 Imports System.Windows.Forms
-Imports App.ByteConverter
 Imports System.Threading.Thread
 Imports System.Data
 Imports System.IO
