@@ -45,7 +45,7 @@ Namespace Devices
             ' The text must be a number, a space, then prefix plus "V". For example "500 mV"
             ' yields Value 500 and Range "m".
             Primary.Value = CDbl(Str.Split(" "c)(0).Trim)
-            Primary.Range = CStr(Str.Split(" "c)(1).Trim) : Primary.Range = Primary.Range.Substring(0, Primary.Range.Length - 1)
+            Primary.Range = Str.Split(" "c)(1).Trim : Primary.Range = Primary.Range.Substring(0, Primary.Range.Length - 1)
             Primary.UnitValue = sval
             Primary.Unit = "V"
 
