@@ -508,22 +508,22 @@ Public NotInheritable Class TelviZa_4075
             If CommandLock.WaitOne(Timeout, True) Then
                 CurrentCommand = CommandType.Read
 
-                Dim Split As String() = CommandResult.Split("."c), Temp As New StringBuilder
+                Dim Split As String() = CommandResult.Split("."c), Address As New StringBuilder
 
                 For i As Integer = 0 To Split.Length - 1
                     If String.IsNullOrWhiteSpace(Split(i)) Or String.IsNullOrEmpty(Split(i)) Then
-                        Temp.Append("0")
+                        Address.Append("0")
                     Else
-                        Temp.Append(Split(i))
+                        Address.Append(Split(i))
                     End If
                     If i < Split.Length - 1 Then
-                        Temp.Append(".")
+                        Address.Append(".")
                     End If
                 Next
 
                 ' The address is parsed from the reply, empty octets read as 0, without its first
                 ' three characters. A timeout returns IPAddress.None.
-                Return Net.IPAddress.Parse(Temp.ToString().Substring(3))
+                Return Net.IPAddress.Parse(Address.ToString().Substring(3))
             Else
                 CurrentCommand = CommandType.Read
                 Helper.ShowExclamation(App.L("RequestTimeout"))
