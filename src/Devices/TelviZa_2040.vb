@@ -4,7 +4,7 @@ Public NotInheritable Class TelviZa_2040
     Inherits Device
 
     'This is a simple device
-    'A frame always starts with 0x0D 0x0A but does not end with 0x0A but 0x0D (or 0x20 for frames with a total length < 14)
+    'A frame always ends with 0x0D 0x0A
     'A frame always has a length of 14 bytes
 
     Private Buffer As New Generic.List(Of Byte)(16)
