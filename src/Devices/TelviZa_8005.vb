@@ -858,8 +858,8 @@ Public NotInheritable Class TelviZa_8005
                     ' 12:00:00 and an interval of 2 the samples get 12:00:02, 12:00:04, and so on.
                     msgTime = msgTime.AddSeconds(Interval)
 
-                    Dim logDatagramm As New TelviZa_8005_LogData(msgTime, unit, logData)
-                    oListOfLogData.Add(logDatagramm)
+                    Dim logDatagram As New TelviZa_8005_LogData(msgTime, unit, logData)
+                    oListOfLogData.Add(logDatagram)
 
                 Next
 
