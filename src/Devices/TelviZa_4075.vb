@@ -508,22 +508,22 @@ Public NotInheritable Class TelviZa_4075
             If CommandLock.WaitOne(Timeout, True) Then
                 CurrentCommand = CommandType.Read
 
-                Dim Split As String() = CommandResult.Split("."c), Temp As New StringBuilder
+                Dim Split As String() = CommandResult.Split("."c), Address As New StringBuilder
 
                 For i As Integer = 0 To Split.Length - 1
                     If String.IsNullOrWhiteSpace(Split(i)) Or String.IsNullOrEmpty(Split(i)) Then
-                        Temp.Append("0")
+                        Address.Append("0")
                     Else
-                        Temp.Append(Split(i))
+                        Address.Append(Split(i))
                     End If
                     If i < Split.Length - 1 Then
-                        Temp.Append(".")
+                        Address.Append(".")
                     End If
                 Next
 
                 ' The address is parsed from the reply, empty octets read as 0, without its first
                 ' three characters. A timeout returns IPAddress.None.
-                Return Net.IPAddress.Parse(Temp.ToString().Substring(3))
+                Return Net.IPAddress.Parse(Address.ToString().Substring(3))
             Else
                 CurrentCommand = CommandType.Read
                 Helper.ShowExclamation(App.L("RequestTimeout"))
@@ -790,19 +790,19 @@ Public NotInheritable Class TelviZa_4075
     ''' </summary>
     Public WriteOnly Property LoggingConfig() As LogInfo
         Set(ByVal value As LogInfo)
-            Dim cmd As String, onrcv As String
+            Dim cmd As String, ExpectedReply As String
             Select Case value.Target
                 Case TelviZa_4075.LoggingTarget.Internal
                     cmd = "MEM:INTERNAL"
-                    onrcv = "INT Logger set OK"
+                    ExpectedReply = "INT Logger set OK"
                     CurrentCommand = CommandType.Memory
                 Case TelviZa_4075.LoggingTarget.ExternalSD
                     cmd = "MMEM:SD"
-                    onrcv = "SD Logger set OK"
+                    ExpectedReply = "SD Logger set OK"
                     CurrentCommand = CommandType.MMemory
                 Case TelviZa_4075.LoggingTarget.ExternalUSB
                     cmd = "MMEM:USB"
-                    onrcv = "USBdisk Logger set OK"
+                    ExpectedReply = "USBdisk Logger set OK"
                     CurrentCommand = CommandType.MMemory
                 Case Else
                     Throw New InvalidOperationException("Unknown target!")
@@ -815,7 +815,7 @@ Public NotInheritable Class TelviZa_4075
 
                 ' A non-matching reply is reported like a timeout when RawData is Nothing or
                 ' empty, and raises UnknownDataException otherwise.
-                If CommandResult <> onrcv Then
+                If CommandResult <> ExpectedReply Then
                     If RawData Is Nothing OrElse RawData.Length = 0 Then
                         Helper.ShowExclamation(App.L("RequestTimeout"))
                     Else
@@ -922,7 +922,7 @@ Public NotInheritable Class TelviZa_4075
         MyBase.Type = DeviceType.TableDMM
         ' Both serial and UDP connections are declared, and several methods branch on which one is
         ' active.
-        MyBase.Connection = CType(ConnectionType.Serial Or ConnectionType.UdpNetwork, ConnectionType)
+        MyBase.Connection = ConnectionType.Serial Or ConnectionType.UdpNetwork
         MyBase.PacketSize = 0
         MyBase.ComSettings = "9600,8,N,1"
         MyBase.LanSettings = "UDP://192.168.1.25:1200"
@@ -1224,14 +1224,13 @@ Public NotInheritable Class TelviZa_4075
                 Dim Time As DateTime
                 Dim freq_in_Hz As Double
                 Dim MainFunction As String = ""
-                Dim raw_cur As Double
+                Dim SampleValue As Double
                 Dim unit As String
                 Dim LogFile As Boolean = False
                 Dim SubLine As String
                 Dim EndTemp As String
-                Dim CurrentUnit As String
-                Dim TempUnit As String
-                Dim current_number As Integer
+                Dim SampleRange As String
+                Dim SampleIndex As Integer
 
                 While Not sr.EndOfStream
                     Dim Line As String = sr.ReadLine
@@ -1271,7 +1270,7 @@ Public NotInheritable Class TelviZa_4075
                             LogFile = True
                         End If
                     Else
-                        current_number = CInt(Line.Substring(0, 10))
+                        SampleIndex = CInt(Line.Substring(0, 10))
                         ' Lines of 11 characters or fewer carry no value and add no entry.
                         If Line.Length > 11 Then
                             SubLine = Line.Substring(11)
@@ -1283,108 +1282,108 @@ Public NotInheritable Class TelviZa_4075
                             End If
 
                             If MainFunction.StartsWith("Thermoc", StringComparison.InvariantCultureIgnoreCase) OrElse MainFunction.StartsWith("CU50", StringComparison.InvariantCultureIgnoreCase) OrElse MainFunction.StartsWith("NI120", StringComparison.InvariantCultureIgnoreCase) OrElse MainFunction.StartsWith("PT100-392", StringComparison.InvariantCultureIgnoreCase) OrElse MainFunction.StartsWith("PT500-392", StringComparison.InvariantCultureIgnoreCase) OrElse MainFunction.StartsWith("PT1000-392", StringComparison.InvariantCultureIgnoreCase) Then
-                                raw_cur = Double.Parse(SubLine.Substring(0, SubLine.Length - 3), App.ICul)
+                                SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 3), App.ICul)
                                 unit = "°" & SubLine.Substring(SubLine.Length - 3, 1)
 
                                 ' Sample timestamps count from the header time with index 1 at
                                 ' zero. Example: index 3 with interval 5 gives start plus 10
                                 ' seconds. The last three characters are the unit suffix, and the
                                 ' first of them follows "°" as the unit.
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = raw_cur, .Range = "", .Unit = unit, .UnitValue = raw_cur})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = SampleValue, .Range = "", .Unit = unit, .UnitValue = SampleValue})
                             ElseIf MainFunction.StartsWith("Volt", StringComparison.InvariantCultureIgnoreCase) Then
-                                raw_cur = Double.Parse(SubLine.Substring(0, SubLine.Length - 1), App.ICul)
+                                SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 1), App.ICul)
                                 Dim CurrentMV As Boolean = MainFunction.EndsWith("MV", StringComparison.InvariantCultureIgnoreCase)
                                 ' Millivolt files are recognised by the function name ending in MV
                                 ' and overload above 600. Other voltage files overload above MaxV.
-                                If CurrentMV AndAlso raw_cur > 600 Then
-                                    raw_cur = Double.PositiveInfinity
-                                ElseIf Not CurrentMV AndAlso raw_cur > MaxV Then
-                                    raw_cur = Double.PositiveInfinity
+                                If CurrentMV AndAlso SampleValue > 600 Then
+                                    SampleValue = Double.PositiveInfinity
+                                ElseIf Not CurrentMV AndAlso SampleValue > MaxV Then
+                                    SampleValue = Double.PositiveInfinity
                                 End If
 
                                 ' For millivolt files Value is raw times 1000 with range "m", e.g.
                                 ' 0.25 gives 250 m. UnitValue always keeps the parsed number.
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = If(CurrentMV, raw_cur * MaxV, raw_cur), .Range = If(CurrentMV, "m", ""), .Unit = "V", .UnitValue = raw_cur})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = If(CurrentMV, SampleValue * 1000, SampleValue), .Range = If(CurrentMV, "m", ""), .Unit = "V", .UnitValue = SampleValue})
                             ElseIf MainFunction.StartsWith("OHM", StringComparison.InvariantCultureIgnoreCase) Then
-                                raw_cur = Double.Parse(SubLine.Substring(0, SubLine.Length - 3), App.ICul)
+                                SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 3), App.ICul)
                                 ' Only this exact value marks an open input. Any other number is
                                 ' stored as read.
-                                If raw_cur = 63045000.0 Then
-                                    raw_cur = Double.PositiveInfinity
+                                If SampleValue = 63045000.0 Then
+                                    SampleValue = Double.PositiveInfinity
                                 End If
 
-                                CurrentUnit = ""
-                                Dim value = raw_cur
+                                SampleRange = ""
+                                Dim value = SampleValue
                                 ' The infinity case comes first, so an open input keeps no prefix
                                 ' instead of being divided. Example: 4700 gives 4.7 with range
-                                ' "k". MaxV serves as the factor 1000 here.
+                                ' "k".
                                 Select Case value
                                     Case Double.PositiveInfinity
 
                                     Case Is > 1000000
                                         value /= 1000000
-                                        CurrentUnit = "M"
-                                    Case Is > MaxV
-                                        value /= MaxV
-                                        CurrentUnit = "k"
+                                        SampleRange = "M"
+                                    Case Is > 1000
+                                        value /= 1000
+                                        SampleRange = "k"
                                 End Select
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = value, .Range = CurrentUnit, .Unit = "Ω", .UnitValue = raw_cur})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = value, .Range = SampleRange, .Unit = "Ω", .UnitValue = SampleValue})
                             ElseIf MainFunction.StartsWith("Cont", StringComparison.InvariantCultureIgnoreCase) Then
-                                raw_cur = Double.Parse(SubLine.Substring(0, SubLine.Length - 3), App.ICul)
+                                SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 3), App.ICul)
                                 ' Only a value exactly equal to MaxCont marks an open input.
-                                If raw_cur = MaxCont Then
-                                    raw_cur = Double.PositiveInfinity
+                                If SampleValue = MaxCont Then
+                                    SampleValue = Double.PositiveInfinity
                                 End If
 
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = raw_cur, .Range = "", .Unit = "Ω", .UnitValue = raw_cur})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = SampleValue, .Range = "", .Unit = "Ω", .UnitValue = SampleValue})
                             ElseIf MainFunction.StartsWith("Diode", StringComparison.InvariantCultureIgnoreCase) Then
-                                raw_cur = Double.Parse(SubLine.Substring(0, SubLine.Length - 1), App.ICul)
+                                SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 1), App.ICul)
                                 ' Only this exact value marks an open diode.
-                                If raw_cur = 2.7969 Then
-                                    raw_cur = Double.PositiveInfinity
+                                If SampleValue = 2.7969 Then
+                                    SampleValue = Double.PositiveInfinity
                                 End If
 
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = raw_cur, .Range = "", .Unit = "V", .UnitValue = raw_cur})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = SampleValue, .Range = "", .Unit = "V", .UnitValue = SampleValue})
                             ElseIf MainFunction.StartsWith("Freq", StringComparison.InvariantCultureIgnoreCase) Then
                                 ' A two-character unit suffix is removed. Frequencies above
                                 ' 60000000 become +Infinity and then keep no prefix.
                                 freq_in_Hz = Double.Parse(SubLine.Substring(0, SubLine.Length - 2), App.ICul)
-                                CurrentUnit = ""
+                                SampleRange = ""
                                 If freq_in_Hz > 60000000 Then
                                     freq_in_Hz = Double.PositiveInfinity
                                 End If
-                                raw_cur = freq_in_Hz
-                                Select Case raw_cur
+                                SampleValue = freq_in_Hz
+                                Select Case SampleValue
                                     Case Double.PositiveInfinity
 
                                     Case Is > 1000000
-                                        raw_cur /= 1000000
-                                        CurrentUnit = "M"
-                                    Case Is > MaxV
-                                        raw_cur /= MaxV
-                                        CurrentUnit = "k"
+                                        SampleValue /= 1000000
+                                        SampleRange = "M"
+                                    Case Is > 1000
+                                        SampleValue /= 1000
+                                        SampleRange = "k"
                                 End Select
 
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = raw_cur, .Range = CurrentUnit, .Unit = "Hz", .UnitValue = freq_in_Hz})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = SampleValue, .Range = SampleRange, .Unit = "Hz", .UnitValue = freq_in_Hz})
                             ElseIf MainFunction.StartsWith("Current", StringComparison.InvariantCultureIgnoreCase) Then
-                                raw_cur = Double.Parse(SubLine.Substring(0, SubLine.Length - 1), App.ICul)
-                                CurrentUnit = ""
-                                Dim value = raw_cur
+                                SampleValue = Double.Parse(SubLine.Substring(0, SubLine.Length - 1), App.ICul)
+                                SampleRange = ""
+                                Dim value = SampleValue
                                 ' The scale is chosen by magnitude, so negative currents get the
                                 ' same prefix as positive ones. Example: 0.0005 gives 500 µ, and
                                 ' 0.25 gives 250 m. Values of 1 A and above stay unprefixed.
-                                Select Case Math.Abs(raw_cur)
+                                Select Case Math.Abs(SampleValue)
                                     Case Double.PositiveInfinity
 
                                     Case Is < 0.001
                                         value *= 1000000
-                                        CurrentUnit = "µ"
+                                        SampleRange = "µ"
                                     Case Is < 1
-                                        value *= MaxV
-                                        CurrentUnit = "m"
+                                        value *= 1000
+                                        SampleRange = "m"
                                 End Select
 
-                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((current_number - 1) * LoggingInterval), .Value = value, .Range = CurrentUnit, .Unit = "A", .UnitValue = raw_cur})
+                                Store.AddEntry(New TelviZa.Core.DataStore.DataEntry With {.DateTime = Time.AddSeconds((SampleIndex - 1) * LoggingInterval), .Value = value, .Range = SampleRange, .Unit = "A", .UnitValue = SampleValue})
                             Else
                                 Throw New UnknownDataException("Unknown data detected in file!", Enc.GetBytes(Line))
                             End If

@@ -250,8 +250,8 @@ Public NotInheritable Class TelviZa_8005
             'First look if there is something to process in Buffer
             Do While Buffer.Count >= STD_MESSAGE_LENGTH
                 'Puffer.Contains works but if there is more than one message in puffer then only the index to the first one is given
-                Dim Next_start_byte As Integer = Buffer.Count - 1
-                For Index As Integer = 0 To Next_start_byte
+                Dim LastIndex As Integer = Buffer.Count - 1
+                For Index As Integer = 0 To LastIndex
                     'If Byte = Start-byte
                     If Buffer(Index) = Start Then
                         'Check if there are less bytes in Buffer than needed for one message
@@ -441,10 +441,9 @@ Public NotInheritable Class TelviZa_8005
 
             ' The warning is shown on every click, and a No always ends here, also after the user
             ' has agreed once. That flag is reset when a download starts to fill.
-            If AlreadyAgreedToRemoveAllEntries = False OrElse response <> 6 Then
+            If AlreadyAgreedToRemoveAllEntries = False OrElse response <> DialogResult.Yes Then
 
-                ' 6 is DialogResult.Yes.
-                If response <> 6 Then
+                If response <> DialogResult.Yes Then
                     Exit Sub
                 Else
                     AlreadyAgreedToRemoveAllEntries = True
@@ -707,7 +706,7 @@ Public NotInheritable Class TelviZa_8005
 
                 ' get message start
                 For index As Integer = 0 To Me.DownloadBuffer.Count - 1
-                    If Me.DownloadBuffer(index) = &HAA Or Me.DownloadBuffer(index) = &HCC Then
+                    If Me.DownloadBuffer(index) = DownloadCommand.dBA Or Me.DownloadBuffer(index) = DownloadCommand.dBC Then
                         msgStart = index
                         gotMessageStart = True
                         Exit For
@@ -716,11 +715,11 @@ Public NotInheritable Class TelviZa_8005
 
                 ' get message end
                 For index As Integer = msgStart + 1 To Me.DownloadBuffer.Count - 1
-                    If Me.DownloadBuffer(index) = &HAA Or Me.DownloadBuffer(index) = &HCC Then
+                    If Me.DownloadBuffer(index) = DownloadCommand.dBA Or Me.DownloadBuffer(index) = DownloadCommand.dBC Then
                         msgEnd = index
                         gotMessageEnd = True
                         Exit For
-                    ElseIf Me.DownloadBuffer(index) = &HDD Then ' this is the end in our case
+                    ElseIf Me.DownloadBuffer(index) = DownloadCommand.Stopper Then ' this is the end in our case
                         msgEnd = index
                         gotMessageEnd = True
                         Exit For
@@ -765,9 +764,9 @@ Public NotInheritable Class TelviZa_8005
 
         ' AA = dBA   CC = dbC
         If delete_dBA_values Then
-            dbChar = &HAA
+            dbChar = DownloadCommand.dBA
         Else
-            dbChar = &HCC
+            dbChar = DownloadCommand.dBC
         End If
 
         ' check if processed data is ok:
@@ -780,7 +779,7 @@ Public NotInheritable Class TelviZa_8005
             End If
 
             Dim msg() As Byte = oMessages(index)
-            If msg(0) <> &HAA And msg(0) <> &HCC Then
+            If msg(0) <> DownloadCommand.dBA And msg(0) <> DownloadCommand.dBC Then
                 Throw New UnknownDataException(String.Format("Messages weren't parsed correctly. Message(0) = {0}", msg(0)))
             End If
 
@@ -811,42 +810,40 @@ Public NotInheritable Class TelviZa_8005
             Dim msg As Byte() = iMessages(index)
             Dim msgTime As DateTime = Me.ExtractTime(msg)
             Dim unit As Byte
-            Dim rollOverCycle As Byte
+            Dim Interval As Byte
 
             ' default value
-            If msg(0) = &HAA Then
-                unit = &H1B ' dBA
-            ElseIf msg(0) = &HCC Then
-                unit = &H1C ' dBC
+            If msg(0) = DownloadCommand.dBA Then
+                unit = Command.dBA
+            ElseIf msg(0) = DownloadCommand.dBC Then
+                unit = Command.dBC
             Else
                 Throw New UnknownDataException(String.Format("Unknown unit detected! Message(0) = ""{0}"" is not a valid unit.", msg(0)))
             End If
 
             ' the value which was logged every 2 seconds
             ' or whatever value is configured...
-            rollOverCycle = msg(7)
+            Interval = msg(7)
 
             ' search for the download data start (0xAC) in this message
-            Dim hasLastCC As Boolean = False
-            Dim LastCC As Integer
+            Dim HasDataStart As Boolean = False
+            Dim DataStart As Integer
             ' Position of the data start
             For position As Integer = 0 To (msg.Length - 1)
                 ' look if there is an AC in this message as indicator for the data splitting
-                If msg(position) = &HAC Then
-                    hasLastCC = True
-                    LastCC = position
+                If msg(position) = DownloadCommand.DownloadDataStart Then
+                    HasDataStart = True
+                    DataStart = position
                     Exit For
                 End If
             Next
 
             ' yes, we have the data start position!
-            If hasLastCC Then
-
-                Dim l As New List(Of TelviZa_8005_LogData)
+            If HasDataStart Then
 
                 ' Values come in pairs after the first 0xAC. A trailing single byte is skipped by
                 ' the check below.
-                For position As Integer = LastCC + 1 To (msg.Length - 1) Step 2
+                For position As Integer = DataStart + 1 To (msg.Length - 1) Step 2
                     If (position + 1) > (msg.Length - 1) Then
                         Exit For
                     End If
@@ -859,10 +856,10 @@ Public NotInheritable Class TelviZa_8005
 
                     ' The interval is added before the first sample is stored, so with a start of
                     ' 12:00:00 and an interval of 2 the samples get 12:00:02, 12:00:04, and so on.
-                    msgTime = msgTime.AddSeconds(rollOverCycle)
+                    msgTime = msgTime.AddSeconds(Interval)
 
-                    Dim logDatagramm As New TelviZa_8005_LogData(msgTime, unit, logData)
-                    oListOfLogData.Add(logDatagramm)
+                    Dim logDatagram As New TelviZa_8005_LogData(msgTime, unit, logData)
+                    oListOfLogData.Add(logDatagram)
 
                 Next
 
@@ -927,10 +924,10 @@ Public NotInheritable Class TelviZa_8005
         ' ChopDownloadBufferIntoMessages empties DownloadBuffer. Any 0xAA or 0xCC byte anywhere in
         ' the buffer counts here.
         For Each d In Me.DownloadBuffer
-            If Not found_dBA_start AndAlso (d = &HAA) Then
+            If Not found_dBA_start AndAlso (d = DownloadCommand.dBA) Then
                 found_dBA_start = True
             End If
-            If Not found_dBC_start AndAlso (d = &HCC) Then
+            If Not found_dBC_start AndAlso (d = DownloadCommand.dBC) Then
                 found_dBC_start = True
             End If
         Next
@@ -941,12 +938,11 @@ Public NotInheritable Class TelviZa_8005
             response = MessageBox.Show(App.L("Devices.TelviZa8005.FoundBothUnits.Message"), App.L("Devices.TelviZa8005.FoundBothUnits.Header"), MessageBoxButtons.YesNoCancel, MessageBoxIcon.Warning)
             Me.RequestWarningStateChange(36)
 
-            ' 2 is DialogResult.Cancel and drops the whole download, 6 is Yes and keeps dBC, and
-            ' any other answer keeps dBA.
-            If (response = 2) Then
+            ' Cancel drops the whole download, Yes keeps dBC, and any other answer keeps dBA.
+            If (response = DialogResult.Cancel) Then
                 oListOfLogData = Nothing
                 Canceled = True
-            ElseIf (response = 6) Then
+            ElseIf (response = DialogResult.Yes) Then
                 oListOfLogData = PreProcessDownloadBuffer(True)
             Else
                 oListOfLogData = PreProcessDownloadBuffer(False)
