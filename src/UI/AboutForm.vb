@@ -40,7 +40,7 @@ Partial Friend NotInheritable Class AboutForm : Inherits Form
         Dim ver As Version = New Version(info.FileVersion)
         ' Build is the year and Revision is month*100+day, e.g. Revision 315 gives month 3, day
         ' 15. A Revision below 100 gives month 0 and throws.
-        Dim rev = New DateTime(ver.Build, ver.Revision \ 100, ver.Revision Mod 100)
+        Dim BuildDate = New DateTime(ver.Build, ver.Revision \ 100, ver.Revision Mod 100)
         MyBase.Font = Helper.DefaultFont
         FormBorderStyle = FormBorderStyle.FixedDialog
         Icon = Helper.DefaultIcon
@@ -63,7 +63,7 @@ Partial Friend NotInheritable Class AboutForm : Inherits Form
 
         With lblVersion
             .AutoSize = True
-            .Text = String.Format(App.SCul, App.L("AboutDialog.Version"), ver.Major, ver.Minor, rev)
+            .Text = String.Format(App.SCul, App.L("AboutDialog.Version"), ver.Major, ver.Minor, BuildDate)
         End With
 
         With lblRuntime
