@@ -53,7 +53,7 @@ Partial Friend NotInheritable Class HelpForm : Inherits Form
 
                         ' Little-endian: byte i is shifted by 8*i, e.g. bytes 00 10 00 00 00 00 00
                         ' 00 give 4096.
-                        outSize = outSize Or CType(CType(v, Long) << (8 * i), Long)
+                        outSize = outSize Or (CLng(v) << (8 * i))
                     Next
 
                     ' Everything after the 13-byte header is compressed data. Length requires a
