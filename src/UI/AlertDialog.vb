@@ -47,8 +47,8 @@ Namespace UI
             nudValue.Bounds = New Rectangle(cbType.Left, cbType.Bottom + Helper.IPadY, cbType.Width, cbType.Height)
             nudValue.DecimalPlaces = 6
             nudValue.TextAlign = HorizontalAlignment.Right
-            nudValue.Minimum = New Decimal(New Integer() {-1, -1, -1, -2147483648})
-            nudValue.Maximum = New Decimal(New Integer() {-1, -1, -1, 0})
+            nudValue.Minimum = Decimal.MinValue
+            nudValue.Maximum = Decimal.MaxValue
 
             ' lblCurrentText
             lblCurrentText.AutoSize = True
