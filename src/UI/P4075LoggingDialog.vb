@@ -116,22 +116,22 @@ Namespace UI
 
 			' Integer division by 3: the three buttons share the span from the label's left edge
 			' to the combo box's right edge.
-			Dim sixthWidth As Integer = (cboStorage.Right - lblStorage.Left) \ 3
+			Dim ButtonWidth As Integer = (cboStorage.Right - lblStorage.Left) \ 3
 
 			With btnApply
-				.Bounds = New Rectangle(lblStorage.Left, lblResult.Bottom + Helper.IPadY, sixthWidth, btnApply.Height)
+				.Bounds = New Rectangle(lblStorage.Left, lblResult.Bottom + Helper.IPadY, ButtonWidth, btnApply.Height)
 				.Text = App.L("Devices.TelviZa4075.Logging.Apply")
 				.BackColor = SystemColors.Control
 				.UseVisualStyleBackColor = True
 			End With
 			With btnStart
-				.Bounds = New Rectangle(btnApply.Right + Helper.IPadX, lblResult.Bottom + Helper.IPadY, sixthWidth, btnApply.Height)
+				.Bounds = New Rectangle(btnApply.Right + Helper.IPadX, lblResult.Bottom + Helper.IPadY, ButtonWidth, btnApply.Height)
 				.Text = App.L("Devices.TelviZa4075.Logging.Start")
 				.BackColor = SystemColors.Control
 				.UseVisualStyleBackColor = True
 			End With
 			With btnStop
-				.Bounds = New Rectangle(btnStart.Right + Helper.IPadX, lblResult.Bottom + Helper.IPadY, sixthWidth, btnApply.Height)
+				.Bounds = New Rectangle(btnStart.Right + Helper.IPadX, lblResult.Bottom + Helper.IPadY, ButtonWidth, btnApply.Height)
 				.Text = App.L("Devices.TelviZa4075.Logging.Stop")
 				.BackColor = SystemColors.Control
 				.UseVisualStyleBackColor = True
