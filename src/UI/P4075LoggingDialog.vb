@@ -236,10 +236,10 @@ Namespace UI
 
 		Private Sub UpdateInfo()
 			' Interval is taken as seconds, e.g. 100 samples at 30 s give 3000 s.
-			Dim ol As TimeSpan = TimeSpan.FromSeconds(Convert.ToDouble(nudSamples.Value * nudInterval.Value))
+			Dim LogDuration As TimeSpan = TimeSpan.FromSeconds(Convert.ToDouble(nudSamples.Value * nudInterval.Value))
 			' Floor of TotalHours rather than Hours keeps whole days in the hour count, e.g. 90000
 			' s shows 25 h 0 min 0 s.
-			Me.lblResult.Text = String.Format(App.ICul, App.L("Devices.TelviZa4075.Logging.Result"), Math.Floor(ol.TotalHours), ol.Minutes, ol.Seconds)
+			Me.lblResult.Text = String.Format(App.ICul, App.L("Devices.TelviZa4075.Logging.Result"), Math.Floor(LogDuration.TotalHours), LogDuration.Minutes, LogDuration.Seconds)
 		End Sub
 
 #End Region
