@@ -76,8 +76,8 @@ Namespace UI
 			tbSamples.Maximum = 31424
 			tbSamples.TickStyle = TickStyle.None
 
-			nudSamples.Minimum = CDec(1)
-			nudSamples.Maximum = CDec(31424L)
+			nudSamples.Minimum = 1
+			nudSamples.Maximum = 31424L
 
 			With lblInterval
 				.AutoSize = True
@@ -96,8 +96,8 @@ Namespace UI
 			tbInterval.Maximum = 65535
 			tbInterval.TickStyle = TickStyle.None
 
-			nudInterval.Minimum = CDec(1)
-			nudInterval.Maximum = CDec(65535L)
+			nudInterval.Minimum = 1
+			nudInterval.Maximum = 65535L
 
 			With lblResult
 				.AutoSize = True
