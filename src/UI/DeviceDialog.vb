@@ -222,10 +222,10 @@ Partial Friend NotInheritable Class DeviceDialog
 
     Private Sub btnManual_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnManual.Click
         If lvSelector.SelectedIndices.Count <> 1 Then Return
-        Dim DriverPath As String = Path.Combine(IO.Path.Combine(Environment.CurrentDirectory, "Manual"), Device.GetType.Name & ".pdf")
+        Dim ManualPath As String = Path.Combine(IO.Path.Combine(Environment.CurrentDirectory, "Manual"), Device.GetType.Name & ".pdf")
 
         Try
-            Process.Start(DriverPath)
+            Process.Start(ManualPath)
         Catch
         End Try
     End Sub
