@@ -277,8 +277,6 @@ Partial Friend NotInheritable Class DeviceDialog
             lvSelector.SelectedIndices.Clear()
 
             For n As Int32 = 0 To lvSelector.Items.Count - 1
-                Dim t As String = lvSelector.Items(n).Text
-
                 If lvSelector.Items(n).Text = value.GetType.Name.Replace("_", " ") Then
                     lvSelector.SelectedIndices.Add(n)
                     Exit For
