@@ -162,24 +162,24 @@ Namespace UI
             ' 17 is the length of "TelviZa Software".
             Dim FromIndex As Integer = Trace.IndexOf("TelviZa Software")
             Dim StartIndex As Integer
-            Dim One As String = Trace.Replace(Trace.Substring(StartIndex, ((FromIndex + 17)) - StartIndex), String.Empty)
+            Dim CleanTrace As String = Trace.Replace(Trace.Substring(StartIndex, ((FromIndex + 17)) - StartIndex), String.Empty)
 
             If (FromIndex < 0) Then
                 StartIndex = 0
-                One = Trace
+                CleanTrace = Trace
             Else
                 ' Starts one character before the last colon ahead of the marker, which is the
                 ' drive letter. Replace then strips that prefix from every frame, so "in
                 ' C:\Src\TelviZa Software\App\X.vb" becomes "in \App\X.vb".
                 StartIndex = (Trace.Substring(0, FromIndex).LastIndexOf(":"c) - 1)
-                One = Trace.Replace(Trace.Substring(StartIndex, ((FromIndex _
+                CleanTrace = Trace.Replace(Trace.Substring(StartIndex, ((FromIndex _
                                 + 17)) - StartIndex), String.Empty)
             End If
 
             If RemoveDotNet Then
                 ' Splits on CR and LF separately. RemoveEmptyEntries drops the empty pieces that
                 ' CRLF leaves.
-                Dim ManyLines() As String = One.Split(Environment.NewLine.ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
+                Dim ManyLines() As String = CleanTrace.Split(Environment.NewLine.ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
                 Dim Buffer As String = String.Empty
 
                 For i As Integer = 0 To ManyLines.Length - 1
@@ -190,10 +190,10 @@ Namespace UI
                         Buffer &= ManyLines(i) & Environment.NewLine
                     End If
                 Next
-                One = Buffer
+                CleanTrace = Buffer
             End If
 
-            Return One
+            Return CleanTrace
         End Function
 
     End Class
