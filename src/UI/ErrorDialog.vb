@@ -136,7 +136,7 @@ Namespace UI
 
             Do Until ex Is Nothing 'Flatten the call stack
                 'Put an arrow indicator at the start
-                message &= New String(CType(" ", Char), Indent) & "► " & _
+                message &= New String(" "c, Indent) & "► " & _
                     ex.GetType.ToString().Replace("+"c, "."c) & _
                     " - " & ex.Message & App.CrLf
 
@@ -144,7 +144,7 @@ Namespace UI
                 ' is written.
                 If Not String.IsNullOrEmpty(ex.StackTrace) Then
                     'Place the stack trace slightly indented
-                    message &= New String(CType(" ", Char), Indent) & "  " & _
+                    message &= New String(" "c, Indent) & "  " & _
                     CleanUpStackTrace(ex.StackTrace, RemoveDotNet)
                 End If
 
