@@ -182,20 +182,20 @@ Class TroubleshootReportDialog : Inherits DialogBase
 		Select Case CurrentState
 			Case State.Introduction
 				grpbxControls.Text = GroupBoxTitle_Introduction
-				UpdateView(CType(New InstructionView(grpbxControls, sIntroductionText), UserControl))
+				UpdateView(New InstructionView(grpbxControls, sIntroductionText))
 				btnNext.Enabled = True
 				btnNext.Text = App.L("TroubleshootDialog.Next")
 			Case State.Instruction1
 				grpbxControls.Text = GroupBoxTitle_Instruction1
-				UpdateView(CType(New InstructionView(grpbxControls, sInstruction1Text), UserControl))
+				UpdateView(New InstructionView(grpbxControls, sInstruction1Text))
 				btnNext.Text = App.L("TroubleshootDialog.Next")
 			Case State.Instruction2
 				grpbxControls.Text = GroupBoxTitle_Instruction2
-				UpdateView(CType(New InstructionView(grpbxControls, sInstruction2Text), UserControl))
+				UpdateView(New InstructionView(grpbxControls, sInstruction2Text))
 				btnNext.Text = App.L("TroubleshootDialog.Next")
 			Case State.Instruction3
 				grpbxControls.Text = GroupBoxTitle_Instruction3
-				UpdateView(CType(New InstructionView(grpbxControls, sInstruction3Text), UserControl))
+				UpdateView(New InstructionView(grpbxControls, sInstruction3Text))
 				btnNext.Text = App.L("TroubleshootDialog.Next")
 			Case State.Instruction4
 				grpbxControls.Text = GroupBoxTitle_Instruction4
@@ -208,7 +208,7 @@ Class TroubleshootReportDialog : Inherits DialogBase
 					' redraws that step and sets PreviousState to Instruction4.
 					StateController.StepBackwards()
 				Else
-					UpdateView(CType(New InstructionView(grpbxControls, sInstruction4Text), UserControl))
+					UpdateView(New InstructionView(grpbxControls, sInstruction4Text))
 					btnNext.Text = App.L("TroubleshootDialog.Start")
 				End If
 			Case State.Collecting
@@ -218,7 +218,7 @@ Class TroubleshootReportDialog : Inherits DialogBase
 				' again.
 				If StateController.PreviousState = State.Instruction4 Then
 					grpbxControls.Text = GroupBoxTitle_Collecting
-					UpdateView(CType(New ProgressView(grpbxControls), UserControl))
+					UpdateView(New ProgressView(grpbxControls))
 					' Both buttons stay disabled until Finished advances to ShowReport.
 					btnPrev.Enabled = False
 					btnNext.Enabled = False
@@ -228,7 +228,7 @@ Class TroubleshootReportDialog : Inherits DialogBase
 				End If
 			Case State.ShowReport
 				grpbxControls.Text = GroupBoxTitle_Report
-				UpdateView(CType(New ReportView(grpbxControls, Report), UserControl))
+				UpdateView(New ReportView(grpbxControls, Report))
 				btnNext.Text = App.L("TroubleshootDialog.Finish")
 			Case State.Finish
 				Me.Close()
