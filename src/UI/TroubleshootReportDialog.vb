@@ -330,7 +330,7 @@ Public Class ProgressView : Inherits UserControl
 		pbProgress.Size = New Size(Width - 2 * Helper.OPadX, pbProgress.PreferredSize.Height)
 		' The tick count counts down. For example, with Maximum 20, a CurrentTickCount of 15 shows
 		' a value of 5.
-		pbProgress.Maximum = 20
+		pbProgress.Maximum = Core.TroubleshootReportModule.StandardRepeatCount
 	End Sub
 
 	Private Sub TroubleshootReportModule_OnTimerTick(sender As Object, args As Core.TroubleshootReportModule.TimerCurrentTickCountEvent)
