@@ -105,7 +105,7 @@ Namespace UI
             listViewPanel.BorderStyle = BorderStyle.FixedSingle
             listViewPanel.Visible = True
             listViewPanel.Enabled = True
-            listViewPanel.Bounds = New Rectangle(OPadX, OPadY, Width - OPadX, 125)
+            listViewPanel.Bounds = New Rectangle(OPadX, OPadY, Width - OPadX, MaxShownItemCount * lvItemHeight)
         End Sub
 
         Private Sub InitializeListView()
@@ -132,7 +132,7 @@ Namespace UI
             lV.ShowItemToolTips = False
             lV.BorderStyle = BorderStyle.None
             lV.GridLines = True
-            lV.Bounds = New Rectangle(OPadX, OPadY, Width, 125)
+            lV.Bounds = New Rectangle(OPadX, OPadY, Width, MaxShownItemCount * lvItemHeight)
         End Sub
 
         Private Sub InitializeRescanButton()
