@@ -73,7 +73,7 @@ Partial Friend NotInheritable Class ConnectServerDialog
         End Try
     End Function
 
-    Friend ReadOnly Property IFaceIP() As String
+    Friend ReadOnly Property HostOrIP() As String
         Get
             Return txtHostOrIP.Text.Trim()
         End Get

@@ -1487,7 +1487,7 @@ Namespace UI
             Using Dialog As New ConnectServerDialog
                 If Dialog.ShowDialog = DialogResult.OK Then
                     UpdateWarnRegion(WarnState.BeginConnect, 0)
-                    ConnectNetwork(Dialog.IFaceIP & ":" & Dialog.Port.ToString(App.ICul))
+                    ConnectNetwork(Dialog.HostOrIP & ":" & Dialog.Port.ToString(App.ICul))
                 End If
             End Using
         End Sub

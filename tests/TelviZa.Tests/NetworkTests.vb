@@ -133,7 +133,7 @@ Public Class NetworkTests
                 Program.Call(Dialog, "AD_ResponseReceived", Nothing, Reply)
             Next
             DirectCast(Program.Member(Dialog, "lvAD"), ListView).Items.Cast(Of ListViewItem)().Single().Selected = True
-            Assert.Equal(Address, Dialog.IFaceIP)
+            Assert.Equal(Address, Dialog.HostOrIP)
             Assert.Equal(4000, Dialog.Port)
         End Using
     End Sub
