@@ -95,14 +95,14 @@ Friend NotInheritable Class ChartControl
 	Private WithEvents ContextShowLastMin As New MenuItem
 	Private WithEvents ContextShowLast10Min As New MenuItem
 	Private WithEvents ContextShowLast30Min As New MenuItem
-	Private ContextSeperator1 As New MenuItem
+	Private ContextSeparator1 As New MenuItem
 	Private WithEvents ContextQuality As New MenuItem
 	Private WithEvents ContextQualityLow As New MenuItem
 	Private WithEvents ContextQualityNormal As New MenuItem
 	Private WithEvents ContextQualityHigh As New MenuItem
-	Private ContextSeperator2 As New MenuItem
+	Private ContextSeparator2 As New MenuItem
 	Private WithEvents ContextShowTooltips As New MenuItem
-	Private ContextSeperator3 As New MenuItem
+	Private ContextSeparator3 As New MenuItem
 	Private WithEvents ContextCopyImage As New MenuItem
 	Private WithEvents ContextSaveImage As New MenuItem
 #End Region
@@ -123,14 +123,14 @@ Friend NotInheritable Class ChartControl
 		Me.SetText()
 		Me.ContextCloseDetail.Visible = False
 		Me.ContextShow.MenuItems.AddRange(New MenuItem() {Me.ContextShowAll, Me.ContextShowLastMin, Me.ContextShowLast10Min, Me.ContextShowLast30Min})
-		Me.ContextSeperator1.Text = "-"
+		Me.ContextSeparator1.Text = "-"
 		' Quality starts at its default, Normal, so the menu check has to match that.
 		Me.ContextQualityNormal.Checked = True
 		Me.ContextQuality.MenuItems.AddRange(New MenuItem() {Me.ContextQualityHigh, Me.ContextQualityNormal, Me.ContextQualityLow})
-		Me.ContextSeperator2.Text = "-"
+		Me.ContextSeparator2.Text = "-"
 		Me.ContextShowTooltips.Checked = Me.ShowTooltips
-		Me.ContextSeperator3.Text = "-"
-		Me.Context.MenuItems.AddRange(New MenuItem() {Me.ContextCloseDetail, Me.ContextAutoScale, Me.ContextShow, Me.ContextSeperator1, Me.ContextQuality, Me.ContextSeperator2, Me.ContextShowTooltips, Me.ContextSeperator3, Me.ContextCopyImage, Me.ContextSaveImage})
+		Me.ContextSeparator3.Text = "-"
+		Me.Context.MenuItems.AddRange(New MenuItem() {Me.ContextCloseDetail, Me.ContextAutoScale, Me.ContextShow, Me.ContextSeparator1, Me.ContextQuality, Me.ContextSeparator2, Me.ContextShowTooltips, Me.ContextSeparator3, Me.ContextCopyImage, Me.ContextSaveImage})
 		Me.ContextMenu = Me.Context
 		' Checked means the scale follows the data's min and max. Unchecked means ScaleMin and
 		' ScaleMax are used.
