@@ -85,19 +85,19 @@ Namespace UI
         Private WithEvents MenuFileCopySelection As MenuItem
         Private WithEvents MenuFileDisableStandby As MenuItem
         Private WithEvents MenuFileAutoSave As MenuItem
-        Private MenuSeperator1 As MenuItem
+        Private MenuSeparator1 As MenuItem
         Private WithEvents MenuFileLanguage As MenuItem
         Private WithEvents MenuFileSettings As MenuItem
-        Private MenuSeperator2 As MenuItem
+        Private MenuSeparator2 As MenuItem
         Private WithEvents MenuFileExit As MenuItem
 
         Private WithEvents MenuConnection As MenuItem
         Private WithEvents MenuConnectionDevice As MenuItem
         Private WithEvents MenuConnectionDisConnect As MenuItem
-        Private MenuSeperator3 As MenuItem
+        Private MenuSeparator3 As MenuItem
         Private WithEvents MenuConnectionConnectServer As MenuItem
         Private WithEvents MenuConnectionStartStopServer As MenuItem
-        Private MenuSeperator4 As MenuItem
+        Private MenuSeparator4 As MenuItem
         Private WithEvents MenuConnectionCreateShortcut As MenuItem
 
         Private WithEvents MenuAdvanced As MenuItem
@@ -247,22 +247,22 @@ Namespace UI
             MenuFileCopy = New MenuItem("", {MenuFileCopyWithHeader, MenuFileCopyAll, MenuFileCopySelection})
             MenuFileDisableStandby = New MenuItem()
             MenuFileAutoSave = New MenuItem()
-            MenuSeperator1 = New MenuItem("-")
+            MenuSeparator1 = New MenuItem("-")
             ' The placeholder makes the item a submenu, so Popup fires and builds the real list.
             MenuFileLanguage = New MenuItem("", {New MenuItem("dummy")})
             MenuFileSettings = New MenuItem()
-            MenuSeperator2 = New MenuItem("-")
+            MenuSeparator2 = New MenuItem("-")
             MenuFileExit = New MenuItem()
-            MenuFile = New MenuItem("", {MenuFileNew, MenuFileOpen, MenuFileSave, MenuFileCopy, MenuFileDisableStandby, MenuFileAutoSave, MenuSeperator1, MenuFileLanguage, MenuFileSettings, MenuSeperator2, MenuFileExit})
+            MenuFile = New MenuItem("", {MenuFileNew, MenuFileOpen, MenuFileSave, MenuFileCopy, MenuFileDisableStandby, MenuFileAutoSave, MenuSeparator1, MenuFileLanguage, MenuFileSettings, MenuSeparator2, MenuFileExit})
 
             MenuConnectionDevice = New MenuItem()
             MenuConnectionDisConnect = New MenuItem("", {New MenuItem("dummy")})
-            MenuSeperator3 = New MenuItem("-")
+            MenuSeparator3 = New MenuItem("-")
             MenuConnectionConnectServer = New MenuItem()
             MenuConnectionStartStopServer = New MenuItem()
-            MenuSeperator4 = New MenuItem("-")
+            MenuSeparator4 = New MenuItem("-")
             MenuConnectionCreateShortcut = New MenuItem()
-            MenuConnection = New MenuItem("", {MenuConnectionDevice, MenuConnectionDisConnect, MenuSeperator3, MenuConnectionConnectServer, MenuConnectionStartStopServer, MenuSeperator4, MenuConnectionCreateShortcut})
+            MenuConnection = New MenuItem("", {MenuConnectionDevice, MenuConnectionDisConnect, MenuSeparator3, MenuConnectionConnectServer, MenuConnectionStartStopServer, MenuSeparator4, MenuConnectionCreateShortcut})
 
             MenuAdvancedManual = New MenuItem()
             MenuAdvancedAlert = New MenuItem()
