@@ -862,7 +862,7 @@ Friend NotInheritable Class ChartControl
 				g.SmoothingMode = SmoothingMode.None
 				g.Clear(ChartControl.BackgroundColor)
 				' The border is drawn at Width - 1 and Height - 1 so it stays inside the bitmap.
-				g.DrawRectangle(Me.BorderPen, 0, 0, Me.Width - 1 - 0, Me.Height - 1 - 0)
+				g.DrawRectangle(Me.BorderPen, 0, 0, Me.Width - 1, Me.Height - 1)
 			End Using
 		End SyncLock
 	End Sub
