@@ -887,11 +887,11 @@ Friend NotInheritable Class ChartControl
 	''' </summary>
 	Private Function CreateImage() As Bitmap
 		Me.IsInCreateImage = True
-		Dim i As New Bitmap(Me.Width, Me.Height, Imaging.PixelFormat.Format24bppRgb)
+		Dim bmp As New Bitmap(Me.Width, Me.Height, Imaging.PixelFormat.Format24bppRgb)
 		Refresh()
-		Me.DrawToBitmap(i, New Rectangle(0, 0, Me.Width, Me.Height))
+		Me.DrawToBitmap(bmp, New Rectangle(0, 0, Me.Width, Me.Height))
 		Me.IsInCreateImage = False
-		Return i
+		Return bmp
 	End Function
 #End Region
 
