@@ -650,18 +650,18 @@ Friend NotInheritable Class ChartControl
 					Dim Pos As Single = Me.ChartBounds.Left + PtWidth * Index
 					Dim YPos As Single = Me.GetYPos(CurData.UnitValue)
 					g.DrawLine(Me.MouseLinePen, Pos, Me.ChartBounds.Top, Pos, Me.ChartBounds.Bottom)
-					Dim str As String
+					Dim TooltipText As String
 					If (Not App.IsNumeric(CurData.UnitValue)) Then
-						str = (If(Core.Settings.ShowMilliseconds = TriState.True, CurData.DateTime.ToString("yyyy-MM-dd HH:mm:ss.fff", App.ICul), CurData.DateTime.ToString(App.SCul))) & ControlChars.NewLine & "∞ " & CurData.Unit
+						TooltipText = (If(Core.Settings.ShowMilliseconds = TriState.True, CurData.DateTime.ToString("yyyy-MM-dd HH:mm:ss.fff", App.ICul), CurData.DateTime.ToString(App.SCul))) & ControlChars.NewLine & "∞ " & CurData.Unit
 					Else
-						str = (If(Core.Settings.ShowMilliseconds = TriState.True, CurData.DateTime.ToString("yyyy-MM-dd HH:mm:ss.fff", App.ICul), CurData.DateTime.ToString(App.SCul))) & ControlChars.NewLine & CurData.Value.ToString(App.SCul) & " " & CurData.Range & CurData.Unit
+						TooltipText = (If(Core.Settings.ShowMilliseconds = TriState.True, CurData.DateTime.ToString("yyyy-MM-dd HH:mm:ss.fff", App.ICul), CurData.DateTime.ToString(App.SCul))) & ControlChars.NewLine & CurData.Value.ToString(App.SCul) & " " & CurData.Range & CurData.Unit
 					End If
-					Dim TextSize As SizeF = g.MeasureString(str, Me.InfoFont)
+					Dim TextSize As SizeF = g.MeasureString(TooltipText, Me.InfoFont)
 					Dim InfoBounds As Rectangle = Me.GetInfoRect(p, TextSize)
 					g.CompositingMode = CompositingMode.SourceOver
 					g.FillRectangle(Me.InfoBackBrush, InfoBounds)
 					Me.SetupTextQuality(g)
-					g.DrawString(str, Me.InfoFont, Me.InfoTextBrush, InfoBounds.X + 3, InfoBounds.Y + 3)
+					g.DrawString(TooltipText, Me.InfoFont, Me.InfoTextBrush, InfoBounds.X + 3, InfoBounds.Y + 3)
 					g.CompositingMode = CompositingMode.SourceCopy
 					g.DrawRectangle(ChartControl.BorderPen, InfoBounds)
 				End If
