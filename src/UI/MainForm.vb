@@ -570,16 +570,16 @@ Namespace UI
                             'No device-type found, throw error
                             Throw New InvalidOperationException(String.Format(App.ICul, App.L("MainForm.Error.UnknownDevice"), sDevice))
                         Else
-                            Dim InvalidFile As Reflection.ConstructorInfo = tDevice.GetConstructor(
+                            Dim DeviceConstructor As Reflection.ConstructorInfo = tDevice.GetConstructor(
                                 Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.CreateInstance, Nothing,
                                 Reflection.CallingConventions.Any, {GetType(Byte())}, Nothing)
 
-                            If InvalidFile Is Nothing Then
+                            If DeviceConstructor Is Nothing Then
                                 'No device-type found, throw error
                                 Throw New InvalidOperationException(String.Format(App.ICul, App.L("MainForm.Error.UnknownDevice"), sDevice))
                             End If
 
-                            App.SelectedDevice = DirectCast(InvalidFile.Invoke(New Object() {New Byte() {}}), Devices.Device)
+                            App.SelectedDevice = DirectCast(DeviceConstructor.Invoke(New Object() {New Byte() {}}), Devices.Device)
                             MenuFunction.Enabled = App.SelectedDevice.HasExtraFunction
                             If (App.SelectedDevice IsNot Nothing AndAlso App.SelectedDevice.HasExtraFunction) Then
                                 App.SelectedDevice.CreateFunctionMenu(MenuFunction)
