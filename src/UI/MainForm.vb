@@ -483,47 +483,47 @@ Namespace UI
                 ' single argument is used only when it names an existing file; a lone flag such as
                 ' -CONNECT is ignored.
                 If args.Length > 2 Then
-                    Dim argb As Integer = 1
-                    While argb < args.Length
-                        args(argb) = args(argb).ToUpperInvariant
+                    Dim ArgIndex As Integer = 1
+                    While ArgIndex < args.Length
+                        args(ArgIndex) = args(ArgIndex).ToUpperInvariant
                         ' Only flags are upper-cased: a flag's value is read below and skipped, so
                         ' ports, addresses and device names keep their case. Re-encoding UTF-8
                         ' bytes as ASCII turns each non-ASCII byte into '?', so "Ü" becomes "??".
-                        args(argb) = Encoding.ASCII.GetString(Encoding.UTF8.GetBytes(args(argb)))
+                        args(ArgIndex) = Encoding.ASCII.GetString(Encoding.UTF8.GetBytes(args(ArgIndex)))
 
                         ' A flag that expects a value but is the last argument reads past the
                         ' array. The IndexOutOfRangeException is caught below and shown as an
                         ' argument error.
-                        Select Case args(argb).ToUpperInvariant
+                        Select Case args(ArgIndex).ToUpperInvariant
                             Case "-DEVICE", "/DEVICE"
                                 'Default Device
-                                sDevice = args(argb + 1)
-                                argb += 2
+                                sDevice = args(ArgIndex + 1)
+                                ArgIndex += 2
                             Case "-COMPORT", "/COMPORT"
                                 'Connect to Port
-                                sComPort = args(argb + 1)
-                                argb += 2
+                                sComPort = args(ArgIndex + 1)
+                                ArgIndex += 2
                             Case "-CONNECT", "/CONNECT"
                                 'Connect now
                                 bConnect = True
-                                argb += 1
+                                ArgIndex += 1
                             Case "-NETCONNECT", "/NETCONNECT"
                                 'Connection-string
-                                sConnectionString = args(argb + 1)
-                                argb += 2
+                                sConnectionString = args(ArgIndex + 1)
+                                ArgIndex += 2
                             Case "-NETSERVER", "/NETSERVER"
                                 'Start Server
-                                sNetworkServer = args(argb + 1)
-                                argb += 2
+                                sNetworkServer = args(ArgIndex + 1)
+                                ArgIndex += 2
                             Case "-NETCLIENT", "/NETCLIENT"
                                 'Start Client
-                                sNetworkClient = args(argb + 1)
-                                argb += 2
+                                sNetworkClient = args(ArgIndex + 1)
+                                ArgIndex += 2
                             Case "-AUTOSAVE", "/AUTOSAVE"
                                 bAutoSave = True
-                                argb += 1
+                                ArgIndex += 1
                             Case Else
-                                Throw New InvalidOperationException(String.Format(App.ICul, App.L("MainForm.Error.UnknownArgument"), args(argb)))
+                                Throw New InvalidOperationException(String.Format(App.ICul, App.L("MainForm.Error.UnknownArgument"), args(ArgIndex)))
                         End Select
                     End While
                 ElseIf args.Length = 2 AndAlso IO.File.Exists(args(1)) Then
