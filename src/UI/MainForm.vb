@@ -210,7 +210,7 @@ Namespace UI
 
         Public Event BleDeviceConnectingStageChanged(ByVal sender As Object, ByVal args As WaitControlEventArgs)
 
-        Private WithEvents dbdd As DiscoveredBleDevicesDialog
+        Private WithEvents BleChooser As DiscoveredBleDevicesDialog
 
 #End Region
 
@@ -833,9 +833,9 @@ Namespace UI
 
             AddHandler App.SelectedDevice.RequestWarningStateChangeEvent, AddressOf HandleChangeInWarnStateRequested
 
-            If dbdd IsNot Nothing Then
-                dbdd.Close()
-                dbdd = Nothing
+            If BleChooser IsNot Nothing Then
+                BleChooser.Close()
+                BleChooser = Nothing
             End If
 
             ' The low-battery message is shown once per connection.
@@ -2032,7 +2032,7 @@ Namespace UI
                     ' BLE state is reset so the next BLE attempt starts with an empty device list,
                     ' no chosen device and the chooser marked closed.
                     If BleConnection IsNot Nothing Then
-                        If dbdd IsNot Nothing Then dbdd.Close()
+                        If BleChooser IsNot Nothing Then BleChooser.Close()
                         BleChooserAlreadyOpen = False
                         BleConnection.DiscoveredDevices.Clear()
                         BleConnection.SetChosenDevice(Nothing)
@@ -2164,7 +2164,7 @@ Namespace UI
         ''' <summary>
         ''' If the chooser closes without a chosen device, the whole connection attempt is aborted.
         ''' </summary>
-        Private Sub OnBleChooserClosed(ByVal sender As Object, ByVal e As EventArgs) Handles dbdd.FormClosed
+        Private Sub OnBleChooserClosed(ByVal sender As Object, ByVal e As EventArgs) Handles BleChooser.FormClosed
             Try
                 If Me.InvokeRequired Then
                     Me.Invoke(New OnBleChooserClosedDelegate(AddressOf OnBleChooserClosed), New Object() {sender, e})
@@ -2189,7 +2189,7 @@ Namespace UI
         Private Sub StartChooseBleDeviceDialog()
             Dim f As Threading.ThreadStart = Sub()
                                                  Using Form As New DiscoveredBleDevicesDialog(Me, Me.BleConnection.DiscoveredDevices)
-                                                     dbdd = Form
+                                                     BleChooser = Form
                                                      AddHandler Form.RequestRescanForBleDevices, AddressOf OnRescanRequestIncoming
                                                      Me.NotifyWaitControl(WaitControl.Stage.BleChooserDialogOpen)
                                                      If Form.ShowDialog() = DialogResult.OK Then
@@ -2231,10 +2231,10 @@ Namespace UI
                     ' Errors while tearing down are ignored, so the menus are always unlocked and
                     ' the wait control always hidden.
                     DisconnectDevice()
-                    If dbdd IsNot Nothing Then
-                        dbdd.Close()
+                    If BleChooser IsNot Nothing Then
+                        BleChooser.Close()
                     End If
-                    dbdd = Nothing
+                    BleChooser = Nothing
                 Catch ex As Exception
 
                 End Try
