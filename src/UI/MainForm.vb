@@ -2208,10 +2208,10 @@ Namespace UI
                                                      End If
                                                  End Using
                                              End Sub
-            Dim thdPatcher As New Threading.Thread(f)
+            Dim ChooserThread As New Threading.Thread(f)
             ' Mono's X11 layer fails when two threads run message loops: there the chooser runs
             ' modal on the UI thread once ConnectDevice has returned.
-            If OS.Runtime = OS.Runtimes.Mono Then BeginInvoke(f) Else thdPatcher.Start()
+            If OS.Runtime = OS.Runtimes.Mono Then BeginInvoke(f) Else ChooserThread.Start()
         End Sub
 
         ''' <summary>
