@@ -2120,7 +2120,7 @@ Namespace UI
                     Throw New NullReferenceException("BleConnection was not set!")
                 ElseIf Not Me.BleConnection.DeviceIsConnected AndAlso Me.BleConnection.DiscoveredDevices.Count > 0 Then
                     If Not Me.BleConnection.IsChosenDeviceSet() Then
-                        Dim ModelNumber As New App.DiscoveredDeviceDescription With
+                        Dim DefaultBleDevice As New App.DiscoveredDeviceDescription With
                                 {.Address = Settings.DefaultBleAddress,
                                  .Name = App.GetCleanSelectedModelName(),
                                  .Number = 0}
@@ -2128,7 +2128,7 @@ Namespace UI
 
 
                             For Each DDI As App.DiscoveredDeviceDescription In Me.BleConnection.DiscoveredDevices
-                                If ModelNumber.Address = DDI.Address Then SafelyInitiateBleConnection(DDI)
+                                If DefaultBleDevice.Address = DDI.Address Then SafelyInitiateBleConnection(DDI)
                             Next
                         Else
                             NotifyWaitControl(WaitControl.Stage.SearchingForMoreDevices)
