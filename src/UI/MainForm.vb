@@ -2558,7 +2558,7 @@ Namespace UI
         ''' </summary>
         Private Sub ResetListview()
             Dim Progress As Integer
-            Dim ProgressHelper As Integer = -1
+            Dim LastProgress As Integer = -1
             UpdateWarnRegion(WarnState.Processing, 0)
             HideNoData = True
             lvLog.BeginUpdate()
@@ -2567,9 +2567,9 @@ Namespace UI
             For I As Integer = 0 To App.Data.Count - 1
                 lvLog.Items.Add(New ListViewItem({""}.Concat(App.Data.RowText(I)).Concat({"", ""}).ToArray()))
                 Progress = CInt((I / App.Data.Count) * 100)
-                If Progress <> ProgressHelper Then
+                If Progress <> LastProgress Then
                     UpdateWarnRegion(WarnState.Processing, Progress)
-                    ProgressHelper = Progress
+                    LastProgress = Progress
                 End If
             Next
             lvLog.EndUpdate()
