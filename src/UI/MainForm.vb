@@ -2294,8 +2294,8 @@ Namespace UI
                     ' The message box runs on its own thread, so the abort below does not wait for
                     ' OK.
                     Dim tsStart As New Threading.ThreadStart(Sub() MessageBox.Show(App.L("Devices.BleTimeOut.Message"), App.L("Devices.BleTimeOut.Header"), MessageBoxButtons.OK, MessageBoxIcon.Hand))
-                    Dim ThreadDisplayCodeMessage As New Threading.Thread(tsStart)
-                    ThreadDisplayCodeMessage.Start()
+                    Dim MessageThread As New Threading.Thread(tsStart)
+                    MessageThread.Start()
                 Catch ex As Threading.ThreadAbortException
 
                 End Try
