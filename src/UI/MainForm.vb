@@ -2472,8 +2472,6 @@ Namespace UI
                 Me.Invoke(New UpdateWarnRegionDelegate(AddressOf UpdateWarnRegion), State, Progress)
             Else
                 ' Progress is used only by the Connecting and Processing texts.
-                If Progress = 0 Then Progress = 0
-
                 Dim ShowWarning As Boolean = True
                 Dim ShowTrigger As Boolean = False
 
