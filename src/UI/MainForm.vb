@@ -215,7 +215,7 @@ Namespace UI
 #End Region
 
         ''' <summary>
-        ''' Increases performance by reducing percent cast
+        ''' The progress percentage last shown; the warning is redrawn only when it changes.
         ''' </summary>
         Private LastPercent As Integer
 
