@@ -130,7 +130,7 @@ Friend MustInherit Class DialogBase
             btnOk.Bounds = New Rectangle(btnCancel.Left - Helper.OPadX - CInt(100 * Helper.MulX), btnCancel.Top, btnCancel.Width, btnCancel.Height)
         End If
 
-        'Adjust the dialog's height to accomodate the buttons.
+        'Adjust the dialog's height to accommodate the buttons.
         If OkOnly Then
             ClientSize = New Size(ClientSize.Width, btnOk.Bottom + Helper.OPadY)
         Else

@@ -87,7 +87,7 @@ Namespace UI
         Friend ReadOnly Property SelectedDevice() As KeyValuePair(Of String, String)
 
             Get
-                'Returns a KeyValuePair containing the device name and mac adress
+                'Returns a KeyValuePair containing the device name and MAC address
                 Return New KeyValuePair(Of String, String)(Devices.SelectedItems(0).Text, Devices.SelectedItems(0).SubItems(1).Text)
             End Get
 

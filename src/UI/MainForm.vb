@@ -1285,7 +1285,7 @@ Namespace UI
                 Dim Item As New MenuItem()
                 Item.Text = Language & " (" & System.Globalization.CultureInfo.GetCultureInfo(Language).DisplayName & ")"
 
-                'Ckeck current Language
+                'Check current Language
                 If App.L.Language = Language Then Item.Checked = True
 
                 AddHandler Item.Click, AddressOf MenuFileLanguageItem_Click
@@ -1475,7 +1475,7 @@ Namespace UI
             Else
                 Select Case App.SelectedDevice.Connection
                     Case ConnectionType.Simulator, ConnectionType.UsbHid
-                        'Immediatly connect
+                        'Immediately connect
                         ConnectDevice("")
                     Case ConnectionType.Serial
                         'Do nothing
