@@ -201,18 +201,18 @@ Namespace UI
 
             ' The device values are captured before any write, so each comparison sees the state
             ' from before this save.
-            Dim Mac1 As String = Dmm.MacAddress
-            Dim Ip1 As IPAddress = Dmm.IpAddress
-            Dim Degree1 As String = Dmm.TemperatureUnit
+            Dim OldMac As String = Dmm.MacAddress
+            Dim OldIp As IPAddress = Dmm.IpAddress
+            Dim OldUnit As String = Dmm.TemperatureUnit
 
-            If txtMAC.Text <> Mac1 Then
+            If txtMAC.Text <> OldMac Then
                 Dmm.MacAddress = txtMAC.Text
                 PhysicalConnectionChanged = True
             End If
 
             ' The comparison is textual, so any text differing from the device's ToString form
             ' counts as a change.
-            If txtIP.Text <> Ip1.ToString Then
+            If txtIP.Text <> OldIp.ToString Then
                 ' Parse relies on OK being enabled only after TryParse succeeded.
                 Dmm.IpAddress = IPAddress.Parse(txtIP.Text)
                 PhysicalConnectionChanged = True
@@ -220,8 +220,8 @@ Namespace UI
 
             ' AndAlso binds tighter than OrElse, so this reads as (index 0 and not °C) or (index 1
             ' and not °F).
-            If cboDegree.SelectedIndex = 0 AndAlso (Degree1 <> "°C") OrElse
-                cboDegree.SelectedIndex = 1 AndAlso (Degree1 <> "°F") _
+            If cboDegree.SelectedIndex = 0 AndAlso (OldUnit <> "°C") OrElse
+                cboDegree.SelectedIndex = 1 AndAlso (OldUnit <> "°F") _
                 Then
                 Select Case cboDegree.SelectedIndex
                     Case 0
