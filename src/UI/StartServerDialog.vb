@@ -115,8 +115,8 @@ Friend NotInheritable Class StartServerDialog : Inherits DialogBase
 
     Friend ReadOnly Property IFaceIP As String
         Get
-            Dim I As String = cbInterface.SelectedItem.ToString()
-            Return I.Substring(0, I.IndexOf(" ", StringComparison.Ordinal))
+            Dim Entry As String = cbInterface.SelectedItem.ToString()
+            Return Entry.Substring(0, Entry.IndexOf(" ", StringComparison.Ordinal))
         End Get
     End Property
 
