@@ -95,14 +95,14 @@ Friend NotInheritable Class ChartControl
 	Private WithEvents ContextShowLastMin As New MenuItem
 	Private WithEvents ContextShowLast10Min As New MenuItem
 	Private WithEvents ContextShowLast30Min As New MenuItem
-	Private ContextSeperator1 As New MenuItem
+	Private ContextSeparator1 As New MenuItem
 	Private WithEvents ContextQuality As New MenuItem
 	Private WithEvents ContextQualityLow As New MenuItem
 	Private WithEvents ContextQualityNormal As New MenuItem
 	Private WithEvents ContextQualityHigh As New MenuItem
-	Private ContextSeperator2 As New MenuItem
+	Private ContextSeparator2 As New MenuItem
 	Private WithEvents ContextShowTooltips As New MenuItem
-	Private ContextSeperator3 As New MenuItem
+	Private ContextSeparator3 As New MenuItem
 	Private WithEvents ContextCopyImage As New MenuItem
 	Private WithEvents ContextSaveImage As New MenuItem
 #End Region
@@ -123,14 +123,14 @@ Friend NotInheritable Class ChartControl
 		Me.SetText()
 		Me.ContextCloseDetail.Visible = False
 		Me.ContextShow.MenuItems.AddRange(New MenuItem() {Me.ContextShowAll, Me.ContextShowLastMin, Me.ContextShowLast10Min, Me.ContextShowLast30Min})
-		Me.ContextSeperator1.Text = "-"
+		Me.ContextSeparator1.Text = "-"
 		' Quality starts at its default, Normal, so the menu check has to match that.
 		Me.ContextQualityNormal.Checked = True
 		Me.ContextQuality.MenuItems.AddRange(New MenuItem() {Me.ContextQualityHigh, Me.ContextQualityNormal, Me.ContextQualityLow})
-		Me.ContextSeperator2.Text = "-"
+		Me.ContextSeparator2.Text = "-"
 		Me.ContextShowTooltips.Checked = Me.ShowTooltips
-		Me.ContextSeperator3.Text = "-"
-		Me.Context.MenuItems.AddRange(New MenuItem() {Me.ContextCloseDetail, Me.ContextAutoScale, Me.ContextShow, Me.ContextSeperator1, Me.ContextQuality, Me.ContextSeperator2, Me.ContextShowTooltips, Me.ContextSeperator3, Me.ContextCopyImage, Me.ContextSaveImage})
+		Me.ContextSeparator3.Text = "-"
+		Me.Context.MenuItems.AddRange(New MenuItem() {Me.ContextCloseDetail, Me.ContextAutoScale, Me.ContextShow, Me.ContextSeparator1, Me.ContextQuality, Me.ContextSeparator2, Me.ContextShowTooltips, Me.ContextSeparator3, Me.ContextCopyImage, Me.ContextSaveImage})
 		Me.ContextMenu = Me.Context
 		' Checked means the scale follows the data's min and max. Unchecked means ScaleMin and
 		' ScaleMax are used.
@@ -650,18 +650,18 @@ Friend NotInheritable Class ChartControl
 					Dim Pos As Single = Me.ChartBounds.Left + PtWidth * Index
 					Dim YPos As Single = Me.GetYPos(CurData.UnitValue)
 					g.DrawLine(Me.MouseLinePen, Pos, Me.ChartBounds.Top, Pos, Me.ChartBounds.Bottom)
-					Dim str As String
+					Dim TooltipText As String
 					If (Not App.IsNumeric(CurData.UnitValue)) Then
-						str = (If(Core.Settings.ShowMilliseconds = TriState.True, CurData.DateTime.ToString("yyyy-MM-dd HH:mm:ss.fff", App.ICul), CurData.DateTime.ToString(App.SCul))) & ControlChars.NewLine & "∞ " & CurData.Unit
+						TooltipText = (If(Core.Settings.ShowMilliseconds = TriState.True, CurData.DateTime.ToString("yyyy-MM-dd HH:mm:ss.fff", App.ICul), CurData.DateTime.ToString(App.SCul))) & ControlChars.NewLine & "∞ " & CurData.Unit
 					Else
-						str = (If(Core.Settings.ShowMilliseconds = TriState.True, CurData.DateTime.ToString("yyyy-MM-dd HH:mm:ss.fff", App.ICul), CurData.DateTime.ToString(App.SCul))) & ControlChars.NewLine & CurData.Value.ToString(App.SCul) & " " & CurData.Range & CurData.Unit
+						TooltipText = (If(Core.Settings.ShowMilliseconds = TriState.True, CurData.DateTime.ToString("yyyy-MM-dd HH:mm:ss.fff", App.ICul), CurData.DateTime.ToString(App.SCul))) & ControlChars.NewLine & CurData.Value.ToString(App.SCul) & " " & CurData.Range & CurData.Unit
 					End If
-					Dim TextSize As SizeF = g.MeasureString(str, Me.InfoFont)
+					Dim TextSize As SizeF = g.MeasureString(TooltipText, Me.InfoFont)
 					Dim InfoBounds As Rectangle = Me.GetInfoRect(p, TextSize)
 					g.CompositingMode = CompositingMode.SourceOver
 					g.FillRectangle(Me.InfoBackBrush, InfoBounds)
 					Me.SetupTextQuality(g)
-					g.DrawString(str, Me.InfoFont, Me.InfoTextBrush, InfoBounds.X + 3, InfoBounds.Y + 3)
+					g.DrawString(TooltipText, Me.InfoFont, Me.InfoTextBrush, InfoBounds.X + 3, InfoBounds.Y + 3)
 					g.CompositingMode = CompositingMode.SourceCopy
 					g.DrawRectangle(ChartControl.BorderPen, InfoBounds)
 				End If
@@ -862,7 +862,7 @@ Friend NotInheritable Class ChartControl
 				g.SmoothingMode = SmoothingMode.None
 				g.Clear(ChartControl.BackgroundColor)
 				' The border is drawn at Width - 1 and Height - 1 so it stays inside the bitmap.
-				g.DrawRectangle(Me.BorderPen, 0, 0, Me.Width - 1 - 0, Me.Height - 1 - 0)
+				g.DrawRectangle(Me.BorderPen, 0, 0, Me.Width - 1, Me.Height - 1)
 			End Using
 		End SyncLock
 	End Sub
@@ -887,11 +887,11 @@ Friend NotInheritable Class ChartControl
 	''' </summary>
 	Private Function CreateImage() As Bitmap
 		Me.IsInCreateImage = True
-		Dim i As New Bitmap(Me.Width, Me.Height, Imaging.PixelFormat.Format24bppRgb)
+		Dim bmp As New Bitmap(Me.Width, Me.Height, Imaging.PixelFormat.Format24bppRgb)
 		Refresh()
-		Me.DrawToBitmap(i, New Rectangle(0, 0, Me.Width, Me.Height))
+		Me.DrawToBitmap(bmp, New Rectangle(0, 0, Me.Width, Me.Height))
 		Me.IsInCreateImage = False
-		Return i
+		Return bmp
 	End Function
 #End Region
 

@@ -85,19 +85,19 @@ Namespace UI
         Private WithEvents MenuFileCopySelection As MenuItem
         Private WithEvents MenuFileDisableStandby As MenuItem
         Private WithEvents MenuFileAutoSave As MenuItem
-        Private MenuSeperator1 As MenuItem
+        Private MenuSeparator1 As MenuItem
         Private WithEvents MenuFileLanguage As MenuItem
         Private WithEvents MenuFileSettings As MenuItem
-        Private MenuSeperator2 As MenuItem
+        Private MenuSeparator2 As MenuItem
         Private WithEvents MenuFileExit As MenuItem
 
         Private WithEvents MenuConnection As MenuItem
         Private WithEvents MenuConnectionDevice As MenuItem
         Private WithEvents MenuConnectionDisConnect As MenuItem
-        Private MenuSeperator3 As MenuItem
+        Private MenuSeparator3 As MenuItem
         Private WithEvents MenuConnectionConnectServer As MenuItem
         Private WithEvents MenuConnectionStartStopServer As MenuItem
-        Private MenuSeperator4 As MenuItem
+        Private MenuSeparator4 As MenuItem
         Private WithEvents MenuConnectionCreateShortcut As MenuItem
 
         Private WithEvents MenuAdvanced As MenuItem
@@ -210,12 +210,12 @@ Namespace UI
 
         Public Event BleDeviceConnectingStageChanged(ByVal sender As Object, ByVal args As WaitControlEventArgs)
 
-        Private WithEvents dbdd As DiscoveredBleDevicesDialog
+        Private WithEvents BleChooser As DiscoveredBleDevicesDialog
 
 #End Region
 
         ''' <summary>
-        ''' Increases performance by reducing percent cast
+        ''' The progress percentage last shown; the warning is redrawn only when it changes.
         ''' </summary>
         Private LastPercent As Integer
 
@@ -247,22 +247,22 @@ Namespace UI
             MenuFileCopy = New MenuItem("", {MenuFileCopyWithHeader, MenuFileCopyAll, MenuFileCopySelection})
             MenuFileDisableStandby = New MenuItem()
             MenuFileAutoSave = New MenuItem()
-            MenuSeperator1 = New MenuItem("-")
+            MenuSeparator1 = New MenuItem("-")
             ' The placeholder makes the item a submenu, so Popup fires and builds the real list.
             MenuFileLanguage = New MenuItem("", {New MenuItem("dummy")})
             MenuFileSettings = New MenuItem()
-            MenuSeperator2 = New MenuItem("-")
+            MenuSeparator2 = New MenuItem("-")
             MenuFileExit = New MenuItem()
-            MenuFile = New MenuItem("", {MenuFileNew, MenuFileOpen, MenuFileSave, MenuFileCopy, MenuFileDisableStandby, MenuFileAutoSave, MenuSeperator1, MenuFileLanguage, MenuFileSettings, MenuSeperator2, MenuFileExit})
+            MenuFile = New MenuItem("", {MenuFileNew, MenuFileOpen, MenuFileSave, MenuFileCopy, MenuFileDisableStandby, MenuFileAutoSave, MenuSeparator1, MenuFileLanguage, MenuFileSettings, MenuSeparator2, MenuFileExit})
 
             MenuConnectionDevice = New MenuItem()
             MenuConnectionDisConnect = New MenuItem("", {New MenuItem("dummy")})
-            MenuSeperator3 = New MenuItem("-")
+            MenuSeparator3 = New MenuItem("-")
             MenuConnectionConnectServer = New MenuItem()
             MenuConnectionStartStopServer = New MenuItem()
-            MenuSeperator4 = New MenuItem("-")
+            MenuSeparator4 = New MenuItem("-")
             MenuConnectionCreateShortcut = New MenuItem()
-            MenuConnection = New MenuItem("", {MenuConnectionDevice, MenuConnectionDisConnect, MenuSeperator3, MenuConnectionConnectServer, MenuConnectionStartStopServer, MenuSeperator4, MenuConnectionCreateShortcut})
+            MenuConnection = New MenuItem("", {MenuConnectionDevice, MenuConnectionDisConnect, MenuSeparator3, MenuConnectionConnectServer, MenuConnectionStartStopServer, MenuSeparator4, MenuConnectionCreateShortcut})
 
             MenuAdvancedManual = New MenuItem()
             MenuAdvancedAlert = New MenuItem()
@@ -483,47 +483,47 @@ Namespace UI
                 ' single argument is used only when it names an existing file; a lone flag such as
                 ' -CONNECT is ignored.
                 If args.Length > 2 Then
-                    Dim argb As Integer = 1
-                    While argb < args.Length
-                        args(argb) = args(argb).ToUpperInvariant
+                    Dim ArgIndex As Integer = 1
+                    While ArgIndex < args.Length
+                        args(ArgIndex) = args(ArgIndex).ToUpperInvariant
                         ' Only flags are upper-cased: a flag's value is read below and skipped, so
                         ' ports, addresses and device names keep their case. Re-encoding UTF-8
                         ' bytes as ASCII turns each non-ASCII byte into '?', so "Ü" becomes "??".
-                        args(argb) = Encoding.ASCII.GetString(Encoding.UTF8.GetBytes(args(argb)))
+                        args(ArgIndex) = Encoding.ASCII.GetString(Encoding.UTF8.GetBytes(args(ArgIndex)))
 
                         ' A flag that expects a value but is the last argument reads past the
                         ' array. The IndexOutOfRangeException is caught below and shown as an
                         ' argument error.
-                        Select Case args(argb).ToUpperInvariant
+                        Select Case args(ArgIndex).ToUpperInvariant
                             Case "-DEVICE", "/DEVICE"
                                 'Default Device
-                                sDevice = args(argb + 1)
-                                argb += 2
+                                sDevice = args(ArgIndex + 1)
+                                ArgIndex += 2
                             Case "-COMPORT", "/COMPORT"
                                 'Connect to Port
-                                sComPort = args(argb + 1)
-                                argb += 2
+                                sComPort = args(ArgIndex + 1)
+                                ArgIndex += 2
                             Case "-CONNECT", "/CONNECT"
                                 'Connect now
                                 bConnect = True
-                                argb += 1
+                                ArgIndex += 1
                             Case "-NETCONNECT", "/NETCONNECT"
                                 'Connection-string
-                                sConnectionString = args(argb + 1)
-                                argb += 2
+                                sConnectionString = args(ArgIndex + 1)
+                                ArgIndex += 2
                             Case "-NETSERVER", "/NETSERVER"
                                 'Start Server
-                                sNetworkServer = args(argb + 1)
-                                argb += 2
+                                sNetworkServer = args(ArgIndex + 1)
+                                ArgIndex += 2
                             Case "-NETCLIENT", "/NETCLIENT"
                                 'Start Client
-                                sNetworkClient = args(argb + 1)
-                                argb += 2
+                                sNetworkClient = args(ArgIndex + 1)
+                                ArgIndex += 2
                             Case "-AUTOSAVE", "/AUTOSAVE"
                                 bAutoSave = True
-                                argb += 1
+                                ArgIndex += 1
                             Case Else
-                                Throw New InvalidOperationException(String.Format(App.ICul, App.L("MainForm.Error.UnknownArgument"), args(argb)))
+                                Throw New InvalidOperationException(String.Format(App.ICul, App.L("MainForm.Error.UnknownArgument"), args(ArgIndex)))
                         End Select
                     End While
                 ElseIf args.Length = 2 AndAlso IO.File.Exists(args(1)) Then
@@ -570,16 +570,16 @@ Namespace UI
                             'No device-type found, throw error
                             Throw New InvalidOperationException(String.Format(App.ICul, App.L("MainForm.Error.UnknownDevice"), sDevice))
                         Else
-                            Dim InvalidFile As Reflection.ConstructorInfo = tDevice.GetConstructor(
+                            Dim DeviceConstructor As Reflection.ConstructorInfo = tDevice.GetConstructor(
                                 Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.CreateInstance, Nothing,
                                 Reflection.CallingConventions.Any, {GetType(Byte())}, Nothing)
 
-                            If InvalidFile Is Nothing Then
+                            If DeviceConstructor Is Nothing Then
                                 'No device-type found, throw error
                                 Throw New InvalidOperationException(String.Format(App.ICul, App.L("MainForm.Error.UnknownDevice"), sDevice))
                             End If
 
-                            App.SelectedDevice = DirectCast(InvalidFile.Invoke(New Object() {New Byte() {}}), Devices.Device)
+                            App.SelectedDevice = DirectCast(DeviceConstructor.Invoke(New Object() {New Byte() {}}), Devices.Device)
                             MenuFunction.Enabled = App.SelectedDevice.HasExtraFunction
                             If (App.SelectedDevice IsNot Nothing AndAlso App.SelectedDevice.HasExtraFunction) Then
                                 App.SelectedDevice.CreateFunctionMenu(MenuFunction)
@@ -833,9 +833,9 @@ Namespace UI
 
             AddHandler App.SelectedDevice.RequestWarningStateChangeEvent, AddressOf HandleChangeInWarnStateRequested
 
-            If dbdd IsNot Nothing Then
-                dbdd.Close()
-                dbdd = Nothing
+            If BleChooser IsNot Nothing Then
+                BleChooser.Close()
+                BleChooser = Nothing
             End If
 
             ' The low-battery message is shown once per connection.
@@ -1285,7 +1285,7 @@ Namespace UI
                 Dim Item As New MenuItem()
                 Item.Text = Language & " (" & System.Globalization.CultureInfo.GetCultureInfo(Language).DisplayName & ")"
 
-                'Ckeck current Language
+                'Check current Language
                 If App.L.Language = Language Then Item.Checked = True
 
                 AddHandler Item.Click, AddressOf MenuFileLanguageItem_Click
@@ -1475,7 +1475,7 @@ Namespace UI
             Else
                 Select Case App.SelectedDevice.Connection
                     Case ConnectionType.Simulator, ConnectionType.UsbHid
-                        'Immediatly connect
+                        'Immediately connect
                         ConnectDevice("")
                     Case ConnectionType.Serial
                         'Do nothing
@@ -1487,7 +1487,7 @@ Namespace UI
             Using Dialog As New ConnectServerDialog
                 If Dialog.ShowDialog = DialogResult.OK Then
                     UpdateWarnRegion(WarnState.BeginConnect, 0)
-                    ConnectNetwork(Dialog.IFaceIP & ":" & Dialog.Port.ToString(App.ICul))
+                    ConnectNetwork(Dialog.HostOrIP & ":" & Dialog.Port.ToString(App.ICul))
                 End If
             End Using
         End Sub
@@ -2032,7 +2032,7 @@ Namespace UI
                     ' BLE state is reset so the next BLE attempt starts with an empty device list,
                     ' no chosen device and the chooser marked closed.
                     If BleConnection IsNot Nothing Then
-                        If dbdd IsNot Nothing Then dbdd.Close()
+                        If BleChooser IsNot Nothing Then BleChooser.Close()
                         BleChooserAlreadyOpen = False
                         BleConnection.DiscoveredDevices.Clear()
                         BleConnection.SetChosenDevice(Nothing)
@@ -2120,7 +2120,7 @@ Namespace UI
                     Throw New NullReferenceException("BleConnection was not set!")
                 ElseIf Not Me.BleConnection.DeviceIsConnected AndAlso Me.BleConnection.DiscoveredDevices.Count > 0 Then
                     If Not Me.BleConnection.IsChosenDeviceSet() Then
-                        Dim ModelNumber As New App.DiscoveredDeviceDescription With
+                        Dim DefaultBleDevice As New App.DiscoveredDeviceDescription With
                                 {.Address = Settings.DefaultBleAddress,
                                  .Name = App.GetCleanSelectedModelName(),
                                  .Number = 0}
@@ -2128,7 +2128,7 @@ Namespace UI
 
 
                             For Each DDI As App.DiscoveredDeviceDescription In Me.BleConnection.DiscoveredDevices
-                                If ModelNumber.Address = DDI.Address Then SafelyInitiateBleConnection(DDI)
+                                If DefaultBleDevice.Address = DDI.Address Then SafelyInitiateBleConnection(DDI)
                             Next
                         Else
                             NotifyWaitControl(WaitControl.Stage.SearchingForMoreDevices)
@@ -2164,7 +2164,7 @@ Namespace UI
         ''' <summary>
         ''' If the chooser closes without a chosen device, the whole connection attempt is aborted.
         ''' </summary>
-        Private Sub OnBleChooserClosed(ByVal sender As Object, ByVal e As EventArgs) Handles dbdd.FormClosed
+        Private Sub OnBleChooserClosed(ByVal sender As Object, ByVal e As EventArgs) Handles BleChooser.FormClosed
             Try
                 If Me.InvokeRequired Then
                     Me.Invoke(New OnBleChooserClosedDelegate(AddressOf OnBleChooserClosed), New Object() {sender, e})
@@ -2189,7 +2189,7 @@ Namespace UI
         Private Sub StartChooseBleDeviceDialog()
             Dim f As Threading.ThreadStart = Sub()
                                                  Using Form As New DiscoveredBleDevicesDialog(Me, Me.BleConnection.DiscoveredDevices)
-                                                     dbdd = Form
+                                                     BleChooser = Form
                                                      AddHandler Form.RequestRescanForBleDevices, AddressOf OnRescanRequestIncoming
                                                      Me.NotifyWaitControl(WaitControl.Stage.BleChooserDialogOpen)
                                                      If Form.ShowDialog() = DialogResult.OK Then
@@ -2208,10 +2208,10 @@ Namespace UI
                                                      End If
                                                  End Using
                                              End Sub
-            Dim thdPatcher As New Threading.Thread(f)
+            Dim ChooserThread As New Threading.Thread(f)
             ' Mono's X11 layer fails when two threads run message loops: there the chooser runs
             ' modal on the UI thread once ConnectDevice has returned.
-            If OS.Runtime = OS.Runtimes.Mono Then BeginInvoke(f) Else thdPatcher.Start()
+            If OS.Runtime = OS.Runtimes.Mono Then BeginInvoke(f) Else ChooserThread.Start()
         End Sub
 
         ''' <summary>
@@ -2231,10 +2231,10 @@ Namespace UI
                     ' Errors while tearing down are ignored, so the menus are always unlocked and
                     ' the wait control always hidden.
                     DisconnectDevice()
-                    If dbdd IsNot Nothing Then
-                        dbdd.Close()
+                    If BleChooser IsNot Nothing Then
+                        BleChooser.Close()
                     End If
-                    dbdd = Nothing
+                    BleChooser = Nothing
                 Catch ex As Exception
 
                 End Try
@@ -2294,8 +2294,8 @@ Namespace UI
                     ' The message box runs on its own thread, so the abort below does not wait for
                     ' OK.
                     Dim tsStart As New Threading.ThreadStart(Sub() MessageBox.Show(App.L("Devices.BleTimeOut.Message"), App.L("Devices.BleTimeOut.Header"), MessageBoxButtons.OK, MessageBoxIcon.Hand))
-                    Dim ThreadDisplayCodeMessage As New Threading.Thread(tsStart)
-                    ThreadDisplayCodeMessage.Start()
+                    Dim MessageThread As New Threading.Thread(tsStart)
+                    MessageThread.Start()
                 Catch ex As Threading.ThreadAbortException
 
                 End Try
@@ -2472,8 +2472,6 @@ Namespace UI
                 Me.Invoke(New UpdateWarnRegionDelegate(AddressOf UpdateWarnRegion), State, Progress)
             Else
                 ' Progress is used only by the Connecting and Processing texts.
-                If Progress = 0 Then Progress = 0
-
                 Dim ShowWarning As Boolean = True
                 Dim ShowTrigger As Boolean = False
 
@@ -2558,7 +2556,7 @@ Namespace UI
         ''' </summary>
         Private Sub ResetListview()
             Dim Progress As Integer
-            Dim ProgressHelper As Integer = -1
+            Dim LastProgress As Integer = -1
             UpdateWarnRegion(WarnState.Processing, 0)
             HideNoData = True
             lvLog.BeginUpdate()
@@ -2567,9 +2565,9 @@ Namespace UI
             For I As Integer = 0 To App.Data.Count - 1
                 lvLog.Items.Add(New ListViewItem({""}.Concat(App.Data.RowText(I)).Concat({"", ""}).ToArray()))
                 Progress = CInt((I / App.Data.Count) * 100)
-                If Progress <> ProgressHelper Then
+                If Progress <> LastProgress Then
                     UpdateWarnRegion(WarnState.Processing, Progress)
-                    ProgressHelper = Progress
+                    LastProgress = Progress
                 End If
             Next
             lvLog.EndUpdate()

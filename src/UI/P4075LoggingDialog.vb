@@ -76,8 +76,8 @@ Namespace UI
 			tbSamples.Maximum = 31424
 			tbSamples.TickStyle = TickStyle.None
 
-			nudSamples.Minimum = CDec(1)
-			nudSamples.Maximum = CDec(31424L)
+			nudSamples.Minimum = 1
+			nudSamples.Maximum = 31424L
 
 			With lblInterval
 				.AutoSize = True
@@ -96,8 +96,8 @@ Namespace UI
 			tbInterval.Maximum = 65535
 			tbInterval.TickStyle = TickStyle.None
 
-			nudInterval.Minimum = CDec(1)
-			nudInterval.Maximum = CDec(65535L)
+			nudInterval.Minimum = 1
+			nudInterval.Maximum = 65535L
 
 			With lblResult
 				.AutoSize = True
@@ -116,22 +116,22 @@ Namespace UI
 
 			' Integer division by 3: the three buttons share the span from the label's left edge
 			' to the combo box's right edge.
-			Dim sixthWidth As Integer = (cboStorage.Right - lblStorage.Left) \ 3
+			Dim ButtonWidth As Integer = (cboStorage.Right - lblStorage.Left) \ 3
 
 			With btnApply
-				.Bounds = New Rectangle(lblStorage.Left, lblResult.Bottom + Helper.IPadY, sixthWidth, btnApply.Height)
+				.Bounds = New Rectangle(lblStorage.Left, lblResult.Bottom + Helper.IPadY, ButtonWidth, btnApply.Height)
 				.Text = App.L("Devices.TelviZa4075.Logging.Apply")
 				.BackColor = SystemColors.Control
 				.UseVisualStyleBackColor = True
 			End With
 			With btnStart
-				.Bounds = New Rectangle(btnApply.Right + Helper.IPadX, lblResult.Bottom + Helper.IPadY, sixthWidth, btnApply.Height)
+				.Bounds = New Rectangle(btnApply.Right + Helper.IPadX, lblResult.Bottom + Helper.IPadY, ButtonWidth, btnApply.Height)
 				.Text = App.L("Devices.TelviZa4075.Logging.Start")
 				.BackColor = SystemColors.Control
 				.UseVisualStyleBackColor = True
 			End With
 			With btnStop
-				.Bounds = New Rectangle(btnStart.Right + Helper.IPadX, lblResult.Bottom + Helper.IPadY, sixthWidth, btnApply.Height)
+				.Bounds = New Rectangle(btnStart.Right + Helper.IPadX, lblResult.Bottom + Helper.IPadY, ButtonWidth, btnApply.Height)
 				.Text = App.L("Devices.TelviZa4075.Logging.Stop")
 				.BackColor = SystemColors.Control
 				.UseVisualStyleBackColor = True
@@ -236,10 +236,10 @@ Namespace UI
 
 		Private Sub UpdateInfo()
 			' Interval is taken as seconds, e.g. 100 samples at 30 s give 3000 s.
-			Dim ol As TimeSpan = TimeSpan.FromSeconds(Convert.ToDouble(nudSamples.Value * nudInterval.Value))
+			Dim LogDuration As TimeSpan = TimeSpan.FromSeconds(Convert.ToDouble(nudSamples.Value * nudInterval.Value))
 			' Floor of TotalHours rather than Hours keeps whole days in the hour count, e.g. 90000
 			' s shows 25 h 0 min 0 s.
-			Me.lblResult.Text = String.Format(App.ICul, App.L("Devices.TelviZa4075.Logging.Result"), Math.Floor(ol.TotalHours), ol.Minutes, ol.Seconds)
+			Me.lblResult.Text = String.Format(App.ICul, App.L("Devices.TelviZa4075.Logging.Result"), Math.Floor(LogDuration.TotalHours), LogDuration.Minutes, LogDuration.Seconds)
 		End Sub
 
 #End Region
