@@ -1,5 +1,4 @@
 Imports System.Runtime.InteropServices
-Imports TelviZa.Helpers
 
 Namespace UI.LCD
 

@@ -1,5 +1,3 @@
-Imports TelviZa.Repository
-
 Namespace UI.LCD
 
     ''' <summary>

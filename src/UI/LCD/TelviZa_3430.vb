@@ -1,5 +1,4 @@
 Imports System.Drawing.Drawing2D
-Imports TelviZa.Repositories
 
 Namespace UI.LCD
     ''' <summary>
