@@ -68,16 +68,16 @@ Namespace UI.LCD
 		Shared ReadOnly PosAvg As New Point(PosMin.X + PosXLine2Pad, PosYLine4)
 
 		''' <summary>
-		''' The width reuses PosYLine2, giving a 12 by 7 minus bar.
+		''' A 12 by 7 minus bar.
 		''' </summary>
-		Private rect As New Rectangle(PosNeg, New Size(PosYLine2, 7))
+		Private rect As New Rectangle(PosNeg, New Size(12, 7))
 		Private rectSec As New Rectangle(PosNegSec, New Size(8, 1))
 
 		Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
 			MyBase.OnPaint(e)
 			e.Graphics.TextRenderingHint = TextRenderingHint.ClearTypeGridFit
 			' 12 is the highest contrast Graphics.TextContrast accepts.
-			e.Graphics.TextContrast = PosYLine2
+			e.Graphics.TextContrast = 12
 
 			' Without data every segment is drawn, then greyed out. The live-data code below is
 			' skipped.
