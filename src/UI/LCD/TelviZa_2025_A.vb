@@ -50,7 +50,7 @@ Friend Class TelviZa_2025_A
     Private Shared ReadOnly PosFarad As Point = New Point(PosAmpere.X + 4, PosAmpere.Y)
     Private Shared ReadOnly PosRPM As Point = New Point(PosXLine2 - 8, PosFarad.Y + 12)
     Private Shared ReadOnly PosCelsius As Point = New Point(PosXLine2 - 2, PosFarad.Y + 10)
-    Private Shared ReadOnly PosFahrenheid As Point = New Point(PosCelsius.X + 10, PosCelsius.Y)
+    Private Shared ReadOnly PosFahrenheit As Point = New Point(PosCelsius.X + 10, PosCelsius.Y)
 
     ''' <summary>
     ''' Mega, kilo, ohm and hertz share one row, each offset from the previous one.
@@ -125,7 +125,7 @@ Friend Class TelviZa_2025_A
             g.DrawString("F", TextFont, ForeBrush, PosFarad)
 
             g.DrawString("°C", TextFont, ForeBrush, PosCelsius)
-            g.DrawString("°F", TextFont, ForeBrush, PosFahrenheid)
+            g.DrawString("°F", TextFont, ForeBrush, PosFahrenheit)
             '   Units
             g.DrawString("M", TextFont, ForeBrush, PosMega)
             g.DrawString("k", TextFont, ForeBrush, PosKilo)
@@ -168,7 +168,7 @@ Friend Class TelviZa_2025_A
             If Data.Primary.Unit = "A" Then g.DrawString("A", TextFont, ForeBrush, PosAmpere)
             If Data.Primary.Unit = "F" Then g.DrawString("F", TextFont, ForeBrush, PosFarad)
             If Data.Primary.Unit = "°C" Then g.DrawString("°C", TextFont, ForeBrush, PosCelsius)
-            If Data.Primary.Unit = "°F" Then g.DrawString("°F", TextFont, ForeBrush, PosFahrenheid)
+            If Data.Primary.Unit = "°F" Then g.DrawString("°F", TextFont, ForeBrush, PosFahrenheit)
             If Data.Primary.Unit = "Ω" Then g.DrawString("Ω", TextFont, ForeBrush, PosOmega)
             If Data.Primary.Unit = "Hz" Then g.DrawString("Hz", TextFont, ForeBrush, PosHertz)
             If Data.Primary.Unit = "%" Then g.DrawString("%", TextFont, ForeBrush, PosPercent)

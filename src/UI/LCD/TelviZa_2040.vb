@@ -65,7 +65,7 @@ Namespace UI.LCD
 
         Private Shared ReadOnly PosRPM As Point = New Point(PosXLine2 - 8, PosFarad.Y + 12)
         Private Shared ReadOnly PosCelsius As Point = New Point(PosXLine2 - 2, PosFarad.Y + 10)
-        Private Shared ReadOnly PosFahrenheid As Point = New Point(PosCelsius.X + 10, PosCelsius.Y)
+        Private Shared ReadOnly PosFahrenheit As Point = New Point(PosCelsius.X + 10, PosCelsius.Y)
         Private Shared ReadOnly PosMega As Point = New Point(PosXLine2 - 8, PosCelsius.Y + 10)
         Private Shared ReadOnly PosKilo As Point = New Point(PosMega.X + 5, PosCelsius.Y + 10)
         Private Shared ReadOnly PosOmega As Point = New Point(PosKilo.X + 4, PosCelsius.Y + 10)
@@ -122,7 +122,7 @@ Namespace UI.LCD
                 g.DrawString("F", TextFont, ForeBrush, PosFarad)
 
                 g.DrawString("°C", TextFont, ForeBrush, PosCelsius)
-                g.DrawString("°F", TextFont, ForeBrush, PosFahrenheid)
+                g.DrawString("°F", TextFont, ForeBrush, PosFahrenheit)
                 g.DrawString("M", TextFont, ForeBrush, PosMega)
                 g.DrawString("k", TextFont, ForeBrush, PosKilo)
                 g.DrawString("Ω", TextFont, ForeBrush, PosOmega)
@@ -227,7 +227,7 @@ Namespace UI.LCD
                 End If
 
                 If Data.Primary.Unit = "°F" Then
-                    g.DrawString("°F", TextFont, ForeBrush, PosFahrenheid)
+                    g.DrawString("°F", TextFont, ForeBrush, PosFahrenheit)
                 End If
 
                 If Data.Primary.Unit = "Ω" Then

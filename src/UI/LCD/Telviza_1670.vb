@@ -77,7 +77,7 @@ Class TelviZa_1670
 
     Private Shared PosMainValue As New Point(PosRect.X + 6, 36)
     Private Shared ReadOnly PosCelsius As New Point(PosBLE.X + XPadLine1, PosYLine2 + SymbolPosAdjust)
-    Private Shared ReadOnly PosFahrenheid As New Point(PosCelsius.X + 10, PosYLine2 + SymbolPosAdjust)
+    Private Shared ReadOnly PosFahrenheit As New Point(PosCelsius.X + 10, PosYLine2 + SymbolPosAdjust)
 
     ''' <summary>
     ''' Unit labels form one column at x=208-63=145, 10 px apart: A at y=30, V/% 40, Ω 50, Hz 60, F
@@ -104,7 +104,7 @@ Class TelviZa_1670
     ''' </summary>
     Private Shared ReadOnly PosRectSec As New Point(PosMinSec.X + 24, PosMinSec.Y + 5)
     Private Shared ReadOnly PosCelsiusSec As New Point(PosAmpere.X - 5, PosSecValue.Y + 2)
-    Private Shared ReadOnly PosFahrenheidSec As New Point(PosCelsiusSec.X + 10, PosCelsiusSec.Y)
+    Private Shared ReadOnly PosFahrenheitSec As New Point(PosCelsiusSec.X + 10, PosCelsiusSec.Y)
     Private Shared ReadOnly PosPercentSec As New Point(PosCelsiusSec.X + 20, PosCelsiusSec.Y)
     Private Shared ReadOnly PosHzSec As New Point(PosCelsiusSec.X, PosCelsiusSec.Y + 8)
 
@@ -152,7 +152,7 @@ Class TelviZa_1670
             ' the placeholder.
             DrawMediumLCD(FormatValue(8888.8, 4), PosMainValue, e.Graphics)
             e.Graphics.DrawString("°C", TinyFont, ForeBrush, PosCelsius)
-            e.Graphics.DrawString("°F", TinyFont, ForeBrush, PosFahrenheid)
+            e.Graphics.DrawString("°F", TinyFont, ForeBrush, PosFahrenheit)
             e.Graphics.DrawString("mμA", TinyFont, ForeBrush, PosAmpere)
             e.Graphics.DrawString("mV%", TinyFont, ForeBrush, PosVoltPercent)
             e.Graphics.DrawString("MkΩ", TinyFont, ForeBrush, PosOhm)
@@ -165,7 +165,7 @@ Class TelviZa_1670
             e.Graphics.DrawString("MAX", TinyFont, ForeBrush, PosMaxSec)
             e.Graphics.FillRectangle(ForeBrush, rectSec)
             e.Graphics.DrawString("°C", TinyFont, ForeBrush, PosCelsiusSec)
-            e.Graphics.DrawString("°F", TinyFont, ForeBrush, PosFahrenheidSec)
+            e.Graphics.DrawString("°F", TinyFont, ForeBrush, PosFahrenheitSec)
             e.Graphics.DrawString("%", TinyFont, ForeBrush, PosPercentSec)
             e.Graphics.DrawString("MkHz", TinyFont, ForeBrush, PosHzSec)
             ' Grays out everything drawn above. The Exit Sub keeps the code below, which reads
@@ -371,7 +371,7 @@ Class TelviZa_1670
         ElseIf Data.Primary.Unit = "°C" Then
             e.Graphics.DrawString("°C", TinyFont, ForeBrush, PosCelsius)
         ElseIf Data.Primary.Unit = "°F" Then
-            e.Graphics.DrawString("°F", TinyFont, ForeBrush, PosFahrenheid)
+            e.Graphics.DrawString("°F", TinyFont, ForeBrush, PosFahrenheit)
         End If
         '------------ && Haupt Anzeige teil-----------------
         If Data.Primary.Value < 0 Then
@@ -432,7 +432,7 @@ Class TelviZa_1670
                     End Select
 
                 Case "°F"
-                    e.Graphics.DrawString("°F", TinyFont, ForeBrush, PosFahrenheidSec)
+                    e.Graphics.DrawString("°F", TinyFont, ForeBrush, PosFahrenheitSec)
                     Exit Select
                 Case "°C"
                     e.Graphics.DrawString("°C", TinyFont, ForeBrush, PosCelsiusSec)
