@@ -56,7 +56,7 @@ Namespace UI.LCD
 		Shared ReadOnly PosNeg As New Point(PosDC.X + 2, PosDC.Y + 14)
 		Shared ReadOnly PosAC As New Point(PosDC.X, PosNeg.Y + 9)
 		Shared ReadOnly PosBatt As New Point(10, PosYLine3 + 5)
-		Shared ReadOnly PosBalkenBoy As New Point(12, PosYLine3)
+		Shared ReadOnly PosBar As New Point(12, PosYLine3)
 		Shared ReadOnly PosNegSec As New Point(PosBatt.X - 2, PosBatt.Y + 1)
 
 		Shared ReadOnly PosAuto As New Point(PosBatt.X - 6, PosYLine4)
@@ -114,7 +114,7 @@ Namespace UI.LCD
 				e.Graphics.FillRectangle(ForeBrush, rect)
 				e.Graphics.DrawString("AC", SmallFont, ForeBrush, PosAC)
 				DrawSymbol(LcdSymbol.Battery, PosBatt, e.Graphics)
-				DrawBargraph(8888, 60, False, PosBalkenBoy, e.Graphics)
+				DrawBargraph(8888, 60, False, PosBar, e.Graphics)
 				e.Graphics.FillRectangle(ForeBrush, rectSec)
 
 				e.Graphics.DrawString("AUTO", TinyFont, ForeBrush, PosAuto)
@@ -168,9 +168,9 @@ Namespace UI.LCD
 				Data.Diode) Then
 				' An infinite unit value fills all 60 segments instead of being scaled.
 				If Data.Primary.UnitValue = Double.PositiveInfinity Or Data.Primary.UnitValue = Double.NegativeInfinity Then
-					DrawBargraph(60, 60, False, PosBalkenBoy, e.Graphics)
+					DrawBargraph(60, 60, False, PosBar, e.Graphics)
 				Else
-					DrawBargraph(AdjustForBargraphValue(Data.Primary.Value, Data.Primary.DecimalPos), 60, True, PosBalkenBoy, e.Graphics)
+					DrawBargraph(AdjustForBargraphValue(Data.Primary.Value, Data.Primary.DecimalPos), 60, True, PosBar, e.Graphics)
 				End If
 			End If
 
