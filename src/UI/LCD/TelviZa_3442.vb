@@ -80,7 +80,7 @@ Friend Class TelviZa_3442
     Private Shared ReadOnly PosPMin As New Point(PosPMax.X + PosXLine4Pad, PosYLine4)
     Private Shared ReadOnly PosAvg As New Point(PosPMin.X + PosXLine4Pad, PosYLine4)
     Private Shared ReadOnly PosACDC As New Point(PosAvg.X + PosXLine4Pad, PosYLine4)
-    Private Shared ReadOnly PosWeirdDigits As New Point(CInt(PosACDC.X + 34.5), PosYLine4)
+    Private Shared ReadOnly PosSmallDigits As New Point(CInt(PosACDC.X + 34.5), PosYLine4)
 #End Region
 #Region "BarGraph Points"
     Private Shared ReadOnly PosBargraph As New Point(PosXLine4Pad + 2, PosYLineBarGraph)
@@ -132,7 +132,7 @@ Friend Class TelviZa_3442
             e.Graphics.DrawString("PMIN", TinyFont, ForeBrush, PosPMin)
             e.Graphics.DrawString("AVG", TinyFont, ForeBrush, PosAvg)
             e.Graphics.DrawString("AC+DC", TinyFont, ForeBrush, PosACDC)
-            e.Graphics.DrawString("1360000", TinyFont, ForeBrush, PosWeirdDigits)
+            e.Graphics.DrawString("1360000", TinyFont, ForeBrush, PosSmallDigits)
             DrawBigLCD("-88888", PosDigits, e.Graphics)
             ' A full-scale bargraph belongs to the all-segments view.
             DrawBargraph(Max_Bargraph_Value, Max_Bargraph_Value, True, PosBargraph, e.Graphics)
