@@ -126,8 +126,8 @@ Class TelviZa_1670
 
         Dim SecMinMax As String
         Dim PriMinMax As String
-        Dim SpTy As String
-        Dim SpTm As String
+        Dim SecTemp As String
+        Dim PriTemp As String
         '--------------------------------
         If Data Is Nothing Then
             'Zeichnen einer leeren Anzeige, wenn keine Daten vorhanden sind!!
@@ -189,8 +189,8 @@ Class TelviZa_1670
 
         SecMinMax = Data.AdditionalData.Item("SecondaryMinMax")
         PriMinMax = Data.AdditionalData.Item("PrimaryMinMax")
-        SpTy = Data.AdditionalData.Item("SecondaryTemp")
-        SpTm = Data.AdditionalData.Item("PrimaryTemp")
+        SecTemp = Data.AdditionalData.Item("SecondaryTemp")
+        PriTemp = Data.AdditionalData.Item("PrimaryTemp")
 
         '-------------Linie_1-----------------
         '--Primary--
@@ -235,10 +235,10 @@ Class TelviZa_1670
         '------------Linie_2-ENDE-----------------
         '------------Linie_1-----------------
         '--Secondary--
-        If Not String.IsNullOrEmpty(Data.AdditionalData.Item("SecondaryTemp")) AndAlso Not String.IsNullOrEmpty(SpTy) Then
+        If Not String.IsNullOrEmpty(Data.AdditionalData.Item("SecondaryTemp")) AndAlso Not String.IsNullOrEmpty(SecTemp) Then
             ' The secondary combined key is "T1T2" without a dash, unlike the primary "T1-T2"
             ' below. Each must match exactly as written.
-            Select Case SpTy
+            Select Case SecTemp
                 Case "T1"
                     e.Graphics.DrawString("T1", TinyFont, ForeBrush, PosT1Sec)
 
@@ -255,8 +255,8 @@ Class TelviZa_1670
         '------------Linie_1-ENDE-----------------     
         '------------Linie_2-----------------     
         '--Primary--
-        If Not String.IsNullOrEmpty(Data.AdditionalData.Item("PrimaryTemp")) AndAlso Not String.IsNullOrEmpty(SpTm) Then
-            Select Case SpTm
+        If Not String.IsNullOrEmpty(Data.AdditionalData.Item("PrimaryTemp")) AndAlso Not String.IsNullOrEmpty(PriTemp) Then
+            Select Case PriTemp
                 Case "T1"
                     e.Graphics.DrawString("T1", TinyFont, ForeBrush, PosT1)
 
