@@ -126,9 +126,9 @@ Namespace UI.LCD
             ' The raw count is padded to five digits before the point is inserted. For example,
             ' RawValue 1234 with DecimalPos 2 gives "01234", then "01.234", then " 01.234".
             ' DecimalPos 0 leaves no point.
-            Dim Tmp As String = Data.Primary.RawValue.ToString("00000", App.ICul)
-            If Data.Primary.DecimalPos > 0 Then Tmp = Tmp.Insert(Data.Primary.DecimalPos, ".")
-            DrawLCD(If(Data.Primary.Value = [Double].NegativeInfinity OrElse Data.Primary.Value < 0, "-", " ") & Tmp, PosLcd,
+            Dim Digits As String = Data.Primary.RawValue.ToString("00000", App.ICul)
+            If Data.Primary.DecimalPos > 0 Then Digits = Digits.Insert(Data.Primary.DecimalPos, ".")
+            DrawLCD(If(Data.Primary.Value = [Double].NegativeInfinity OrElse Data.Primary.Value < 0, "-", " ") & Digits, PosLcd,
                     e.Graphics)
           End If
           If Data.Secondary.IsSet Then
@@ -141,14 +141,14 @@ Namespace UI.LCD
               ' digits, or six characters when there is a decimal point, so the cut drops only
               ' padding. For example, -3.5 becomes "000003.5", then "0003.5", then "-0003.5". 42
               ' becomes "0000042", then "00042", then " 00042". 1234.567 becomes "1234.6".
-              Dim Tmp As String = "00000" & FiveDigitMagnitude(Data.Secondary.Value)
-              Tmp = Tmp.Substring(Tmp.Length - If(Tmp.Contains("."), 6, 5))
+              Dim Digits As String = "00000" & FiveDigitMagnitude(Data.Secondary.Value)
+              Digits = Digits.Substring(Digits.Length - If(Digits.Contains("."), 6, 5))
               If Data.Secondary.Value < 0 Then
-                Tmp = "-" & Tmp
+                Digits = "-" & Digits
               Else
-                Tmp = " " & Tmp
+                Digits = " " & Digits
               End If
-              DrawSmallLCD(Tmp, PosLcd2, e.Graphics)
+              DrawSmallLCD(Digits, PosLcd2, e.Graphics)
             End If
           End If
         End If

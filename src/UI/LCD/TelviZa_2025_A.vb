@@ -198,35 +198,35 @@ Friend Class TelviZa_2025_A
                     Else
                         ' The sign is dropped because the minus bar is drawn on its own below. The
                         ' "0000" format pads small readings, so raw 5 becomes "0005".
-                        Dim a As String = Math.Abs(CType(Data.Primary.RawValue, Integer)).ToString("0000", App.ICul)
+                        Dim Digits As String = Math.Abs(CType(Data.Primary.RawValue, Integer)).ToString("0000", App.ICul)
                         If Data.Primary.DecimalPos >= 0 Then
                             ' Puts the dot DecimalPos digits from the right of a four-digit
                             ' string: raw 1234 with DecimalPos 1 gives "123.4", with 0 gives
                             ' "1234.". A negative DecimalPos leaves no dot, and a value above the
                             ' string length makes Insert throw.
-                            a = a.Insert(4 - Data.Primary.DecimalPos, ".")
+                            Digits = Digits.Insert(4 - Data.Primary.DecimalPos, ".")
                         End If
-                        LcdBase.DrawCustomSizeLCD(a, w, PosLcd, e.Graphics)
+                        LcdBase.DrawCustomSizeLCD(Digits, w, PosLcd, e.Graphics)
                     End If
                 Case "V"
                     If Double.IsInfinity(Data.Primary.Value) Then
                         DrawBigLCD(" .OL ", PosLcd, e.Graphics)
                     Else
-                        Dim a As String = Math.Abs(CType(Data.Primary.RawValue, Integer)).ToString("0000", App.ICul)
+                        Dim Digits As String = Math.Abs(CType(Data.Primary.RawValue, Integer)).ToString("0000", App.ICul)
                         If Data.Primary.DecimalPos >= 0 Then
-                            a = a.Insert(4 - Data.Primary.DecimalPos, ".")
+                            Digits = Digits.Insert(4 - Data.Primary.DecimalPos, ".")
                         End If
-                        LcdBase.DrawCustomSizeLCD(a, w, PosLcd, e.Graphics)
+                        LcdBase.DrawCustomSizeLCD(Digits, w, PosLcd, e.Graphics)
                     End If
                 Case Else
                     If Double.IsInfinity(Data.Primary.Value) Then
                         DrawBigLCD(" OL ", PosLcd, e.Graphics)
                     Else
-                        Dim a As String = Math.Abs(CType(Data.Primary.RawValue, Integer)).ToString("0000", App.ICul)
+                        Dim Digits As String = Math.Abs(CType(Data.Primary.RawValue, Integer)).ToString("0000", App.ICul)
                         If Data.Primary.DecimalPos >= 0 Then
-                            a = a.Insert(4 - Data.Primary.DecimalPos, ".")
+                            Digits = Digits.Insert(4 - Data.Primary.DecimalPos, ".")
                         End If
-                        LcdBase.DrawCustomSizeLCD(a, w, PosLcd, e.Graphics)
+                        LcdBase.DrawCustomSizeLCD(Digits, w, PosLcd, e.Graphics)
                     End If
             End Select
             If Data.Negative Then g.FillRectangle(ForeBrush, r)

@@ -165,22 +165,22 @@ Namespace UI.LCD
                 ' number of spaces, so the width stays fixed; a zero directly before the point is
                 ' kept. For example, RawValue 123 with DecimalPos 3 gives "00123", then "001.23",
                 ' then "  1.23". RawValue 5 with DecimalPos 1 gives "0.0005".
-                Dim X = Data.Primary.RawValue.ToString("00000", App.ICul)
+                Dim Digits = Data.Primary.RawValue.ToString("00000", App.ICul)
                 ' With DecimalPos 0, no point is inserted and leading zeros stay, for example
                 ' "00123".
                 If (Data.Primary.DecimalPos > 0) Then
-                    X = X.Insert(Data.Primary.DecimalPos, ".")
-                    ' The loop stops at Length - 2 so that X(i + 1) always lies inside the string.
-                    For i = 0 To X.Length - 2
-                        If (X(i) <> "0" OrElse X(i + 1) = ".") Then
-                            X = New String(" "c, i) + X.Substring(i)
+                    Digits = Digits.Insert(Data.Primary.DecimalPos, ".")
+                    ' The loop stops at Length - 2 so that Digits(i + 1) always lies in the string.
+                    For i = 0 To Digits.Length - 2
+                        If (Digits(i) <> "0" OrElse Digits(i + 1) = ".") Then
+                            Digits = New String(" "c, i) + Digits.Substring(i)
                             Exit For
                         End If
                     Next
                 End If
                 ' The sign comes from Value, not RawValue. A blank takes its place for values that
                 ' are not negative, so the digit columns do not shift.
-                DrawLCD(If(Data.Primary.Value = Double.NegativeInfinity OrElse Data.Primary.Value < 0, "-", " ") + X, PosLcd, e.Graphics)
+                DrawLCD(If(Data.Primary.Value = Double.NegativeInfinity OrElse Data.Primary.Value < 0, "-", " ") + Digits, PosLcd, e.Graphics)
             End If
             ' The bargraph stays empty unless the reading marks it visible.
             If (Data.BargraphVisible) Then

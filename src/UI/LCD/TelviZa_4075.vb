@@ -164,14 +164,14 @@ Namespace UI.LCD
                             ' FiveDigitMagnitude says, so the cut drops only padding. For example,
                             ' 50.25 becomes "0000050.25" and is cut to "050.25", and 1234.567
                             ' becomes "1234.6".
-                            Dim X = "00000" & FiveDigitMagnitude(Data.Secondary.Value)
-                            X = X.Substring(X.Length - If(X.Contains("."), 6, 5))
+                            Dim Digits = "00000" & FiveDigitMagnitude(Data.Secondary.Value)
+                            Digits = Digits.Substring(Digits.Length - If(Digits.Contains("."), 6, 5))
                             If (Data.Secondary.Value < 0) Then
-                                X = "-" & X
+                                Digits = "-" & Digits
                             Else
-                                X = " " & X
+                                Digits = " " & Digits
                             End If
-                            DrawSmallLCD(X, PosLcd2, e.Graphics)
+                            DrawSmallLCD(Digits, PosLcd2, e.Graphics)
                         End If
                     End If
                 End If

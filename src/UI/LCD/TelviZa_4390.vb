@@ -316,16 +316,16 @@ Friend NotInheritable Class TelviZa_4390 : Inherits LcdBase
 
         ' The raw value is padded to four digits with leading zeros and formatted with App.ICul.
         ' For example, RawValue 123 gives "0123".
-        Dim g As String = Data.Primary.RawValue.ToString("0000", App.ICul)
+        Dim Digits As String = Data.Primary.RawValue.ToString("0000", App.ICul)
         ' DecimalPos counts the digits before the point. A value of 2 turns "0123" into "01.23",
         ' and zero or less adds no point.
         If Data.Primary.DecimalPos > 0 Then
-            g = g.Insert(Data.Primary.DecimalPos, ".")
+            Digits = Digits.Insert(Data.Primary.DecimalPos, ".")
         End If
         ' The first character is always a sign column, "-" for a negative value and a space
         ' otherwise, so the digits keep the same positions either way.
         DrawVeryBigLCD(
-            If(Data.Primary.Value = Double.NegativeInfinity OrElse Data.Primary.Value < 0, "-", " ") & g,
+            If(Data.Primary.Value = Double.NegativeInfinity OrElse Data.Primary.Value < 0, "-", " ") & Digits,
             PosBigLcd,
             e.Graphics)
 ' This label is reached both after a normal reading and by the jump from the overload branch.
