@@ -377,10 +377,10 @@ Namespace UI.LCD
                 If Data.BargraphVisible Then
                     ' The bar scale runs from -40 to 40. Readings at or beyond either end are set
                     ' to -41 or 41, one step past the scale, rather than passed on as they are.
-                    Dim tmp As Int32 = Data.Bargraph
-                    If tmp <= -40 Then tmp = -41
-                    If tmp >= 40 Then tmp = 41
-                    DrawBargraph(tmp, 40, True, PosBar, e.Graphics)
+                    Dim BarValue As Int32 = Data.Bargraph
+                    If BarValue <= -40 Then BarValue = -41
+                    If BarValue >= 40 Then BarValue = 41
+                    DrawBargraph(BarValue, 40, True, PosBar, e.Graphics)
                 End If
 
                 If Data.AC Then e.Graphics.DrawString("AC", TextFont, ForeBrush, PosAC)
