@@ -188,18 +188,18 @@ Namespace UI.LCD
 
                 ' OldValue keeps the peak across repaints and changes only when a new reading goes
                 ' past it. Otherwise the held value is shown instead of the live reading.
-                If CDbl(Data.Primary.Value) > OldValue Then
+                If Data.Primary.Value > OldValue Then
                     DrawBigLCD(FormatValue(Data.Primary.Value), PosValue, e.Graphics)
-                    OldValue = CDbl(Data.Primary.Value)
+                    OldValue = Data.Primary.Value
                 Else
                     DrawBigLCD(FormatValue(OldValue), PosValue, e.Graphics)
                 End If
             ElseIf Data.AdditionalData("MinMaxCancel") = "Min" Then
                 e.Graphics.DrawString("Min", SmallFont, ForeBrush, PosMin)
                 ' Same hold rule as Max, in the other direction.
-                If CDbl(Data.Primary.Value) < OldValue Then
+                If Data.Primary.Value < OldValue Then
                     DrawBigLCD(FormatValue(Data.Primary.Value), PosValue, e.Graphics)
-                    OldValue = CDbl(Data.Primary.Value)
+                    OldValue = Data.Primary.Value
                 Else
                     DrawBigLCD(FormatValue(OldValue), PosValue, e.Graphics)
                 End If
