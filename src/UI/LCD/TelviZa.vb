@@ -257,11 +257,11 @@ Namespace UI.LCD
       e.Graphics.TextRenderingHint = Drawing.Text.TextRenderingHint.ClearTypeGridFit
       e.Graphics.TextContrast = 12
 
-      ' Data is converted through Object so the cast is checked at run time. Anything other than a
+      ' The cast is checked at run time. Anything other than a
       ' TelviZa_3440_BT3 or Nothing throws here, and this paint path has no Try. When Data is
       ' Nothing, DeviceData is Nothing too, which is why the header block below only runs when
       ' Data is set.
-      Dim DeviceData As Global.TelviZa.Devices.TelviZa_3440_BT3 = CType(CObj(Data), Global.TelviZa.Devices.TelviZa_3440_BT3)
+      Dim DeviceData As Global.TelviZa.Devices.TelviZa_3440_BT3 = CType(Data, Global.TelviZa.Devices.TelviZa_3440_BT3)
       If Data Is Nothing Then
         ' With no device the whole control is filled black and no header or readings are drawn.
         e.Graphics.FillRectangle(OffBrush, 0, 0, Width, Height)
