@@ -46,7 +46,7 @@ Namespace UI.LCD
         Friend Shared ReadOnly BigLcdFont As Font
         Friend Shared ReadOnly VeryBigLcdFont As Font
 
-        'Use workaround if using the defaul fixed font?
+        'Use workaround if using the default fixed font?
         Private Shared ReadOnly Fallback As Boolean
 #End Region
 

@@ -447,7 +447,6 @@ Class TelviZa_1670
 
 #Region "Formatting"
 
-    'siehe auch Klasse Value !!
     Private Function FormatValue(ByVal Value As Double, ByVal DecimalPosition As Integer) As String
         ' The sign is dropped here because the minus bar shows it separately.
         Value = Math.Abs(Value)
