@@ -97,7 +97,7 @@ Namespace UI.LCD
                 e.Graphics.DrawString("k", TextFont, ForeBrush, Posk)
                 e.Graphics.DrawString("Ω", TextFont, ForeBrush, PosOhmega)
                 e.Graphics.DrawString("Hz", TextFont, ForeBrush, PosHz)
-                DrawBargraph(0 - 61, 60, False, PosBar, e.Graphics)
+                DrawBargraph(-61, 60, False, PosBar, e.Graphics)
                 GrayOut(e.Graphics)
                 Return
             End If
