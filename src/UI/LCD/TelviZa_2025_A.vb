@@ -79,9 +79,9 @@ Friend Class TelviZa_2025_A
         g.TextRenderingHint = TextRenderingHint.ClearTypeGridFit
         ' 12 is the highest contrast GDI+ accepts for text.
         g.TextContrast = 12
-        Dim r As Rectangle
+        Dim RectLcdMinus As Rectangle
 
-        Dim w As Integer
+        Dim LcdSize As Integer
         ' With no reading, every segment is drawn at full strength and then dimmed in one pass by
         ' GrayOut. GrayOut must stay last so that everything above gets dimmed.
         If Data Is Nothing Then
@@ -97,14 +97,14 @@ Friend Class TelviZa_2025_A
 
             ' CInt rounds the point size to a whole number, and that number is used as both the
             ' digit size and the minus-bar offset.
-            w = CInt(VeryBigLcdFont.SizeInPoints)
+            LcdSize = CInt(VeryBigLcdFont.SizeInPoints)
 
             ' Same minus-bar position as in the live branch, so the grayed placeholder lines up
             ' with real readings.
-            PosLcdMinus = New Point(PosLcd.X, CInt(PosLcd.Y + w / 2 - w / 8 - 2))
-            LcdBase.DrawCustomSizeLCD("888.8", w, PosLcd, g)
-            r = New Rectangle(PosLcdMinus, SizeLcdMinus)
-            g.FillRectangle(ForeBrush, r)
+            PosLcdMinus = New Point(PosLcd.X, CInt(PosLcd.Y + LcdSize / 2 - LcdSize / 8 - 2))
+            LcdBase.DrawCustomSizeLCD("888.8", LcdSize, PosLcd, g)
+            RectLcdMinus = New Rectangle(PosLcdMinus, SizeLcdMinus)
+            g.FillRectangle(ForeBrush, RectLcdMinus)
 
 
             '   line 2
@@ -179,13 +179,13 @@ Friend Class TelviZa_2025_A
             If Data.AdditionalData("Hi") = Boolean.TrueString Then g.DrawString("!", BigFont, ForeBrush, PosOverVolt)
 
             'big lcd
-            w = CInt(VeryBigLcdFont.SizeInPoints)
+            LcdSize = CInt(VeryBigLcdFont.SizeInPoints)
 
-            ' Sets the minus bar to about mid-height of the digits. With w = 40 it gives Y = 30 +
+            ' Sets the minus bar near mid-height of the digits. With LcdSize = 40 it gives Y = 30 +
             ' 20 - 5 - 2 = 43. The rectangle is built here but filled only after the digits, and
             ' only when the reading is negative.
-            PosLcdMinus = New Point(PosLcd.X, CInt(PosLcd.Y + w / 2 - w / 8 - 2))
-            r = New Rectangle(PosLcdMinus, SizeLcdMinus)
+            PosLcdMinus = New Point(PosLcd.X, CInt(PosLcd.Y + LcdSize / 2 - LcdSize / 8 - 2))
+            RectLcdMinus = New Rectangle(PosLcdMinus, SizeLcdMinus)
 
             ' The unit only chooses which overload text is shown. The digit formatting is the same
             ' in all three branches.
@@ -206,7 +206,7 @@ Friend Class TelviZa_2025_A
                             ' string length makes Insert throw.
                             Digits = Digits.Insert(4 - Data.Primary.DecimalPos, ".")
                         End If
-                        LcdBase.DrawCustomSizeLCD(Digits, w, PosLcd, e.Graphics)
+                        LcdBase.DrawCustomSizeLCD(Digits, LcdSize, PosLcd, e.Graphics)
                     End If
                 Case "V"
                     If Double.IsInfinity(Data.Primary.Value) Then
@@ -216,7 +216,7 @@ Friend Class TelviZa_2025_A
                         If Data.Primary.DecimalPos >= 0 Then
                             Digits = Digits.Insert(4 - Data.Primary.DecimalPos, ".")
                         End If
-                        LcdBase.DrawCustomSizeLCD(Digits, w, PosLcd, e.Graphics)
+                        LcdBase.DrawCustomSizeLCD(Digits, LcdSize, PosLcd, e.Graphics)
                     End If
                 Case Else
                     If Double.IsInfinity(Data.Primary.Value) Then
@@ -226,10 +226,10 @@ Friend Class TelviZa_2025_A
                         If Data.Primary.DecimalPos >= 0 Then
                             Digits = Digits.Insert(4 - Data.Primary.DecimalPos, ".")
                         End If
-                        LcdBase.DrawCustomSizeLCD(Digits, w, PosLcd, e.Graphics)
+                        LcdBase.DrawCustomSizeLCD(Digits, LcdSize, PosLcd, e.Graphics)
                     End If
             End Select
-            If Data.Negative Then g.FillRectangle(ForeBrush, r)
+            If Data.Negative Then g.FillRectangle(ForeBrush, RectLcdMinus)
 
             LcdBase.DrawBargraph(Data.Bargraph, 60, False, PosBar, g)
         End If
