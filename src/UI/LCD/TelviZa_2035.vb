@@ -188,13 +188,13 @@ Friend Class TelviZa_2035
 			Dim intVal As Integer = Math.Abs(CInt(Data.Primary.RawValue))
 			' With RawValue -1234 this gives "1234"; DecimalPos 1 then inserts at index 3, giving
 			' "123.4".
-			Dim s As String = intVal.ToString("0000", App.ICul)
+			Dim Digits As String = intVal.ToString("0000", App.ICul)
 			' A DecimalPos outside 0 to 4 leaves the digits without a point; 0 puts the point
 			' after the last digit.
 			If Data.Primary.DecimalPos >= 0 AndAlso Data.Primary.DecimalPos <= 4 Then
-				s = s.Insert(4 - Data.Primary.DecimalPos, ".")
+				Digits = Digits.Insert(4 - Data.Primary.DecimalPos, ".")
 			End If
-			DrawCustomSizeLCD(s, maxSize2, PosLcd, e.Graphics)
+			DrawCustomSizeLCD(Digits, maxSize2, PosLcd, e.Graphics)
 
 		End If
 
