@@ -113,7 +113,7 @@ Friend Class TelviZa_4960 : Inherits LcdBase
     End Sub
 
     ''' <summary>
-    ''' Returns a big LCD string
+    ''' Returns a reading as text for the big or a small LCD
     ''' </summary>
     Private Function FormatValue(Value As Double, TwoDecimal As Boolean) As String
         Dim t As String
