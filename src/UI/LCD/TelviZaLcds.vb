@@ -188,18 +188,18 @@ Namespace UI.LCD
 
                 ' OldValue keeps the peak across repaints and changes only when a new reading goes
                 ' past it. Otherwise the held value is shown instead of the live reading.
-                If CDbl(Data.Primary.Value) > OldValue Then
+                If Data.Primary.Value > OldValue Then
                     DrawBigLCD(FormatValue(Data.Primary.Value), PosValue, e.Graphics)
-                    OldValue = CDbl(Data.Primary.Value)
+                    OldValue = Data.Primary.Value
                 Else
                     DrawBigLCD(FormatValue(OldValue), PosValue, e.Graphics)
                 End If
             ElseIf Data.AdditionalData("MinMaxCancel") = "Min" Then
                 e.Graphics.DrawString("Min", SmallFont, ForeBrush, PosMin)
                 ' Same hold rule as Max, in the other direction.
-                If CDbl(Data.Primary.Value) < OldValue Then
+                If Data.Primary.Value < OldValue Then
                     DrawBigLCD(FormatValue(Data.Primary.Value), PosValue, e.Graphics)
-                    OldValue = CDbl(Data.Primary.Value)
+                    OldValue = Data.Primary.Value
                 Else
                     DrawBigLCD(FormatValue(OldValue), PosValue, e.Graphics)
                 End If
@@ -377,10 +377,10 @@ Namespace UI.LCD
                 If Data.BargraphVisible Then
                     ' The bar scale runs from -40 to 40. Readings at or beyond either end are set
                     ' to -41 or 41, one step past the scale, rather than passed on as they are.
-                    Dim tmp As Int32 = Data.Bargraph
-                    If tmp <= -40 Then tmp = -41
-                    If tmp >= 40 Then tmp = 41
-                    DrawBargraph(tmp, 40, True, PosBar, e.Graphics)
+                    Dim BarValue As Int32 = Data.Bargraph
+                    If BarValue <= -40 Then BarValue = -41
+                    If BarValue >= 40 Then BarValue = 41
+                    DrawBargraph(BarValue, 40, True, PosBar, e.Graphics)
                 End If
 
                 If Data.AC Then e.Graphics.DrawString("AC", TextFont, ForeBrush, PosAC)

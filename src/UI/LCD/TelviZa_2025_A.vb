@@ -50,7 +50,7 @@ Friend Class TelviZa_2025_A
     Private Shared ReadOnly PosFarad As Point = New Point(PosAmpere.X + 4, PosAmpere.Y)
     Private Shared ReadOnly PosRPM As Point = New Point(PosXLine2 - 8, PosFarad.Y + 12)
     Private Shared ReadOnly PosCelsius As Point = New Point(PosXLine2 - 2, PosFarad.Y + 10)
-    Private Shared ReadOnly PosFahrenheid As Point = New Point(PosCelsius.X + 10, PosCelsius.Y)
+    Private Shared ReadOnly PosFahrenheit As Point = New Point(PosCelsius.X + 10, PosCelsius.Y)
 
     ''' <summary>
     ''' Mega, kilo, ohm and hertz share one row, each offset from the previous one.
@@ -79,9 +79,9 @@ Friend Class TelviZa_2025_A
         g.TextRenderingHint = TextRenderingHint.ClearTypeGridFit
         ' 12 is the highest contrast GDI+ accepts for text.
         g.TextContrast = 12
-        Dim r As Rectangle
+        Dim RectLcdMinus As Rectangle
 
-        Dim w As Integer
+        Dim LcdSize As Integer
         ' With no reading, every segment is drawn at full strength and then dimmed in one pass by
         ' GrayOut. GrayOut must stay last so that everything above gets dimmed.
         If Data Is Nothing Then
@@ -97,14 +97,14 @@ Friend Class TelviZa_2025_A
 
             ' CInt rounds the point size to a whole number, and that number is used as both the
             ' digit size and the minus-bar offset.
-            w = CInt(VeryBigLcdFont.SizeInPoints)
+            LcdSize = CInt(VeryBigLcdFont.SizeInPoints)
 
             ' Same minus-bar position as in the live branch, so the grayed placeholder lines up
             ' with real readings.
-            PosLcdMinus = New Point(PosLcd.X, CInt(PosLcd.Y + w / 2 - w / 8 - 2))
-            LcdBase.DrawCustomSizeLCD("888.8", w, PosLcd, g)
-            r = New Rectangle(PosLcdMinus, SizeLcdMinus)
-            g.FillRectangle(ForeBrush, r)
+            PosLcdMinus = New Point(PosLcd.X, CInt(PosLcd.Y + LcdSize / 2 - LcdSize / 8 - 2))
+            LcdBase.DrawCustomSizeLCD("888.8", LcdSize, PosLcd, g)
+            RectLcdMinus = New Rectangle(PosLcdMinus, SizeLcdMinus)
+            g.FillRectangle(ForeBrush, RectLcdMinus)
 
 
             '   line 2
@@ -125,7 +125,7 @@ Friend Class TelviZa_2025_A
             g.DrawString("F", TextFont, ForeBrush, PosFarad)
 
             g.DrawString("°C", TextFont, ForeBrush, PosCelsius)
-            g.DrawString("°F", TextFont, ForeBrush, PosFahrenheid)
+            g.DrawString("°F", TextFont, ForeBrush, PosFahrenheit)
             '   Units
             g.DrawString("M", TextFont, ForeBrush, PosMega)
             g.DrawString("k", TextFont, ForeBrush, PosKilo)
@@ -168,7 +168,7 @@ Friend Class TelviZa_2025_A
             If Data.Primary.Unit = "A" Then g.DrawString("A", TextFont, ForeBrush, PosAmpere)
             If Data.Primary.Unit = "F" Then g.DrawString("F", TextFont, ForeBrush, PosFarad)
             If Data.Primary.Unit = "°C" Then g.DrawString("°C", TextFont, ForeBrush, PosCelsius)
-            If Data.Primary.Unit = "°F" Then g.DrawString("°F", TextFont, ForeBrush, PosFahrenheid)
+            If Data.Primary.Unit = "°F" Then g.DrawString("°F", TextFont, ForeBrush, PosFahrenheit)
             If Data.Primary.Unit = "Ω" Then g.DrawString("Ω", TextFont, ForeBrush, PosOmega)
             If Data.Primary.Unit = "Hz" Then g.DrawString("Hz", TextFont, ForeBrush, PosHertz)
             If Data.Primary.Unit = "%" Then g.DrawString("%", TextFont, ForeBrush, PosPercent)
@@ -179,13 +179,13 @@ Friend Class TelviZa_2025_A
             If Data.AdditionalData("Hi") = Boolean.TrueString Then g.DrawString("!", BigFont, ForeBrush, PosOverVolt)
 
             'big lcd
-            w = CInt(VeryBigLcdFont.SizeInPoints)
+            LcdSize = CInt(VeryBigLcdFont.SizeInPoints)
 
-            ' Sets the minus bar to about mid-height of the digits. With w = 40 it gives Y = 30 +
+            ' Sets the minus bar near mid-height of the digits. With LcdSize = 40 it gives Y = 30 +
             ' 20 - 5 - 2 = 43. The rectangle is built here but filled only after the digits, and
             ' only when the reading is negative.
-            PosLcdMinus = New Point(PosLcd.X, CInt(PosLcd.Y + w / 2 - w / 8 - 2))
-            r = New Rectangle(PosLcdMinus, SizeLcdMinus)
+            PosLcdMinus = New Point(PosLcd.X, CInt(PosLcd.Y + LcdSize / 2 - LcdSize / 8 - 2))
+            RectLcdMinus = New Rectangle(PosLcdMinus, SizeLcdMinus)
 
             ' The unit only chooses which overload text is shown. The digit formatting is the same
             ' in all three branches.
@@ -198,38 +198,38 @@ Friend Class TelviZa_2025_A
                     Else
                         ' The sign is dropped because the minus bar is drawn on its own below. The
                         ' "0000" format pads small readings, so raw 5 becomes "0005".
-                        Dim a As String = Math.Abs(CType(Data.Primary.RawValue, Integer)).ToString("0000", App.ICul)
+                        Dim Digits As String = Math.Abs(CType(Data.Primary.RawValue, Integer)).ToString("0000", App.ICul)
                         If Data.Primary.DecimalPos >= 0 Then
                             ' Puts the dot DecimalPos digits from the right of a four-digit
                             ' string: raw 1234 with DecimalPos 1 gives "123.4", with 0 gives
                             ' "1234.". A negative DecimalPos leaves no dot, and a value above the
                             ' string length makes Insert throw.
-                            a = a.Insert(4 - Data.Primary.DecimalPos, ".")
+                            Digits = Digits.Insert(4 - Data.Primary.DecimalPos, ".")
                         End If
-                        LcdBase.DrawCustomSizeLCD(a, w, PosLcd, e.Graphics)
+                        LcdBase.DrawCustomSizeLCD(Digits, LcdSize, PosLcd, e.Graphics)
                     End If
                 Case "V"
                     If Double.IsInfinity(Data.Primary.Value) Then
                         DrawBigLCD(" .OL ", PosLcd, e.Graphics)
                     Else
-                        Dim a As String = Math.Abs(CType(Data.Primary.RawValue, Integer)).ToString("0000", App.ICul)
+                        Dim Digits As String = Math.Abs(CType(Data.Primary.RawValue, Integer)).ToString("0000", App.ICul)
                         If Data.Primary.DecimalPos >= 0 Then
-                            a = a.Insert(4 - Data.Primary.DecimalPos, ".")
+                            Digits = Digits.Insert(4 - Data.Primary.DecimalPos, ".")
                         End If
-                        LcdBase.DrawCustomSizeLCD(a, w, PosLcd, e.Graphics)
+                        LcdBase.DrawCustomSizeLCD(Digits, LcdSize, PosLcd, e.Graphics)
                     End If
                 Case Else
                     If Double.IsInfinity(Data.Primary.Value) Then
                         DrawBigLCD(" OL ", PosLcd, e.Graphics)
                     Else
-                        Dim a As String = Math.Abs(CType(Data.Primary.RawValue, Integer)).ToString("0000", App.ICul)
+                        Dim Digits As String = Math.Abs(CType(Data.Primary.RawValue, Integer)).ToString("0000", App.ICul)
                         If Data.Primary.DecimalPos >= 0 Then
-                            a = a.Insert(4 - Data.Primary.DecimalPos, ".")
+                            Digits = Digits.Insert(4 - Data.Primary.DecimalPos, ".")
                         End If
-                        LcdBase.DrawCustomSizeLCD(a, w, PosLcd, e.Graphics)
+                        LcdBase.DrawCustomSizeLCD(Digits, LcdSize, PosLcd, e.Graphics)
                     End If
             End Select
-            If Data.Negative Then g.FillRectangle(ForeBrush, r)
+            If Data.Negative Then g.FillRectangle(ForeBrush, RectLcdMinus)
 
             LcdBase.DrawBargraph(Data.Bargraph, 60, False, PosBar, g)
         End If

@@ -54,7 +54,7 @@ Friend Class TelviZa_2035
 	Private Shared ReadOnly PosFarad As New Point(PosAmpere.X + 4, PosAmpere.Y)
 	Private Shared ReadOnly PosRPM As New Point(PosXLine2 - 8, PosFarad.Y + 12)
 	Private Shared ReadOnly PosCelsius As New Point(PosXLine2 - 2, PosFarad.Y + 10)
-	Private Shared ReadOnly PosFahrenheid As New Point(PosCelsius.X + 10, PosCelsius.Y)
+	Private Shared ReadOnly PosFahrenheit As New Point(PosCelsius.X + 10, PosCelsius.Y)
 
 	Private Shared ReadOnly PosMega As New Point(PosXLine2 - 8, PosCelsius.Y + 10)
 	Private Shared ReadOnly PosKilo As New Point(PosMega.X + 5, PosCelsius.Y + 10)
@@ -120,7 +120,7 @@ Friend Class TelviZa_2035
 			g.DrawString("A", TextFont, ForeBrush, PosAmpere)
 			g.DrawString("F", TextFont, ForeBrush, PosFarad)
 			g.DrawString("°C", TextFont, ForeBrush, PosCelsius)
-			g.DrawString("°F", TextFont, ForeBrush, PosFahrenheid)
+			g.DrawString("°F", TextFont, ForeBrush, PosFahrenheit)
 			g.DrawString("M", TextFont, ForeBrush, PosMega)
 			g.DrawString("k", TextFont, ForeBrush, PosKilo)
 			g.DrawString("Ω", TextFont, ForeBrush, PosOmega)
@@ -162,7 +162,7 @@ Friend Class TelviZa_2035
 		If Data.Primary.Unit = "A" Then g.DrawString("A", TextFont, ForeBrush, PosAmpere)
 		If Data.Primary.Unit = "F" Then g.DrawString("F", TextFont, ForeBrush, PosFarad)
 		If Data.Primary.Unit = "°C" Then g.DrawString("°C", TextFont, ForeBrush, PosCelsius)
-		If Data.Primary.Unit = "°F" Then g.DrawString("°F", TextFont, ForeBrush, PosFahrenheid)
+		If Data.Primary.Unit = "°F" Then g.DrawString("°F", TextFont, ForeBrush, PosFahrenheit)
 		If Data.Primary.Unit = "Ω" Then g.DrawString("Ω", TextFont, ForeBrush, PosOmega)
 		If Data.Primary.Unit = "Hz" Then g.DrawString("Hz", TextFont, ForeBrush, PosHertz)
 		If Data.Primary.Unit = "%" Then g.DrawString("%", TextFont, ForeBrush, PosPercent)
@@ -188,13 +188,13 @@ Friend Class TelviZa_2035
 			Dim intVal As Integer = Math.Abs(CInt(Data.Primary.RawValue))
 			' With RawValue -1234 this gives "1234"; DecimalPos 1 then inserts at index 3, giving
 			' "123.4".
-			Dim s As String = intVal.ToString("0000", App.ICul)
+			Dim Digits As String = intVal.ToString("0000", App.ICul)
 			' A DecimalPos outside 0 to 4 leaves the digits without a point; 0 puts the point
 			' after the last digit.
 			If Data.Primary.DecimalPos >= 0 AndAlso Data.Primary.DecimalPos <= 4 Then
-				s = s.Insert(4 - Data.Primary.DecimalPos, ".")
+				Digits = Digits.Insert(4 - Data.Primary.DecimalPos, ".")
 			End If
-			DrawCustomSizeLCD(s, maxSize2, PosLcd, e.Graphics)
+			DrawCustomSizeLCD(Digits, maxSize2, PosLcd, e.Graphics)
 
 		End If
 
